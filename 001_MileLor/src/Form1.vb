@@ -55,7 +55,7 @@ Public Class Form1
             End Select
         Next
 
-        If Nullo_Vuoto(Server_Name) Or Nullo_Vuoto(DB_Name) Or Nullo_Vuoto(TipoFatt) Then
+        If Nullo_Vuoto(Server_Name) Or Nullo_Vuoto(DB_Name) Or TipoFatt = 0 Then
             ' LogFile is still the bare name at this point, so this message goes to the current
             ' directory, not to the application folder.
             WriteToFile(Now.ToString & " - Impossibile avviare TO.M.M.YS. Invoicer." & vbCrLf, LogFile)
@@ -1736,14 +1736,13 @@ Public Class Form1
                         End If
                     End If
 
+                    If Not (Invoiced) Or Not (Resp_FE) Or Not (Errore_Validate) Or Not (Errore_IO) Then
+                        Gestione_Fatture = 1
+                    End If
                     ProgSql = ProgSql + 1
                 End While
                 dbReader.Close()
                 dbReader = Nothing
-
-                If Not (Invoiced) Or Not (Resp_FE) Or Not (Errore_Validate) Or Not (Errore_IO) Then
-                    Gestione_Fatture = 1
-                End If
 
             End If
 
