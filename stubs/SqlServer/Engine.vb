@@ -128,7 +128,11 @@ Public Class Engine
                         End While
                         For i = 0 To r.Cols.Count - 1
                             Dim col = r.Cols(i)
-                            If col.Kind Is Nothing Then Infer(col, r.Rows, i)
+                            If col.Kind Is Nothing Then
+                                SetKind(col, DeclOf(Tsql.AggColumn(t, i)))
+                                If col.Kind = "bit" OrElse col.Kind = "i1" OrElse col.Kind = "i2" Then col.Kind = "i4"
+                                If col.Kind = "str" OrElse col.Kind Is Nothing Then Infer(col, r.Rows, i)
+                            End If
                             For Each row In r.Rows
                                 row(i) = Coerce(row(i), col)
                                 If col.Kind = "str" AndAlso row(i) IsNot Nothing AndAlso CStr(row(i)).Length > 4000 Then col.Max = True
@@ -152,6 +156,30 @@ Public Class Engine
             r.Cols = Nothing
         End Try
         Return r
+    End Function
+
+    ''' <summary>Declared type of "[table.]col" (the first table having col when the table is not given or not found).</summary>
+    Private Function DeclOf(tc As String) As String
+        If tc Is Nothing Then Return Nothing
+        Dim p = tc.Split("."c), col = p.Last(), tables As New List(Of String)
+        If p.Length = 2 Then tables.Add(If(syn.ContainsKey(p(0)), syn(p(0)), p(0)))
+        Using c = cn.CreateCommand()
+            c.CommandText = "SELECT name FROM sqlite_master WHERE type IN ('table', 'view') ORDER BY name"
+            Using rd = c.ExecuteReader()
+                While rd.Read()
+                    tables.Add(rd.GetString(0))
+                End While
+            End Using
+            For Each tb In tables
+                c.CommandText = "SELECT type FROM pragma_table_info(@t) WHERE name = @c COLLATE NOCASE"
+                c.Parameters.Clear()
+                c.Parameters.Add(New SqliteParameter("@t", tb))
+                c.Parameters.Add(New SqliteParameter("@c", col))
+                Dim ty = c.ExecuteScalar()
+                If ty IsNot Nothing Then Return CStr(ty)
+            Next
+        End Using
+        Return Nothing
     End Function
 
     ''' <summary>Parameter values as SQLite stores them (datetimes in the one text form the translator uses).</summary>

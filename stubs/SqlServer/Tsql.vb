@@ -133,6 +133,7 @@ Public Module Tsql
         For i = t.Count - 1 To 0 Step -1
             Dim u = t(i).ToUpperInvariant()
             If u = "@@IDENTITY" Then t(i) = "last_insert_rowid()"
+            If u = "@@ROWCOUNT" Then t(i) = "changes()"
             If u = "CURRENT_TIMESTAMP" Then t(i) = NowExpr
             Dim j = Nx(t, i)
             If j >= t.Count OrElse t(j) <> "(" OrElse Not IsWord(t(i)) Then Continue For
@@ -293,6 +294,26 @@ Public Module Tsql
             outs.Add(it(0) & " " & ty & " " & String.Join(" ", rest))
         Next
         Return Text(t, 0, op) & String.Join(", ", outs) & ")"
+    End Function
+
+    ''' <summary>"[table.]col" when item n of the statement's select list is SUM/MIN/MAX/AVG of one column, else Nothing.</summary>
+    Public Function AggColumn(t As List(Of String), n As Integer) As String
+        Dim i = Nx(t, -1)
+        If U(t, i) <> "SELECT" Then Return Nothing
+        i = Nx(t, i)
+        If U(t, i) = "DISTINCT" OrElse U(t, i) = "ALL" Then i = Nx(t, i)
+        If U(t, i) = "TOP" Then i = If(t(Nx(t, i)) = "(", Nx(t, Mt(t, Nx(t, i))), Nx(t, Nx(t, i)))
+        For k = 1 To n
+            i = Find(t, i, ",", "FROM") + 1
+            If i > t.Count OrElse U(t, i - 1) = "FROM" Then Return Nothing
+        Next
+        Dim e = Find(t, i, ",", "FROM"), a = t.GetRange(i, e - i).Where(Function(x) Not String.IsNullOrWhiteSpace(x)).ToList()
+        If a.Count < 4 OrElse Not {"SUM", "MIN", "MAX", "AVG"}.Contains(a(0).ToUpperInvariant()) OrElse a(1) <> "(" Then Return Nothing
+        a = a.Skip(If(a(2).ToUpperInvariant() = "DISTINCT", 3, 2)).TakeWhile(Function(x) x <> ")").ToList()
+        If a.Count > 2 AndAlso Bare(a(0)).ToUpperInvariant() = "DBO" AndAlso a(1) = "." Then a = a.Skip(2).ToList()
+        If a.Count = 1 AndAlso IsWord(a(0)) Then Return Bare(a(0))
+        If a.Count = 3 AndAlso a(1) = "." Then Return Bare(a(0)) & "." & Bare(a(2))
+        Return Nothing
     End Function
 
     Private Function CastType(ty As String) As String
