@@ -24,6 +24,11 @@ Module Program
         Directory.CreateDirectory(folder)
         Engine.Folder = folder
         If script IsNot Nothing Then Return RunScript(db, script)
+        If Console.IsOutputRedirected AndAlso File.Exists("/proc/self/stat") Then
+            Dim watch As New Threading.Thread(AddressOf EndWithParent)
+            watch.IsBackground = True
+            watch.Start()
+        End If
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
         Console.WriteLine("SQL Server stand-in on 127.0.0.1:" & port & ", databases in " & Path.GetFullPath(folder))
@@ -35,13 +40,23 @@ Module Program
         Loop
     End Function
 
+    ''' <summary>Started by another program (a test run): stop when that program has ended.</summary>
+    Private Sub EndWithParent()
+        Dim parent = Function() File.ReadAllText("/proc/self/stat").Split(")"c).Last().Trim().Split(" "c)(1)
+        Dim first = parent()
+        Do While parent() = first
+            Threading.Thread.Sleep(1000)
+        Loop
+        Environment.Exit(0)
+    End Sub
+
     Private Function RunScript(db As String, file As String) As Integer
         Try
             Using e As New Engine(db)
                 For Each batch In Regex.Split(IO.File.ReadAllText(file), "^[ \t]*GO[ \t]*\r?$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
                     For Each r In e.Run(batch, Nothing)
                         If r.Err IsNot Nothing Then
-                            Console.Error.WriteLine(file & ": " & r.Err)
+                            Console.Error.WriteLine(file & ": " & r.Err & vbLf & "  in: " & r.Source)
                             Return 1
                         End If
                     Next
