@@ -244,18 +244,17 @@ Public Class TdsConnection
                 Dim mag(15) As Byte
                 Array.Copy(m, p - n + 1, mag, 0, n - 1)
                 Return New Decimal(BitConverter.ToInt32(mag, 0), BitConverter.ToInt32(mag, 4), BitConverter.ToInt32(mag, 8), m(p - n) = 0, scale)
-            Case &H28, &H29, &H2A, &H2B
-                Dim scale = If(ty = &H28, 0, m(p))
-                If ty <> &H28 Then p += 1
-                Dim n = m(p)
+            Case &H28, &H2A
+                Dim scale = If(ty = &H2A, m(p), 0)
+                If ty = &H2A Then p += 1
+                Dim n = m(p), tm = 0L
                 p += 1 + n
                 If n = 0 Then Return Nothing
-                Dim day = 0, tm = 0L, q = p - n
-                If ty <> &H29 Then day = m(q + n - 3) Or (m(q + n - 2) << 8) Or (m(q + n - 1) << 16)
-                For k = If(ty = &H28, n, If(ty = &H29, n, n - 3)) - 1 To 0 Step -1
-                    If ty <> &H28 Then tm = tm * 256 + m(q + k)
+                For k = p - 4 To p - n Step -1
+                    tm = tm * 256 + m(k)
                 Next
-                Return New DateTime(1, 1, 1).AddDays(If(ty = &H29, 693595, day)).AddTicks(CLng(tm * 10 ^ (7 - scale)))
+                Dim day = m(p - 3) + 256 * (m(p - 2) + 256 * CInt(m(p - 1)))
+                Return New DateTime(1, 1, 1).AddDays(day).AddTicks(tm * CLng(10 ^ (7 - scale)))
         End Select
         Dim len = m(p + 1)
         p += 2 + len
