@@ -263,7 +263,7 @@ Public Module Tsql
             If {"CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK"}.Contains(it(0).ToUpperInvariant()) Then
                 Dim pk = IndexU(it, "PRIMARY")
                 If pk >= 0 AndAlso ident IsNot Nothing Then
-                    Dim keys = it.Skip(pk + 2).Where(AddressOf IsWord).Select(AddressOf Bare).ToList()
+                    Dim keys = it.Skip(pk + 2).Where(Function(k) IsWord(k) AndAlso Not {"ASC", "DESC"}.Contains(k.ToUpperInvariant())).Select(AddressOf Bare).ToList()
                     If keys.Count = 1 AndAlso String.Equals(keys(0), ident, StringComparison.OrdinalIgnoreCase) Then Continue For
                     it(pk) = "UNIQUE"
                     it.RemoveAt(pk + 1)
