@@ -83,6 +83,8 @@ Public Class DorveVexTests
 
         Assert.Equal(0, Run("1 101"))
 
+        Dim started As Date
+        Assert.True(Date.TryParse(Split(Log(), " - ")(0), started), Log())
         Dim sent = Received()
         Assert.Single(sent)
         Assert.StartsWith("POST /sale {", sent(0))

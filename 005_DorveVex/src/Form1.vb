@@ -190,7 +190,6 @@ Partial Public Class Form1
             dbDatareader.Close()
             dbDatareader = Nothing
 
-            WriteToFile("3", LogFile)
             Close()
             Environment.ExitCode = 0
 
