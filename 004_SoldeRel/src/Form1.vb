@@ -534,10 +534,10 @@ Public Class Form1
                                 Dim VisitTimestamp As String
                                 ' Only the time of day comes from Ora_Presenza. The date is always
                                 ' the current one. The offset is the last six characters of the
-                                ' "K" format, for example "+01:00", giving "yyyy-MM-dd hh:mm:ss
+                                ' "K" format, for example "+01:00", giving "yyyy-MM-dd HH:mm:ss
                                 ' +01:00".
                                 VisitTimestamp = Format(DateTime.Now, "yyyy-MM-dd") & " " &
-                                                     Format(Ora_Presenza, "hh:mm:ss") & " " &
+                                                     Format(Ora_Presenza, "HH:mm:ss") & " " &
                                                      Strings.Right(Format(DateTime.Now, "yyyy-MM-dd K"), 6)
 
                                 BaseUrl1 = BaseUrlCoreFacility & facilityIdNew & "/"
@@ -946,7 +946,7 @@ Public Class Form1
                                 End Select
                             End If
                             If Not Nullo_Vuoto(Data_Nascita) Then
-                                facilityUserInfo.BirthDate = Data_Nascita.ToString
+                                facilityUserInfo.BirthDate = Data_Nascita.ToString("yyyy-MM-dd")
                             End If
                             If Not Nullo_Vuoto(email) Then
                                 ' An invalid address is left out of the update instead of failing
@@ -1149,7 +1149,7 @@ Public Class Form1
                                 End Select
                             End If
                             If Not Nullo_Vuoto(Data_Nascita) Then
-                                facilityUserInfo.BirthDate = Data_Nascita.ToString
+                                facilityUserInfo.BirthDate = Data_Nascita.ToString("yyyy-MM-dd")
                             End If
                             If Not Nullo_Vuoto(email) Then
                                 If ValidateEmail(email) = True Then
@@ -1170,7 +1170,7 @@ Public Class Form1
                                     Dim immagine As MemoryStream = New MemoryStream
                                     Dim immagine_new As Drawing.Image = ResizeImage(Drawing.Image.FromFile(file_foto), New Size(200, 200), True)
                                     immagine_new.Save(immagine, ImageFormat.Jpeg)
-                                    Dim base64String As String = Convert.ToBase64String(immagine.ToArray())
+                                    facilityUserInfo.PictureContent = Convert.ToBase64String(immagine.ToArray())
                                 End If
                             End If
 

@@ -877,7 +877,7 @@ Partial Public Class ServiceCaller
             oStaff.Add("city", City)
             oStaff.Add("zipCode", ZipCode)
             oStaff.Add("stateProvince", StateProvince)
-            oStaff.Add("PhoneNumer", PhoneNumber)
+            oStaff.Add("PhoneNumber", PhoneNumber)
             oStaff.Add("mobilePhoneNumber", MobilePhoneNumber)
             oStaff.Add("token", token)
             lStaff.Add(oStaff)
