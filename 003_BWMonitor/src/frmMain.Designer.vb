@@ -9,6 +9,8 @@ Partial Class frmMain
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            ' Mono's NotifyIcon does not join components: left to its finalizer it fails at exit.
+            If disposing Then BWMonitorNotifyIcon.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try
@@ -271,6 +273,8 @@ Partial Class frmMain
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "frmMain"
+        ' Set here too: on Mono, changing it in Load recreates the window and raises Load again.
+        Me.ShowInTaskbar = False
         Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.Text = "frmMain"
         CType(Me.PictureBox1, System.ComponentModel.ISupportInitialize).EndInit()
