@@ -16,15 +16,15 @@ Public Class ServerXMLHTTP
     Public Property ReadyState As Integer
     Public Property ResponseText As String = ""
 
-    ''' <summary>Only synchronous requests: Send returns once the answer has been read.</summary>
-    Public Sub Open(ByVal bstrMethod As String, ByVal bstrUrl As String, Optional ByVal varAsync As Object = Nothing)
+    ''' <summary>Open with no async argument is synchronous: Send returns once the answer has been read.</summary>
+    Public Sub Open(ByVal bstrMethod As String, ByVal bstrUrl As String)
         Method = bstrMethod
         Url = bstrUrl
         ResponseText = ""
         ReadyState = 1
     End Sub
 
-    Public Sub Send(Optional ByVal varBody As Object = Nothing)
+    Public Sub Send(ByVal varBody As Object)
         Dim req As HttpWebRequest = CType(WebRequest.Create(Url), HttpWebRequest)
         req.Method = Method
         ' InviaPush sends GET requests with an empty body, so varBody is not written.
@@ -42,7 +42,7 @@ Public Class ServerXMLHTTP
         ReadyState = 4
     End Sub
 
-    Public Function waitForResponse(Optional ByVal timeoutInSeconds As Object = Nothing) As Boolean
+    Public Function waitForResponse(ByVal timeoutInSeconds As Object) As Boolean
         Return ReadyState = 4
     End Function
 

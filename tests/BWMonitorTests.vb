@@ -1,0 +1,270 @@
+' 003_BWMonitor run as a user runs it: installed with its UDL and App.config set for the case, against
+' the SQL Server stand-in and the push stand-in, on the X display of xvfb-run. The jwm window manager
+' gives the windows the maximise, frame and tray a desktop gives; message boxes are answered by clicking.
+Imports System.Diagnostics
+Imports System.Drawing
+Imports System.Text.RegularExpressions
+
+Public Class BWMonitorTests
+    Implements IDisposable
+
+    Private Const Schema As String = "003_BWMonitor/sql/schema.sql"
+    ' Designer bounds of the shown controls on the 1031 x 619 form (lblDesZona1-3, Label4,
+    ' lblDispZona1-3, lblImg1-3, PictureBox1, lblExit).
+    Private Shared ReadOnly Designed As Rectangle() = {
+        New Rectangle(22, 164, 679, 90), New Rectangle(22, 271, 679, 90), New Rectangle(22, 379, 679, 90),
+        New Rectangle(12, 35, 992, 95), New Rectangle(724, 164, 129, 90), New Rectangle(724, 271, 129, 90),
+        New Rectangle(724, 379, 129, 90), New Rectangle(875, 164, 129, 90), New Rectangle(875, 271, 129, 90),
+        New Rectangle(875, 379, 129, 90), New Rectangle(22, 544, 132, 63), New Rectangle(941, 547, 69, 60)}
+    Private Const Msg15 As String = "Gentile utente, " & vbCrLf & "ti ricordiamo che tra 15 min. scadrà il tuo turno di allenamento " & vbCrLf &
+        "e dovrai uscire dal club. Ti invitiamo ad organizzarti per tempo." & vbCrLf & "Grazie."
+    Private Const Msg5 As String = "Gentile utente, " & vbCrLf & "ti ricordiamo ché tra 5 min. scadrà il tuo turno di allenamento " & vbCrLf &
+        "e dovrai uscire dal club. Ti invitiamo ad organizzarti per tempo." & vbCrLf & "Grazie."
+
+    Private ReadOnly screen As New XScreen()
+    Private ReadOnly started As New List(Of Process)
+    Private folder As String
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each p In started
+            If Not p.HasExited Then p.Kill()
+        Next
+    End Sub
+
+    ''' <summary>Installs the program with its UDL (as the program writes it) and its four settings, and starts it.</summary>
+    Private Function Start(db As String, usaMonitor As String, usaNotifiche As String, timerMonitor As String, timerNotifiche As String,
+                           Optional initString As String = Nothing) As Process
+        Dim exe = Install("003_BWMonitor/src", "BWMonitor.exe")
+        folder = Path.GetDirectoryName(exe)
+        If initString Is Nothing Then initString = "Provider=SQLOLEDB.1;Integrated Security=SSPI;Persist Security Info=False;Initial Catalog=" & db & ";Data Source=" & SqlServer()
+        File.WriteAllText(Path.Combine(folder, "BWMonitor.udl"), "[oledb]" & vbCrLf & "; Everything after this line is an OLE DB initstring" & vbCrLf & initString & vbCrLf, System.Text.Encoding.Unicode)
+        Dim config = Path.Combine(folder, "BWMonitor.exe.config")
+        Dim text = File.ReadAllText(config)
+        Dim keys = {"UsaMonitor", "UsaNotifiche", "TimerMonitor", "TimerNotifiche"}
+        Dim values = {usaMonitor, usaNotifiche, timerMonitor, timerNotifiche}
+        For i = 0 To 3
+            text = Regex.Replace(text, "key=""" & keys(i) & """ value=""[^""]*""", "key=""" & keys(i) & """ value=""" & values(i) & """")
+        Next
+        File.WriteAllText(config, text)
+        Return Track(StartExe(exe, ""))
+    End Function
+
+    Private Function Track(p As Process) As Process
+        started.Add(p)
+        Return p
+    End Function
+
+    Private Function Log() As String
+        Dim f = Path.Combine(folder, "BWMonitor.log")
+        Return If(File.Exists(f), File.ReadAllText(f), "")
+    End Function
+
+    Private Shared Sub WaitUntil(condition As Func(Of Boolean), seconds As Integer, what As String)
+        Dim until = Date.Now.AddSeconds(seconds)
+        Do Until condition()
+            If Date.Now > until Then Throw New TimeoutException(what)
+            Threading.Thread.Sleep(200)
+        Loop
+    End Sub
+
+    ''' <summary>Starts jwm with its default tray and waits for it to show.</summary>
+    Private Sub StartWindowManager()
+        Dim before = screen.TopLevels().Select(Function(w) w.Id).ToList()
+        Dim psi As New ProcessStartInfo("jwm") With {.UseShellExecute = False, .RedirectStandardError = True}
+        psi.EnvironmentVariables("HOME") = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "suite-jwm")).FullName
+        Dim wm = Track(Process.Start(psi))
+        wm.BeginErrorReadLine()
+        WaitUntil(Function() screen.TopLevels().Exists(Function(w) Not before.Contains(w.Id)), 10, "jwm shows no tray")
+    End Sub
+
+    Private Shared Sub Insert(db As String, table As String, columns As String, ParamArray rows As Object()())
+        Dim marks = String.Join(", ", columns.Split(","c).Select(Function(c, i) "@p" & i))
+        For Each r In rows
+            Sql(db, "INSERT INTO " & table & " (" & columns & ") VALUES (" & marks & ")", r)
+        Next
+    End Sub
+
+    ''' <summary>The board's X window (named by its caption) in the top-level that shows it.</summary>
+    Private Shared Function Board(top As XWin) As XWin
+        Return top.All().Find(Function(w) w.Name = "BWMonitor")
+    End Function
+
+    ''' <summary>A point of the board at designer coordinates, scaled to the board's size.</summary>
+    Private Shared Function At(board As XWin, x As Integer, y As Integer) As Point
+        Return New Point(board.Bounds.X + board.Bounds.Width * x \ 1031, board.Bounds.Y + board.Bounds.Height * y \ 619)
+    End Function
+
+    ''' <summary>The rows shown, top to bottom: zone name, free places and the colour of the tile after them.</summary>
+    Private Function Rows(top As XWin) As String
+        Dim named = top.Named()
+        Dim list As New List(Of String)
+        For Each free In named.Where(Function(w) IsNumeric(w.Name)).OrderBy(Function(w) w.Bounds.Y)
+            Dim zone = named.Find(Function(w) Math.Abs(w.Bounds.Y - free.Bounds.Y) < 3 AndAlso w.Bounds.Right <= free.Bounds.X)
+            ' the tile's centre lies 215 designer pixels right of the free-places label, which is 129 wide
+            Dim c = screen.Pixel(free.Bounds.X + free.Bounds.Width * 215 \ 129, free.Bounds.Y + free.Bounds.Height \ 2)
+            Dim colour = If(c.ToArgb() = Color.Green.ToArgb(), "green", If(c.ToArgb() = Color.Red.ToArgb(), "red", c.Name))
+            list.Add(zone.Name & " " & free.Name & " " & colour)
+        Next
+        Return String.Join(", ", list)
+    End Function
+
+    <Fact>
+    Public Sub BoardRollsFourZonesOnTwoPages()
+        Dim db = NewDatabase(Schema)
+        Insert(db, "Tabella_Zone_Terminali", "ID_Zona, Descrizi_Zona, MaxPresenze",
+               {2, "Sala Pesi", 10}, {4, "Sauna", 0}, {5, "Cardio", 3}, {7, "Piscina", 5}, {9, "Spinning", 2})
+        ' zone z leaves by exit terminal 10+n, paired with entry terminal n at address 100+n
+        Dim zones = {2, 5, 7, 9, 4}
+        For n = 1 To 5
+            Insert(db, "Gestione_Zone_Terminali", "ID_Zona, ID_Terminale", {zones(n - 1), 10 + n})
+            Insert(db, "Dettaglio_Terminali_Uscita", "ID_Terminale, ID_Terminale_Entrata", {10 + n, n})
+            Insert(db, "Dettaglio_Terminali", "ID, Indirizzo", {n, 100 + n})
+        Next
+        ' Sala Pesi: 3 in, one more gone out, one in since yesterday; Cardio: 3 in; Spinning: 4 in
+        Dim addresses = {101, 101, 101, 101, 101, 102, 102, 102, 104, 104, 104, 104}
+        For id = 1 To 12
+            Insert(db, "Gestione_Entrate", "ID_Entrata, Codice_Cliente, Data_Entrata, IndTerminale",
+                   {id, "C" & id, If(id = 5, Date.Today.AddDays(-1), Date.Today), addresses(id - 1)})
+        Next
+        Insert(db, "Gestione_Uscite", "ID_Entrata, Ora_Uscita", {4, Date.Now})
+        StartWindowManager()
+        ' The roll in Load takes 12 s (4 s a page and 4 s on the empty page after them) before the
+        ' window shows; the next roll comes at once after it and is the one seen.
+        Start(db, "1", "0", "10", "60")
+
+        screen.WaitFor("Piscina", 60)
+        Threading.Thread.Sleep(1000)
+        Assert.Equal("Sala Pesi 7 green, Cardio 0 red, Piscina 5 green", Rows(screen.WaitFor("Piscina")))
+        WaitUntil(Function() Not screen.WaitFor("POSTI DISPONIBILI").Named().Exists(Function(w) w.Name = "Piscina"), 10, "no second page")
+        Threading.Thread.Sleep(1000)
+        Assert.Equal("Spinning 0 red", Rows(screen.WaitFor("POSTI DISPONIBILI")))
+    End Sub
+
+    ''' <summary>Seeds today's entry of a member whose slot ends the given minutes from now; the run sees the same minute.</summary>
+    Private Shared Sub Member(db As String, id As Integer, code As String, slotEnd As Date, Optional day As Date = Nothing)
+        Insert(db, "Gestione_Entrate", "ID_Entrata, Codice_Cliente, Data_Entrata, IndTerminale", {id, code, If(day = Nothing, Date.Today, day), 101})
+        Insert(db, "Controllo_Fascia_Oraria", "ID_Entrata, AOre", {id, New Date(1900, 1, 1).Add(slotEnd.TimeOfDay)})
+    End Sub
+
+    Private Shared Function SlotsFromNow() As Date
+        ' the runs compare whole minutes: leave them the rest of this minute
+        If Date.Now.Second > 45 Then Threading.Thread.Sleep((61 - Date.Now.Second) * 1000)
+        Return Date.Now
+    End Function
+
+    <Fact>
+    Public Sub RemindsMembersWhoseSlotEndsIn15And5Minutes()
+        Dim db = NewDatabase(Schema)
+        Dim port = FreePort()
+        Dim pushes = Path.Combine(Path.GetTempPath(), "suite-push-" & Guid.NewGuid().ToString("N"))
+        Track(StartExe(StandIn("Push"), port & " """ & pushes & """"))
+        WaitForPort(port)
+        Insert(db, "Impostazioni_Funzionamento", "IP_Push, Centro_Push", {"127.0.0.1:" & port, "CentroTest"})
+        Dim now = SlotsFromNow()
+        Member(db, 1, "C15", now.AddMinutes(15))
+        Member(db, 2, "C5", now.AddMinutes(5))
+        Member(db, 3, "COUT", now.AddMinutes(15))
+        Insert(db, "Gestione_Uscite", "ID_Entrata, Ora_Uscita", {3, now})
+        Member(db, 4, "C30", now.AddMinutes(30))
+        Member(db, 5, "CIERI", now.AddMinutes(5), Date.Today.AddDays(-1))
+        Start(db, "0", "1", "600", "1")
+
+        Dim received = Function() Directory.GetFiles(pushes).Select(Function(f) File.ReadAllText(f)).Distinct().OrderBy(Function(t) t, StringComparer.Ordinal).ToList()
+        WaitUntil(Function() Directory.Exists(pushes) AndAlso received().Exists(Function(t) t.StartsWith("UserCode=C5" & vbCrLf)), 30, "no push for C5")
+        Threading.Thread.Sleep(1500)
+        Assert.Equal({"UserCode=C15" & vbCrLf & "NomeCentro=CentroTest" & vbCrLf & "Msg=" & Msg15,
+                      "UserCode=C5" & vbCrLf & "NomeCentro=CentroTest" & vbCrLf & "Msg=" & Msg5}, received())
+    End Sub
+
+    <Fact>
+    Public Sub PushRunLogsMissingSettingsAndUnreachableService()
+        Dim db = NewDatabase(Schema)
+        Start(db, "0", "1", "600", "1")
+        WaitUntil(Function() Log().Contains("ERROR:Inserire i dati per l'invio delle notifiche push nelle impostazioni di comunicazione."), 30, "no log of the missing settings")
+        Dim now = SlotsFromNow()
+        Member(db, 1, "C15", now.AddMinutes(15))
+        Insert(db, "Impostazioni_Funzionamento", "IP_Push, Centro_Push", {"127.0.0.1:" & FreePort(), "CentroTest"})
+        WaitUntil(Function() Log().Contains("ERROR:Si sono verificati errori per uno o più clienti."), 30, "no log of the failed run")
+    End Sub
+
+    <Fact>
+    Public Sub QuitAsksForConfirmationByEscExitSquareAndTrayMenu()
+        StartWindowManager()
+        Dim app = Start(NewDatabase(Schema), "1", "0", "600", "60")
+        Dim top = screen.WaitFor("POSTI DISPONIBILI", 60)
+
+        screen.Key(Board(top).Bounds, XScreen.Escape)
+        screen.Answer("No")
+        Dim exitSquare = At(Board(top), 975, 577)
+        screen.Click(exitSquare.X, exitSquare.Y)
+        screen.Answer("No")
+        Threading.Thread.Sleep(500)
+        Assert.False(app.HasExited)
+        screen.WaitFor("POSTI DISPONIBILI", 1)
+
+        screen.Click(screen.TrayIcon(top).Bounds, 1, 3)
+        Dim menu As XWin = Nothing
+        WaitUntil(Function()
+                      menu = screen.TopLevels().Find(Function(w) w.Client = top.Client AndAlso w.Id <> top.Id)
+                      Return menu IsNot Nothing
+                  End Function, 10, "no tray menu")
+        screen.Click(menu.Bounds)
+        screen.Answer("Yes")
+        Assert.True(app.WaitForExit(10000))
+        Assert.Equal(0, app.ExitCode)
+    End Sub
+
+    <Fact>
+    Public Sub DoubleClickOnLogoTogglesWindowAndFullScreen()
+        StartWindowManager()
+        Start(NewDatabase(Schema), "1", "0", "600", "60")
+        Dim top = screen.WaitFor("POSTI DISPONIBILI", 60)
+        WaitUntil(Function() screen.Atoms(Board(top), "_NET_WM_STATE").Contains("_NET_WM_STATE_MAXIMIZED_VERT"), 10, "not full screen")
+        Assert.Equal(top.Id, Board(top).Id)   ' with no frame
+
+        For Each framed In {True, False}
+            Dim logo = At(Board(top), 88, 575)
+            screen.Click(logo.X, logo.Y, 2)
+            WaitUntil(Function()
+                          top = screen.WaitFor("POSTI DISPONIBILI")
+                          Return (top.Id <> Board(top).Id) = framed
+                      End Function, 10, "the frame did not " & If(framed, "come", "go"))
+            Threading.Thread.Sleep(300)
+            Assert.Equal(Not framed, screen.Atoms(Board(top), "_NET_WM_STATE").Contains("_NET_WM_STATE_MAXIMIZED_VERT"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ControlsScaleToTheFullScreenWindow()
+        StartWindowManager()
+        Start(NewDatabase(Schema), "1", "0", "600", "60")
+        screen.WaitFor("POSTI DISPONIBILI", 60)
+        ' the designer bounds scaled to the window's client size that no shown control has (±3 px)
+        Dim misplaced = Function()
+                            Dim form = Board(screen.WaitFor("POSTI DISPONIBILI"))
+                            Dim client = form.Children.Single().Bounds
+                            Dim shown = form.Children.Single().Children.Select(Function(w) w.Bounds).ToList()
+                            Dim wrong = New List(Of String) From {If(form.Bounds.Width = screen.ScreenWidth, "", "window " & form.Bounds.ToString())}
+                            For Each d In Designed
+                                Dim want As New Rectangle(client.X + d.X * client.Width \ 1031, client.Y + d.Y * client.Height \ 619, d.Width * client.Width \ 1031, d.Height * client.Height \ 619)
+                                If Not shown.Exists(Function(r) Math.Abs(r.X - want.X) <= 3 AndAlso Math.Abs(r.Y - want.Y) <= 3 AndAlso
+                                                        Math.Abs(r.Width - want.Width) <= 3 AndAlso Math.Abs(r.Height - want.Height) <= 3) Then wrong.Add(want.ToString())
+                            Next
+                            Return String.Join(" ", wrong).Trim()
+                        End Function
+        Dim until = Date.Now.AddSeconds(10)
+        Do Until misplaced() = "" OrElse Date.Now > until
+            Threading.Thread.Sleep(200)
+        Loop
+        Assert.Equal("", misplaced())
+    End Sub
+
+    <Fact>
+    Public Sub UdlWithoutProviderLineShowsErrorAndEnds()
+        Dim app = Start(NewDatabase(Schema), "1", "1", "600", "60", "Data Source=" & SqlServer())
+        screen.Answer("OK")
+        Assert.True(app.WaitForExit(10000))
+        Assert.Contains("ERROR:Impossibile stabilire una connessione all'archivio dati di Aldelix", Log())
+    End Sub
+
+End Class
