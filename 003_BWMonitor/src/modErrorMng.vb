@@ -1,4 +1,4 @@
-Module modErrorMng
+Public Module modErrorMng
 
   ''' <summary>
   ''' Messages starting with "INFO:" are logged and shown as information, all others get an "ERROR:"

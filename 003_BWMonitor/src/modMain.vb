@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 
-Module modMain
+Public Module modMain
 
   Public dbConnection As New SqlConnection       'CONNESSIONE CON DB SQLSERVER
   Public builder As SqlConnectionStringBuilder = New SqlConnectionStringBuilder  'STRINGA DI CONNESSIONE AL DB SQLSERVER
@@ -227,7 +227,7 @@ changeCodding:
   ''' <summary>
   ''' Returns True for Nothing, "" and strings made only of spaces.
   ''' </summary>
-  Private Function IsNullOrWhiteSpaceOrEmpty(ByVal pParam As String) As Boolean
+  Public Function IsNullOrWhiteSpaceOrEmpty(ByVal pParam As String) As Boolean
     IsNullOrWhiteSpaceOrEmpty = False
 
     If String.IsNullOrWhiteSpace(pParam) Then
