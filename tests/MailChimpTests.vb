@@ -48,23 +48,29 @@ Public Class MailChimpTests
         Return members.Select(Function(m) CStr(m("email_address"))).OrderBy(Function(e) e).ToArray()
     End Function
 
+    Private Const Create = "frmCreateCampaign", Edit = "frmEditCampaign"
+
+    Private Sub FillNew(w As MailChimpUi, name As String)
+        w.SetValue(Create, "txtCampaignName", name)
+        w.SetValue(Create, "txtCampaignFromName", "Palestra")
+        w.SetValue(Create, "txtCampaignFromEmail", "info@example.org")
+        w.SetValue(Create, "txtCampaignSubject", "Sconti estivi")
+    End Sub
+
     <Fact>
     Public Sub CreatesCampaignFromTemplate()
         Dim w = Open()
         w.LeaveOut("giulia.bianchi@example.org")
         w.Press("frmMain", "btnNewCampaign")
-        w.SetValue("frmCreateCampaign", "txtCampaignName", "Estate 2025")
-        w.SetValue("frmCreateCampaign", "txtCampaignFromName", "Palestra")
-        w.SetValue("frmCreateCampaign", "txtCampaignFromEmail", "info@example.org")
-        w.SetValue("frmCreateCampaign", "txtCampaignSubject", "Sconti estivi")
-        w.SetValue("frmCreateCampaign", "cmbTemplateList", "Promozione estate")
-        w.SetValue("frmCreateCampaign", "dtpScheduleNewCampaign", Today.AddDays(2))
-        w.SetValue("frmCreateCampaign", "hScheduleNewCampaign", 10D)
-        w.SetValue("frmCreateCampaign", "mScheduleNewCampaign", 15D)
-        w.Press("frmCreateCampaign", "btnCrea")
+        FillNew(w, "Estate 2025")
+        w.SetValue(Create, "cmbTemplateList", "Promozione estate")
+        w.SetValue(Create, "dtpScheduleNewCampaign", Today.AddDays(2))
+        w.SetValue(Create, "hScheduleNewCampaign", 10D)
+        w.SetValue(Create, "mScheduleNewCampaign", 15D)
+        w.Press(Create, "btnCrea")
         Assert.Equal("Creare la campagna <Estate 2025>?", w.Answer("Yes"))
         Assert.Equal("Campagna <Estate 2025> creata con successo!", w.Answer("OK"))
-        w.Press("frmCreateCampaign", "Cancel_Button")
+        w.Press(Create, "Cancel_Button")
 
         Dim c = Campaign("Estate 2025")
         Assert.Equal("schedule", c("status"))
@@ -72,6 +78,138 @@ Public Class MailChimpTests
         Assert.Equal(Today.AddDays(2).AddHours(10.25).ToUniversalTime(), CDate(c("send_time")).ToUniversalTime())
         Assert.Equal({"anna.neri@example.org", "luca.verdi@example.org", "mario.rossi@example.org"}, SegmentEmails(c))
         Assert.Contains(c("id") & "|Estate 2025|Programmata|" & c("send_time"), w.Campaigns())
+    End Sub
+
+    <Fact>
+    Public Sub CopiesCampaign()
+        Dim w = Open()
+        w.Press("frmMain", "btnNewCampaign")
+        w.SetValue(Create, "opCloneCampaign", True)
+        w.SetValue(Create, "cmbCampaignList", "Apertura sala pesi")
+        w.SetValue(Create, "dtpScheduleClonedCampaign", False)
+        Dim title = w.Text(Create, "txtCampaignCloneName")
+        Assert.Matches("^9c1e5a7b3d_\d{12}_CLONE$", title)
+        w.Press(Create, "btnCrea")
+        Assert.Equal("Clonare la Campagna <Apertura sala pesi>?", w.Answer("Yes"))
+        Assert.Equal("Campagna <Apertura sala pesi> clonata con successo!", w.Answer("OK"))
+        w.Press(Create, "Cancel_Button")
+
+        Dim c = Campaign(title)
+        Assert.Equal("save", c("status"))
+        Assert.Equal("Nuova sala pesi!", c("settings")("subject_line"))
+        Assert.Equal(4, SegmentEmails(c).Length)
+        Assert.Equal("save", Campaign("Apertura sala pesi")("status"))
+        Assert.Contains(c("id") & "|" & title & "|Bozza|", w.Campaigns())
+    End Sub
+
+    <Fact>
+    Public Sub CreatesAndSendsAtOnce()
+        Dim w = Open()
+        w.Press("frmMain", "btnNewCampaign")
+        FillNew(w, "Open day")
+        w.SetValue(Create, "dtpScheduleNewCampaign", False)
+        w.Press(Create, "btnCreaInvia")
+        Assert.Equal("Creare la campagna <Open day>?", w.Answer("Yes"))
+        Assert.Equal("Campagna creata ed inviata con successo!", w.Answer("OK"))
+        w.Press(Create, "Cancel_Button")
+
+        Dim c = Campaign("Open day")
+        Assert.Equal("sent", c("status"))
+        Assert.Equal(101, c("settings")("template_id"))
+        Assert.Equal(4, c("emails_sent"))
+        Assert.Contains(c("id") & "|Open day|Inviata|" & c("send_time"), w.Campaigns())
+    End Sub
+
+    <Fact>
+    Public Sub EditsCampaignAndItsSchedule()
+        Dim w = Open()
+        w.SelectCampaign("Apertura sala pesi")
+        w.Press("frmMain", "btnEditCampaign")
+        Assert.Equal("Apertura sala pesi", w.Text(Edit, "txtCampaignName"))
+        w.SetValue(Edit, "txtCampaignSubject", "La sala pesi apre lunedì")
+        w.SetValue(Edit, "dtpScheduleEditCampaign", True)
+        w.SetValue(Edit, "dtpScheduleEditCampaign", Today.AddDays(3))
+        w.SetValue(Edit, "hScheduleEditCampaign", 9D)
+        w.SetValue(Edit, "mScheduleEditCampaign", 30D)
+        w.Press(Edit, "btnApplica")
+        Assert.Equal("Aggiornare con le seguenti informazioni la Campagna <Apertura sala pesi>?", w.Answer("Yes"))
+        Assert.Equal("Campagna <Apertura sala pesi> modificata con successo!", w.Answer("OK"))
+        Dim c = Campaign("Apertura sala pesi")
+        Assert.Equal("schedule", c("status"))
+        Assert.Equal("La sala pesi apre lunedì", c("settings")("subject_line"))
+        Assert.Equal(Today.AddDays(3).AddHours(9.5).ToUniversalTime(), CDate(c("send_time")).ToUniversalTime())
+
+        w.SetValue(Edit, "txtCampaignName", "Sala pesi")
+        w.SetValue(Edit, "dtpScheduleEditCampaign", False)
+        w.Press(Edit, "OK_Button")
+        w.Answer("Yes")
+        w.Answer("OK")
+        Assert.False(w.IsOpen(Edit))
+        c = Campaign("Sala pesi")
+        Assert.Equal("save", c("status"))
+        Assert.Equal("", c("send_time"))
+        Assert.Contains("9c1e5a7b3d|Sala pesi|Bozza|", w.Campaigns())
+    End Sub
+
+    <Fact>
+    Public Sub RefusesEmptyFieldsAndSendsNothing()
+        Dim w = Open()
+        w.Press("frmMain", "btnNewCampaign")
+        For Each f In {"txtCampaignName|Nessun nome specificato per la nuova Campagna.", "txtCampaignFromName|[Da:(Nome)] Nessun valore specificato.",
+                       "txtCampaignFromEmail|[Da:(Email)] Nessun valore specificato.", "txtCampaignSubject|Nessun Oggetto specificato per la Campagna."}
+            FillNew(w, "Prova")
+            w.SetValue(Create, Split(f, "|")(0), " ")
+            w.Press(Create, "btnCrea")
+            Assert.Equal(Split(f, "|")(1) & " Impossibile procedere.", w.Answer("OK"))
+        Next
+        FillNew(w, "Prova")
+        w.Press(Create, "btnCrea")
+        w.Answer("No")
+        w.Press(Create, "Cancel_Button")
+
+        For Each e In {"mario.rossi", "giulia.bianchi", "luca.verdi", "anna.neri"}
+            w.LeaveOut(e & "@example.org")
+        Next
+        w.Press("frmMain", "btnNewCampaign")
+        Assert.Equal("0", w.Text(Create, "lblCampaignSubscribers"))
+        FillNew(w, "Prova")
+        w.Press(Create, "btnCrea")
+        w.Answer("Yes")
+        Assert.Equal("Nessun contatto selezionato per la nuova Campagna. Impossibile procedere.", w.Answer("OK"))
+        w.Press(Create, "Cancel_Button")
+
+        w.SelectCampaign("Apertura sala pesi")
+        w.Press("frmMain", "btnEditCampaign")
+        For Each f In {"txtCampaignName|Nessun nome specificato per la Campagna.", "txtCampaignFromName|[Da:(Nome)] Nessun valore specificato.",
+                       "txtCampaignFromEmail|[Da:(Email)] Nessun valore specificato.", "txtCampaignSubject|Nessun Oggetto specificato per la Campagna."}
+            Dim old = w.Text(Edit, Split(f, "|")(0))
+            w.SetValue(Edit, Split(f, "|")(0), "")
+            w.Press(Edit, "btnApplica")
+            Assert.Equal(Split(f, "|")(1) & " Impossibile procedere.", w.Answer("OK"))
+            w.SetValue(Edit, Split(f, "|")(0), old)
+        Next
+        w.SetValue(Edit, "txtCampaignName", "Altro titolo")
+        w.Press(Edit, "btnApplica")
+        w.Answer("No")
+        w.Press(Edit, "Cancel_Button")
+
+        Assert.Equal(2, Api("/campaigns")("total_items"))
+        Assert.Equal(0, Api("/lists/a1b2c3d4e5/segments")("total_items"))
+        Assert.Equal("Nuova sala pesi!", Campaign("Apertura sala pesi")("settings")("subject_line"))
+    End Sub
+
+    <Fact>
+    Public Sub KeepsCampaignWhenServiceRefusesSchedule()
+        Dim w = Open()
+        w.Press("frmMain", "btnNewCampaign")
+        FillNew(w, "Subito")
+        w.Press(Create, "btnCrea")
+        w.Answer("Yes")
+        Assert.Equal("Errore nella modifica della programmazione di invio della Campagna." & vbCrLf & "La Campagna <Subito> è stata comunque creata.", w.Answer("OK"))
+        w.Press(Create, "Cancel_Button")
+        Dim c = Campaign("Subito")
+        Assert.Equal("save", c("status"))
+        Assert.Contains(c("id") & "|Subito|Bozza|", w.Campaigns())
     End Sub
 
 End Class

@@ -104,7 +104,7 @@ Public Class MailChimpUi
     Public Sub LeaveOut(email As String)
         Dim g = CType(Ctl("frmMain", "dgvTommysContactsList"), DataGridView)
         OnUi(Function()
-                 g.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells(5).Value = email).Cells(1).Value = True
+                 Rows(g).First(Function(r) r.Cells(5).Value = email).Cells(1).Value = True
                  Return True
              End Function)
     End Sub
@@ -113,7 +113,7 @@ Public Class MailChimpUi
     Public Sub SelectCampaign(title As String)
         Dim g = CType(Ctl("frmMain", "dgvCampaigns"), DataGridView)
         OnUi(Function()
-                 g.CurrentCell = g.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells("Title").Value = title).Cells(1)
+                 g.CurrentCell = Rows(g).First(Function(r) r.Cells("Title").Value = title).Cells(1)
                  Return True
              End Function)
     End Sub
@@ -121,7 +121,11 @@ Public Class MailChimpUi
     ''' <summary>The main window's campaign grid, one "ID|Title|Status|SendTime" line per row.</summary>
     Public Function Campaigns() As String()
         Dim g = CType(Ctl("frmMain", "dgvCampaigns"), DataGridView)
-        Return OnUi(Function() g.Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", {r.Cells(1).Value, r.Cells("Title").Value, r.Cells("Status").Value, r.Cells("SendTime").Value})).ToArray())
+        Return OnUi(Function() Rows(g).Select(Function(r) String.Join("|", {r.Cells(1).Value, r.Cells("Title").Value, r.Cells("Status").Value, r.Cells("SendTime").Value})).ToArray())
+    End Function
+
+    Private Function Rows(g As DataGridView) As DataGridViewRow()
+        Return Enumerable.Range(0, g.Rows.Count).Select(Function(i) g.Rows(i)).ToArray()
     End Function
 
     Public Sub Close()

@@ -70,13 +70,13 @@ Public Class frmCreateCampaign
         Try
             If cmbCampaignList.Items.Count > 0 Then
                 Dim drv As DataRowView = Me.cmbCampaignList.SelectedItem
+                ' The default clone name is the source ID, a 12-digit stamp and "_CLONE". That is
+                ' the same suffix SetDataSourceCampaign filters out of the source list.
+                txtCampaignCloneName.Text = drv.Item("ID").ToString & "_" & Format(Now(), "yyMMddhhmmss") & "_CLONE"
                 wbCampaign.Navigate(New Uri(drv.Item("ArchiveUrl").ToString))
                 ' Disabling the browser keeps the preview read-only; the zoom is applied once the
                 ' document has loaded.
                 wbCampaign.Enabled = False
-                ' The default clone name is the source ID, a 12-digit stamp and "_CLONE". That is
-                ' the same suffix SetDataSourceCampaign filters out of the source list.
-                txtCampaignCloneName.Text = drv.Item("ID").ToString & "_" & Format(Now(), "yyMMddhhmmss") & "_CLONE"
             Else
                 Me.pbCampaign.ImageLocation = Nothing
             End If
