@@ -24,16 +24,20 @@ Public Class MailChimpUi
         t.SetApartmentState(ApartmentState.STA)
         t.IsBackground = True
         t.Start()
-        ' Its Load has run when the audience list is bound, or stopped at a message.
+        ' It is ready when its Load has run and both grids show their tables, or when it stopped at a message.
         For i = 1 To 600
             main = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Name = "frmMain")
             If main IsNot Nothing AndAlso main.IsHandleCreated AndAlso
-                OnUi(Function() CType(main.Controls.Find("cmbAudienceList", False)(0), ComboBox).DataSource IsNot Nothing OrElse
-                                Application.OpenForms.Count > 1) Then Return
+                OnUi(Function() Application.OpenForms.Count > 1 OrElse
+                                {"dgvCampaigns", "dgvTommysContactsList"}.All(Function(n) Shows(main.Controls.Find(n, False)(0)))) Then Return
             Thread.Sleep(50)
         Next
         Throw New TimeoutException("main window")
     End Sub
+
+    Private Shared Function Shows(g As DataGridView) As Boolean
+        Return g.DataSource IsNot Nothing AndAlso g.Rows.Count = CType(g.DataSource, DataTable).Rows.Count AndAlso g.Rows.Count > 0
+    End Function
 
     Private Function OnUi(Of T)(f As Func(Of T)) As T
         Return CType(main.Invoke(f), T)
