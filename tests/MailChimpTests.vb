@@ -71,6 +71,7 @@ Public Class MailChimpTests
         Assert.Equal("Creare la campagna <Estate 2025>?", w.Answer("Yes"))
         Assert.Equal("Campagna <Estate 2025> creata con successo!", w.Answer("OK"))
         w.Press(Create, "Cancel_Button")
+        Assert.True(w.Closes(Create))
 
         Dim c = Campaign("Estate 2025")
         Assert.Equal("schedule", c("status"))
@@ -93,6 +94,7 @@ Public Class MailChimpTests
         Assert.Equal("Clonare la Campagna <Apertura sala pesi>?", w.Answer("Yes"))
         Assert.Equal("Campagna <Apertura sala pesi> clonata con successo!", w.Answer("OK"))
         w.Press(Create, "Cancel_Button")
+        Assert.True(w.Closes(Create))
 
         Dim c = Campaign(title)
         Assert.Equal("save", c("status"))
@@ -112,6 +114,7 @@ Public Class MailChimpTests
         Assert.Equal("Creare la campagna <Open day>?", w.Answer("Yes"))
         Assert.Equal("Campagna creata ed inviata con successo!", w.Answer("OK"))
         w.Press(Create, "Cancel_Button")
+        Assert.True(w.Closes(Create))
 
         Dim c = Campaign("Open day")
         Assert.Equal("sent", c("status"))
@@ -131,23 +134,30 @@ Public Class MailChimpTests
         w.SetValue(Edit, "dtpScheduleEditCampaign", Today.AddDays(3))
         w.SetValue(Edit, "hScheduleEditCampaign", 9D)
         w.SetValue(Edit, "mScheduleEditCampaign", 30D)
-        w.Press(Edit, "btnApplica")
+        w.Press(Edit, "OK_Button")
         Assert.Equal("Aggiornare con le seguenti informazioni la Campagna <Apertura sala pesi>?", w.Answer("Yes"))
         Assert.Equal("Campagna <Apertura sala pesi> modificata con successo!", w.Answer("OK"))
+        Assert.True(w.Closes(Edit))
         Dim c = Campaign("Apertura sala pesi")
         Assert.Equal("schedule", c("status"))
         Assert.Equal("La sala pesi apre lunedì", c("settings")("subject_line"))
         Assert.Equal(Today.AddDays(3).AddHours(9.5).ToUniversalTime(), CDate(c("send_time")).ToUniversalTime())
+        Assert.Contains("9c1e5a7b3d|Apertura sala pesi|Programmata|" & c("send_time"), w.Campaigns())
 
+        ' Reopened, it shows the schedule; unticked and applied, the schedule goes.
+        w.SelectCampaign("Apertura sala pesi")
+        w.Press("frmMain", "btnEditCampaign")
+        Assert.Equal("30", w.Text(Edit, "mScheduleEditCampaign"))
         w.SetValue(Edit, "txtCampaignName", "Sala pesi")
         w.SetValue(Edit, "dtpScheduleEditCampaign", False)
-        w.Press(Edit, "OK_Button")
+        w.Press(Edit, "btnApplica")
         w.Answer("Yes")
         w.Answer("OK")
-        Assert.False(w.IsOpen(Edit))
         c = Campaign("Sala pesi")
         Assert.Equal("save", c("status"))
         Assert.Equal("", c("send_time"))
+        w.Press(Edit, "Cancel_Button")
+        Assert.True(w.Closes(Edit))
         Assert.Contains("9c1e5a7b3d|Sala pesi|Bozza|", w.Campaigns())
     End Sub
 
@@ -166,6 +176,7 @@ Public Class MailChimpTests
         w.Press(Create, "btnCrea")
         w.Answer("No")
         w.Press(Create, "Cancel_Button")
+        Assert.True(w.Closes(Create))
 
         For Each e In {"mario.rossi", "giulia.bianchi", "luca.verdi", "anna.neri"}
             w.LeaveOut(e & "@example.org")
@@ -177,6 +188,7 @@ Public Class MailChimpTests
         w.Answer("Yes")
         Assert.Equal("Nessun contatto selezionato per la nuova Campagna. Impossibile procedere.", w.Answer("OK"))
         w.Press(Create, "Cancel_Button")
+        Assert.True(w.Closes(Create))
 
         w.SelectCampaign("Apertura sala pesi")
         w.Press("frmMain", "btnEditCampaign")
@@ -192,6 +204,7 @@ Public Class MailChimpTests
         w.Press(Edit, "btnApplica")
         w.Answer("No")
         w.Press(Edit, "Cancel_Button")
+        Assert.True(w.Closes(Edit))
 
         Assert.Equal(2, Api("/campaigns")("total_items"))
         Assert.Equal(0, Api("/lists/a1b2c3d4e5/segments")("total_items"))
@@ -207,6 +220,7 @@ Public Class MailChimpTests
         w.Answer("Yes")
         Assert.Equal("Errore nella modifica della programmazione di invio della Campagna." & vbCrLf & "La Campagna <Subito> è stata comunque creata.", w.Answer("OK"))
         w.Press(Create, "Cancel_Button")
+        Assert.True(w.Closes(Create))
         Dim c = Campaign("Subito")
         Assert.Equal("save", c("status"))
         Assert.Contains(c("id") & "|Subito|Bozza|", w.Campaigns())

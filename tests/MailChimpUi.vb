@@ -61,6 +61,7 @@ Public Class MailChimpUi
     ''' <summary>Text of a text box or combo entry to pick, Checked of a radio button or date box (Boolean), Value of a spinner or date.</summary>
     Public Sub SetValue(form As String, name As String, value As Object)
         Dim c = Ctl(form, name)
+        Settle(Window(form))
         OnUi(Function()
                  If TypeOf c Is ComboBox Then
                      CType(c, ComboBox).SelectedIndex = CType(c, ComboBox).FindStringExact(value)
@@ -87,8 +88,27 @@ Public Class MailChimpUi
         OnUi(Function() True)
     End Sub
 
-    Public Function IsOpen(form As String) As Boolean
-        Return OnUi(Function() Application.OpenForms.Cast(Of Form)().Any(Function(x) x.Name = form))
+    ''' <summary>Whether the window closes (within a few seconds).</summary>
+    Public Function Closes(form As String) As Boolean
+        For i = 1 To 100
+            If Not OnUi(Function() Application.OpenForms.Cast(Of Form)().Any(Function(x) x.Name = form)) Then Return True
+            Thread.Sleep(50)
+        Next
+        Return False
+    End Function
+
+    ' Waits while a picture of the window is still downloading, as a user waits for it: Mono's PictureBox
+    ' refuses a second download while one runs.
+    Private Sub Settle(f As Form)
+        Dim download = GetType(PictureBox).GetField("image_download", BindingFlags.NonPublic Or BindingFlags.Instance)
+        For i = 1 To 200
+            If Not OnUi(Function() All(f).OfType(Of PictureBox)().Any(Function(p) download.GetValue(p) IsNot Nothing AndAlso CType(download.GetValue(p), Net.WebClient).IsBusy)) Then Return
+            Thread.Sleep(50)
+        Next
+    End Sub
+
+    Private Shared Function All(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) All(x).Prepend(x))
     End Function
 
     ''' <summary>Answers the message box on top with one of its buttons (Yes, No, OK) and gives its text.</summary>
