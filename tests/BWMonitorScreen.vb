@@ -149,11 +149,28 @@ Public Class XScreen
         Loop
     End Function
 
-    ''' <summary>Waits for a message box with the given button, clicks the button as a user answers it and waits for the box to go.</summary>
+    ''' <summary>Whether a window manager runs: some client redirects the root (all_event_masks, at offset 96).</summary>
+    Public Function WindowManagerRuns() As Boolean
+        Dim attrs = Marshal.AllocHGlobal(256)
+        XGetWindowAttributes(display, root, attrs)
+        WindowManagerRuns = (Marshal.ReadInt64(attrs, 96) And (1L << 20)) <> 0
+        Marshal.FreeHGlobal(attrs)
+    End Function
+
+    ''' <summary>Waits for a message box with the given button, in its frame if a window manager runs (framing unmaps it a moment
+    ''' and gives it a new top-level), clicks the button as a user answers it and waits for the button to go.</summary>
     Public Sub Answer(button As String, Optional seconds As Integer = 30)
-        Dim box = WaitFor(button, seconds)
-        Click(box.Named().Find(Function(w) w.Name = button).Bounds)
-        Do While TopLevels().Exists(Function(t) t.Id = box.Id)
+        Dim until = Date.Now.AddSeconds(seconds)
+        Dim b As XWin
+        Do
+            Dim box = WaitFor(button, seconds)
+            b = box.Named().Find(Function(w) w.Name = button)
+            If box.Client <> b.Client OrElse Not WindowManagerRuns() Then Exit Do
+            If Date.Now > until Then Throw New TimeoutException("""" & button & """ shows in no frame")
+            Threading.Thread.Sleep(100)
+        Loop
+        Click(b.Bounds)
+        Do While TopLevels().Exists(Function(t) t.All().Exists(Function(w) w.Id = b.Id))
             Threading.Thread.Sleep(100)
         Loop
     End Sub

@@ -29,6 +29,9 @@ Public Class BWMonitorTests
         For Each p In started
             If Not p.HasExited Then p.Kill()
         Next
+        ' A killed jwm holds the display until the X server drops it: a window mapped meanwhile would wait for it for ever,
+        ' and the next jwm, given its client slot, would show its tray under the old id.
+        WaitUntil(Function() Not screen.WindowManagerRuns(), 10, "the window manager stays")
     End Sub
 
     ''' <summary>Installs the program with its UDL (as the program writes it) and its four settings, and starts it.</summary>
@@ -92,6 +95,29 @@ Public Class BWMonitorTests
     ''' <summary>A point of the board at designer coordinates, scaled to the board's size.</summary>
     Private Shared Function At(board As XWin, x As Integer, y As Integer) As Point
         Return New Point(board.Bounds.X + board.Bounds.Width * x \ 1031, board.Bounds.Y + board.Bounds.Height * y \ 619)
+    End Function
+
+    ''' <summary>What keeps the board from filling the screen's width, covered by its client window with each control at its designer
+    ''' bounds scaled to that (±3 px); loosely, at any width, or scaled to the board (Mono may leave the client window when framed).</summary>
+    Private Function Misplaced(board As XWin, Optional loosely As Boolean = False) As String
+        If board Is Nothing OrElse board.Children.Count <> 1 Then Return "no board"
+        Dim client = board.Children(0)
+        Dim wrong = Function(c As Rectangle) Designed.Select(Function(d) New Rectangle(c.X + d.X * c.Width \ 1031, c.Y + d.Y * c.Height \ 619, d.Width * c.Width \ 1031, d.Height * c.Height \ 619)).Where(
+            Function(r) Not client.Children.Exists(Function(w) {w.Bounds.X - r.X, w.Bounds.Y - r.Y, w.Bounds.Width - r.Width, w.Bounds.Height - r.Height}.All(Function(v) Math.Abs(v) <= 3))).Select(Function(r) r.ToString()).ToList()
+        Dim list = If(loosely AndAlso wrong(board.Bounds).Count = 0, New List(Of String), wrong(client.Bounds))
+        If Not client.Bounds.Contains(board.Bounds) Then list.Insert(0, "client " & client.Bounds.ToString())
+        If Not loosely AndAlso board.Bounds.Width <> screen.ScreenWidth Then list.Insert(0, "window " & board.Bounds.ToString())
+        Return String.Join(" ", list)
+    End Function
+
+    ''' <summary>Waits, as a user does before acting, for the board to fill the screen's width with its controls laid out.</summary>
+    Private Function FullScreen() As XWin
+        Dim top As XWin = Nothing
+        WaitUntil(Function()
+                      top = screen.WaitFor("POSTI DISPONIBILI", 60)
+                      Return Misplaced(Board(top)) = ""
+                  End Function, 20, "the board does not fill the screen")
+        Return top
     End Function
 
     ''' <summary>The rows shown, top to bottom: zone name, free places and the colour of the tile after them.</summary>
@@ -191,7 +217,7 @@ Public Class BWMonitorTests
     Public Sub QuitAsksForConfirmationByEscExitSquareAndTrayMenu()
         StartWindowManager()
         Dim app = Start(NewDatabase(Schema), "1", "0", "600", "60")
-        Dim top = screen.WaitFor("POSTI DISPONIBILI", 60)
+        Dim top = FullScreen()
 
         screen.Key(Board(top).Bounds, XScreen.Escape)
         screen.Answer("No")
@@ -218,19 +244,19 @@ Public Class BWMonitorTests
     Public Sub DoubleClickOnLogoTogglesWindowAndFullScreen()
         StartWindowManager()
         Start(NewDatabase(Schema), "1", "0", "600", "60")
-        Dim top = screen.WaitFor("POSTI DISPONIBILI", 60)
+        Dim top = FullScreen()
         WaitUntil(Function() screen.Atoms(Board(top), "_NET_WM_STATE").Contains("_NET_WM_STATE_MAXIMIZED_VERT"), 10, "not full screen")
         Assert.Equal(top.Id, Board(top).Id)   ' with no frame
 
         For Each framed In {True, False}
             Dim logo = At(Board(top), 88, 575)
             screen.Click(logo.X, logo.Y, 2)
+            ' the frame, the maximised state and the controls change one after the other
             WaitUntil(Function()
                           top = screen.WaitFor("POSTI DISPONIBILI")
-                          Return (top.Id <> Board(top).Id) = framed
-                      End Function, 10, "the frame did not " & If(framed, "come", "go"))
-            Threading.Thread.Sleep(300)
-            Assert.Equal(Not framed, screen.Atoms(Board(top), "_NET_WM_STATE").Contains("_NET_WM_STATE_MAXIMIZED_VERT"))
+                          Return (top.Id <> Board(top).Id) = framed AndAlso Misplaced(Board(top), True) = "" AndAlso
+                                 screen.Atoms(Board(top), "_NET_WM_STATE").Contains("_NET_WM_STATE_MAXIMIZED_VERT") <> framed
+                      End Function, 10, If(framed, "no frame or still maximised", "a frame or not maximised"))
         Next
     End Sub
 
@@ -239,24 +265,11 @@ Public Class BWMonitorTests
         StartWindowManager()
         Start(NewDatabase(Schema), "1", "0", "600", "60")
         screen.WaitFor("POSTI DISPONIBILI", 60)
-        ' the designer bounds scaled to the window's client size that no shown control has (±3 px)
-        Dim misplaced = Function()
-                            Dim form = Board(screen.WaitFor("POSTI DISPONIBILI"))
-                            Dim client = form.Children.Single().Bounds
-                            Dim shown = form.Children.Single().Children.Select(Function(w) w.Bounds).ToList()
-                            Dim wrong = New List(Of String) From {If(form.Bounds.Width = screen.ScreenWidth, "", "window " & form.Bounds.ToString())}
-                            For Each d In Designed
-                                Dim want As New Rectangle(client.X + d.X * client.Width \ 1031, client.Y + d.Y * client.Height \ 619, d.Width * client.Width \ 1031, d.Height * client.Height \ 619)
-                                If Not shown.Exists(Function(r) Math.Abs(r.X - want.X) <= 3 AndAlso Math.Abs(r.Y - want.Y) <= 3 AndAlso
-                                                        Math.Abs(r.Width - want.Width) <= 3 AndAlso Math.Abs(r.Height - want.Height) <= 3) Then wrong.Add(want.ToString())
-                            Next
-                            Return String.Join(" ", wrong).Trim()
-                        End Function
         Dim until = Date.Now.AddSeconds(10)
-        Do Until misplaced() = "" OrElse Date.Now > until
+        Do Until Misplaced(Board(screen.WaitFor("POSTI DISPONIBILI"))) = "" OrElse Date.Now > until
             Threading.Thread.Sleep(200)
         Loop
-        Assert.Equal("", misplaced())
+        Assert.Equal("", Misplaced(Board(screen.WaitFor("POSTI DISPONIBILI"))))
     End Sub
 
     <Fact>
