@@ -33,7 +33,8 @@ Public Module Harness
 
     Private Sub CopyTree(source As String, target As String)
         Directory.CreateDirectory(target)
-        For Each f In Directory.GetFiles(source)
+        ' logs left by earlier runs of the built program stay behind
+        For Each f In Directory.GetFiles(source).Where(Function(n) Not n.EndsWith(".log"))
             File.Copy(f, Path.Combine(target, Path.GetFileName(f)))
         Next
         For Each d In Directory.GetDirectories(source)
