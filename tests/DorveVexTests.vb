@@ -250,6 +250,22 @@ Public Class DorveVexTests
         Assert.Equal(101, CInt(Scalar(db, "SELECT Cd_Transazione FROM wTmp_VenditeIncas")))
     End Sub
 
+    ' Sale 602's customer has no first name and the sale no integrated instalment: nothing of sale 601 goes with it.
+    <Fact>
+    Public Sub EachStagedSaleIsSentWithItsOwnValues()
+        Rig()
+        Sql(db, "INSERT INTO Anagrafica_Clienti (Codice_Cliente, Cognome, EMail) VALUES ('C3', 'Verdi', 'verdi@example.it')")
+        AddSale(601, "C1", 0, 0, 0)
+        AddSale(602, "C3", 0, 0)
+        Sql(db, "INSERT INTO wTmp_VenditeIncas (Cd_Transazione) VALUES (601), (602)")
+
+        Assert.Equal(0, Run("1 0"))
+
+        Dim sent = Received()
+        Assert.Equal(2, sent.Length)
+        Assert.Contains("""sale_amount"":0,""name"":"""",""surname"":""Verdi"",""instalments"":[]", sent(1))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If service IsNot Nothing AndAlso Not service.HasExited Then service.Kill()
     End Sub

@@ -101,10 +101,8 @@ Partial Public Class Form1
                     ' dbConnection, which SqlClient allows only when the connection has
                     ' MultipleActiveResultSets enabled.
                     drR = adp.SelectCommand.ExecuteReader
-                    ' Codice_Cliente, Data_Transazione, ID_ServicePay, Merchant_ServicePay,
-                    ' ImportoSaldo, Cognome and Nome are not reset per sale. A NULL column or a
-                    ' missing row therefore leaves the value read for the previous sale; only the
-                    ' four fields reset below start empty.
+                    ' Only Merchant_ServicePay is not reset per sale: a NULL column or a missing
+                    ' row leaves the merchant of the previous sale, or the settings' merchant.
                     Do While drR.Read
                         IDRifTrans = drR("Cd_Transazione")
                         IDRifIntr = drR("Cd_Intestazione")
@@ -113,6 +111,12 @@ Partial Public Class Form1
                         EMail = ""
                         Cognome_G = ""
                         Nome_G = ""
+                        Codice_Cliente = ""
+                        Data_Transazione = Nothing
+                        ID_ServicePay = 0
+                        ImportoSaldo = 0
+                        Cognome = ""
+                        Nome = ""
 
                         '*** Lettura Dati della Vendita da Gestione_Vendite ***
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_ServicePay, Stato_ServicePay, Anagrafica_Intestazioni_FA.Merchant_ServicePay " &
@@ -281,9 +285,7 @@ Partial Public Class Form1
                                 End If
 
                                 ' These overwrite the sale-level ID_ServicePay and Stato_ServiceP
-                                ' with each instalment's values. The next sale rereads
-                                ' ID_ServicePay from Gestione_Vendite only if that column is not
-                                ' NULL.
+                                ' with each instalment's values.
                                 If Not IsDBNull(drT("ID_ServicePay")) Then
                                     ID_ServicePay = drT("ID_ServicePay")
                                 End If
@@ -721,6 +723,12 @@ Partial Public Class Form1
                         EMail = ""
                         Cognome_G = ""
                         Nome_G = ""
+                        Codice_Cliente = ""
+                        Data_Transazione = Nothing
+                        ID_ServicePay = 0
+                        ImportoSaldo = 0
+                        Cognome = ""
+                        Nome = ""
 
                         '*** Lettura Dati della Vendita da Gestione_Vendite ***
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_ServicePay, Stato_ServicePay, Anagrafica_Intestazioni_FA.Merchant_ServicePay " &
