@@ -134,8 +134,12 @@ Public Class MailChimpTests
         w.SetValue(Edit, "dtpScheduleEditCampaign", Today.AddDays(3))
         w.SetValue(Edit, "hScheduleEditCampaign", 9D)
         w.SetValue(Edit, "mScheduleEditCampaign", 30D)
-        w.Press(Edit, "OK_Button")
+        ' Applica, then OK: the second schedule meets a scheduled campaign.
+        w.Press(Edit, "btnApplica")
         Assert.Equal("Aggiornare con le seguenti informazioni la Campagna <Apertura sala pesi>?", w.Answer("Yes"))
+        Assert.Equal("Campagna <Apertura sala pesi> modificata con successo!", w.Answer("OK"))
+        w.Press(Edit, "OK_Button")
+        w.Answer("Yes")
         Assert.Equal("Campagna <Apertura sala pesi> modificata con successo!", w.Answer("OK"))
         Assert.True(w.Closes(Edit))
         Dim c = Campaign("Apertura sala pesi")
@@ -144,10 +148,15 @@ Public Class MailChimpTests
         Assert.Equal(Today.AddDays(3).AddHours(9.5).ToUniversalTime(), CDate(c("send_time")).ToUniversalTime())
         Assert.Contains("9c1e5a7b3d|Apertura sala pesi|Programmata|" & c("send_time"), w.Campaigns())
 
-        ' Reopened, it shows the schedule; unticked and applied, the schedule goes.
+        ' Reopened, it shows the schedule; moved and applied, the new time holds; unticked and applied, the schedule goes.
         w.SelectCampaign("Apertura sala pesi")
         w.Press("frmMain", "btnEditCampaign")
         Assert.Equal("30", w.Text(Edit, "mScheduleEditCampaign"))
+        w.SetValue(Edit, "hScheduleEditCampaign", 11D)
+        w.Press(Edit, "btnApplica")
+        w.Answer("Yes")
+        Assert.Equal("Campagna <Apertura sala pesi> modificata con successo!", w.Answer("OK"))
+        Assert.Equal(Today.AddDays(3).AddHours(11.5).ToUniversalTime(), CDate(Campaign("Apertura sala pesi")("send_time")).ToUniversalTime())
         w.SetValue(Edit, "txtCampaignName", "Sala pesi")
         w.SetValue(Edit, "dtpScheduleEditCampaign", False)
         w.Press(Edit, "btnApplica")

@@ -196,10 +196,12 @@ Module modMailChimp
     End Function
 
     ''' <summary>
-    ''' Programma l'invio; pDate è l'ora locale, inviata in UTC (ISO 8601).
+    ''' Programma l'invio; pDate è l'ora locale, inviata in UTC (ISO 8601). Una campagna già programmata è prima
+    ''' riportata in bozza, perché solo una bozza si programma.
     ''' </summary>
     Public Function ScheduleCampaign(ByVal pCampaignID As String, ByVal pDate As Date) As Boolean
         Try
+            If JsonField(CallApi("GET", "/campaigns/" & pCampaignID), "status") = "schedule" Then CallApi("POST", "/campaigns/" & pCampaignID & "/actions/unschedule")
             Dim body As New Dictionary(Of String, Object) From {{"schedule_time", pDate.ToUniversalTime().ToString("yyyy-MM-dd'T'HH:mm:ss'+00:00'")}}
             CallApi("POST", "/campaigns/" & pCampaignID & "/actions/schedule", body)
             Return True
