@@ -50,8 +50,8 @@ Public Class SoldeRelTests
         Return "{'StaffId':'" & id & "','RoleId':'" & role & "','FirstName':'S','LastName':'T'}"
     End Function
 
-    Private Function Facility() As Object
-        Return New JavaScriptSerializer().DeserializeObject(File.ReadAllText(Path.Combine(data, "state.json")))("Facilities")(0)
+    Private Function Facility(Optional index As Integer = 0) As Object
+        Return New JavaScriptSerializer().DeserializeObject(File.ReadAllText(Path.Combine(data, "state.json")))("Facilities")(index)
     End Function
 
     Private Function PlatformUser(externalId As String) As Object
@@ -206,6 +206,28 @@ Public Class SoldeRelTests
         Assert.Null(PlatformUser("CL2"))
         Assert.NotNull(PlatformUser("CL3"))
         Assert.Equal(0, Sql(db, "SELECT ID_MyWellness FROM MyWellness WHERE Eliminato=0").Rows.Count)
+    End Sub
+
+    ' Chain mode: facilities gym and gym2 each hold the client, under the one permanent token stored locally.
+    <Fact>
+    Public Sub ChainModeUpdatesAndSendsCheckInsInEveryFacility()
+        Start()
+        Sql(db, "INSERT INTO Tabella_Centri_MyWellness VALUES (1, 'gym'), (2, 'gym2')")
+        Client("CL1")
+        Assert.Equal(0, Run("1 CL1"))
+        Sql(db, "UPDATE Anagrafica_Clienti SET EMail='anna@new.example.com', Data_MyWellness=@p0", Now)
+        Sql(db, "INSERT INTO wTmp_MyWellness (Codice_Cliente, Ora_Presenza, Cd_Centro) VALUES ('CL1', @p0, 1), ('CL1', @p0, 2)", New Date(2024, 1, 1, 9, 0, 0))
+
+        Assert.Equal(0, Run("2 CL1"))
+        Assert.Equal(0, Run("6"))
+
+        Dim token = Scalar(db, "SELECT ID_MyWellness FROM Anagrafica_Clienti")
+        For i = 0 To 1
+            Dim u = Facility(i)("Users")(0)
+            Assert.Equal({token, "anna@new.example.com"}, {u("PermanentToken"), u("Email")})
+            Assert.Equal(u("UserId"), Facility(i)("Visits")(0)("UserId"))
+        Next
+        Assert.Equal(0, Sql(db, "SELECT IDK FROM wTmp_MyWellness").Rows.Count)
     End Sub
 
     <Fact>

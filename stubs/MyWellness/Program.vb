@@ -7,7 +7,8 @@
 ' AccessIntegration checks the user, password and API key and issues a session token; every later call must carry the
 ' API key in the X-Api-Key header and that token in its JSON body. Facilities, facility users (external id, permanent
 ' token, details, assigned staff, membership), staff members and visits are kept in <data folder>/state.json, read at
-' start and written after every call, so a test can seed it before the start and read it afterwards.
+' start and written after every call, so a test can seed it before the start and read it afterwards. A person (external
+' id) has one platform user id and permanent token across the facilities, and a facility user in each.
 ' Role ids are GUIDs and are kept in their canonical (lower-case) form. JSON keys are matched without regard to case.
 ' Errors come as {"errors":[{"errorMessage":"..."}]} with an HTTP error status.
 Module Program
@@ -139,7 +140,11 @@ Module Program
                 Else
                     If String.IsNullOrWhiteSpace(Str(req, "firstName")) Then Throw New ApiError(400, "FirstNameRequired")
                     If String.IsNullOrWhiteSpace(Str(req, "lastName")) Then Throw New ApiError(400, "LastNameRequired")
-                    Dim u As New FacilityUser With {.FacilityUserId = NewId(), .UserId = NewId(), .PermanentToken = NewId(),
+                    ' The platform user and its permanent token belong to the person: a create for an external id that
+                    ' another facility of this login already has gives that user back, with a new facility user here.
+                    Dim known = St.Facilities.SelectMany(Function(x) x.Users).FirstOrDefault(Function(x) x.ExternalId = Str(req, "externalId"))
+                    Dim u As New FacilityUser With {.FacilityUserId = NewId(), .UserId = If(known Is Nothing, NewId(), known.UserId),
+                        .PermanentToken = If(known Is Nothing, NewId(), known.PermanentToken),
                         .ExternalId = Str(req, "externalId"), .FirstName = Str(req, "firstName"), .LastName = Str(req, "lastName"),
                         .DateOfBirth = BirthDate(req), .Gender = Str(req, "gender")}
                     fac.Users.Add(u)
