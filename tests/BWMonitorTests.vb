@@ -213,31 +213,45 @@ Public Class BWMonitorTests
         WaitUntil(Function() Log().Contains("ERROR:Si sono verificati errori per uno o più clienti."), 30, "no log of the failed run")
     End Sub
 
+    ''' <summary>Asks to quit one way: the Esc key, a click on the hidden square or the tray menu's "Chiudi applicazione".</summary>
+    Private Sub AskToQuit(way As String, top As XWin)
+        If way = "Esc" Then
+            screen.Key(Board(top).Bounds, XScreen.Escape)
+        ElseIf way = "square" Then
+            Dim exitSquare = At(Board(top), 975, 577)
+            screen.Click(exitSquare.X, exitSquare.Y)
+        Else
+            screen.Click(screen.TrayIcon(top).Bounds, 1, 3)
+            Dim menu As XWin = Nothing
+            WaitUntil(Function()
+                          menu = screen.TopLevels().Find(Function(w) w.Client = top.Client AndAlso w.Id <> top.Id)
+                          Return menu IsNot Nothing
+                      End Function, 10, "no tray menu")
+            screen.Click(menu.Bounds)
+        End If
+    End Sub
+
+    ' The board rolls all the time (a roll every second takes 4 s) and the reminders run every second: the close and its
+    ' confirmation come inside a roll.
     <Fact>
     Public Sub QuitAsksForConfirmationByEscExitSquareAndTrayMenu()
         StartWindowManager()
-        Dim app = Start(NewDatabase(Schema), "1", "0", "600", "60")
-        Dim top = FullScreen()
+        Dim db = NewDatabase(Schema)
+        Insert(db, "Impostazioni_Funzionamento", "IP_Push, Centro_Push", {"127.0.0.1:" & FreePort(), "CentroTest"})
+        For Each way In {"Esc", "square", "tray"}
+            Dim app = Start(db, "1", "1", "1", "1")
+            Dim top = FullScreen()
+            AskToQuit(way, top)
+            screen.Answer("No")
+            Threading.Thread.Sleep(500)
+            Assert.False(app.HasExited)
+            screen.WaitFor("POSTI DISPONIBILI", 1)
 
-        screen.Key(Board(top).Bounds, XScreen.Escape)
-        screen.Answer("No")
-        Dim exitSquare = At(Board(top), 975, 577)
-        screen.Click(exitSquare.X, exitSquare.Y)
-        screen.Answer("No")
-        Threading.Thread.Sleep(500)
-        Assert.False(app.HasExited)
-        screen.WaitFor("POSTI DISPONIBILI", 1)
-
-        screen.Click(screen.TrayIcon(top).Bounds, 1, 3)
-        Dim menu As XWin = Nothing
-        WaitUntil(Function()
-                      menu = screen.TopLevels().Find(Function(w) w.Client = top.Client AndAlso w.Id <> top.Id)
-                      Return menu IsNot Nothing
-                  End Function, 10, "no tray menu")
-        screen.Click(menu.Bounds)
-        screen.Answer("Yes")
-        Assert.True(app.WaitForExit(10000))
-        Assert.Equal(0, app.ExitCode)
+            AskToQuit(way, top)
+            screen.Answer("Yes")
+            Assert.True(app.WaitForExit(10000), way)
+            Assert.Equal(0, app.ExitCode)
+        Next
     End Sub
 
     <Fact>

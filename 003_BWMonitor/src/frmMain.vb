@@ -301,8 +301,11 @@ Public Class frmMain
                     reader.Close()
                 End If
 
-                ' DoEvents lets the labels repaint before the thread sleeps.
+                ' DoEvents lets the labels repaint before the thread sleeps. A close confirmed in it
+                ' ends the form there, and DoEvents takes the quit meant for the message loop, so the
+                ' application is ended here.
                 Application.DoEvents()
+                If Me.IsDisposed Then End
                 System.Threading.Thread.Sleep(4000)
             Loop
 
