@@ -261,16 +261,19 @@ Public Class BWMonitorTests
         Dim top = FullScreen()
         WaitUntil(Function() screen.Atoms(Board(top), "_NET_WM_STATE").Contains("_NET_WM_STATE_MAXIMIZED_VERT"), 10, "not full screen")
         Assert.Equal(top.Id, Board(top).Id)   ' with no frame
+        Dim full = Board(top).Bounds
 
         For Each framed In {True, False}
             Dim logo = At(Board(top), 88, 575)
             screen.Click(logo.X, logo.Y, 2)
-            ' the frame, the maximised state and the controls change one after the other
+            ' the frame, the maximised state and the controls change one after the other; framed, the title bar is on the
+            ' screen; full screen again, the board is where it was
             WaitUntil(Function()
                           top = screen.WaitFor("POSTI DISPONIBILI")
-                          Return (top.Id <> Board(top).Id) = framed AndAlso Misplaced(Board(top), True) = "" AndAlso
-                                 screen.Atoms(Board(top), "_NET_WM_STATE").Contains("_NET_WM_STATE_MAXIMIZED_VERT") <> framed
-                      End Function, 10, If(framed, "no frame or still maximised", "a frame or not maximised"))
+                          Return (top.Id <> Board(top).Id) = framed AndAlso Misplaced(Board(top), framed) = "" AndAlso
+                                 screen.Atoms(Board(top), "_NET_WM_STATE").Contains("_NET_WM_STATE_MAXIMIZED_VERT") <> framed AndAlso
+                                 If(framed, top.Bounds.Y >= 0, Board(top).Bounds = full)
+                      End Function, 10, If(framed, "no frame on the screen or still maximised", "a frame or not the whole screen"))
         Next
     End Sub
 

@@ -370,10 +370,19 @@ Public Class frmMain
     Private Sub PictureBox1_DoubleClick(sender As Object, e As System.EventArgs) Handles PictureBox1.DoubleClick
         If Me.WindowState = FormWindowState.Maximized Then
             Me.WindowState = FormWindowState.Normal
+            ' Mono writes the window manager's state again with the border, as it reads it then: the border waits
+            ' for the window manager to restore the window, which would otherwise stay maximised.
+            Do While Me.WindowState = FormWindowState.Maximized : Application.DoEvents() : Loop
             Me.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedSingle
+            ' The window comes back at its designed size and place, not at the full-screen size.
+            Me.ClientSize = New Size(1031, 619)
+            Me.Location = New Point(0, 0)
         Else
             ' The border is removed before maximizing, so the maximized window has no frame.
             Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
+            ' Mono keeps the fixed border's size as the window's maximum: a new maximum lifts it.
+            Me.MaximumSize = Size.Empty
+            Me.MaximumSize = Screen.PrimaryScreen.WorkingArea.Size
             Me.WindowState = FormWindowState.Maximized
         End If
 
