@@ -290,11 +290,16 @@ Public Class BWMonitorTests
     End Sub
 
     <Fact>
-    Public Sub UdlWithoutProviderLineShowsErrorAndEnds()
+    Public Sub UdlWithoutProviderLineOrNamingMissingDatabaseShowsErrorAndEnds()
         Dim app = Start(NewDatabase(Schema), "1", "1", "600", "60", "Data Source=" & SqlServer())
         screen.Answer("OK")
         Assert.True(app.WaitForExit(10000))
         Assert.Contains("ERROR:Impossibile stabilire una connessione all'archivio dati di Aldelix", Log())
+
+        app = Start("Missing", "1", "1", "600", "60")
+        screen.Answer("OK")
+        Assert.True(app.WaitForExit(10000))
+        Assert.Contains("ERROR:Cannot open database ""Missing"" requested by the login.", Log())
     End Sub
 
 End Class

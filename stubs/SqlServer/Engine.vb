@@ -18,12 +18,14 @@ Public Class Engine
     Private ReadOnly cn As SqliteConnection
     Private ReadOnly syn As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
+    ''' <summary>The file of database db in Folder, its name matched without regard to case; Nothing when there is none.</summary>
+    Public Shared Function FileOf(db As String) As String
+        Return Directory.GetFiles(Folder, "*.sqlite").FirstOrDefault(Function(f) String.Equals(Path.GetFileName(f), db & ".sqlite", StringComparison.OrdinalIgnoreCase))
+    End Function
+
     ''' <summary>Opens (creating on first use) the file of database db in Folder.</summary>
     Public Sub New(db As String)
-        Dim file = Path.Combine(Folder, db & ".sqlite")
-        For Each f In Directory.GetFiles(Folder, "*.sqlite")
-            If String.Equals(Path.GetFileName(f), db & ".sqlite", StringComparison.OrdinalIgnoreCase) Then file = f
-        Next
+        Dim file = If(FileOf(db), Path.Combine(Folder, db & ".sqlite"))
         SyncLock Gate
             cn = New SqliteConnection("Data Source=" & file & ";Default Timeout=30")
             cn.Open()

@@ -2,6 +2,7 @@
 ' translated, to SQLite (Mono.Data.Sqlite over the system's libsqlite3), one <database>.sqlite file per database.
 '   SqlServer.exe [port] [data folder]                  serve (defaults 1433 and "data")
 '   SqlServer.exe [data folder] -d <DB> -i <file.sql>   run a T-SQL script (GO separators allowed) into DB and exit
+'                                                       (creating DB; a login never creates one)
 Module Program
 
     Function Main(args As String()) As Integer

@@ -137,6 +137,12 @@ Public Class TdsConnection
         If packetSize < 512 OrElse packetSize > 32767 Then packetSize = 4096
         Dim name = field(68)
         If name = "" Then name = "master"
+        ' Only the script mode creates a database: a login naming one that is not there is refused, as SQL Server does.
+        If Engine.FileOf(name) Is Nothing Then
+            w.ErrorToken("Cannot open database """ & name & """ requested by the login. The login failed.", 4060, 11)
+            w.Done(&HFD, 2, 0, 0)
+            Return
+        End If
         Try
             db = New Engine(name)
         Catch ex As Exception
