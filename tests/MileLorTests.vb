@@ -59,6 +59,8 @@ Public Class MileLorTests
     Public Sub Mode1_WritesTheXmlOfEachSelectedInvoiceAndRecordsItsName()
         Dim exe As String = Nothing
         Dim db = Prepare(exe)
+        ' A row with no document subtype is written as a credit note, as subtype 2 is.
+        Sql(db, "UPDATE wTmp_MovimentiPN SET DareAvere=NULL WHERE Codice=@p0", "12_1")
         Assert.Equal(0, Run(exe, db, "1"))
         Assert.Contains("Elaborazione completata.", Log(exe))
         Assert.Equal(File10, FileName(db, "10_1"))

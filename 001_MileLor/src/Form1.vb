@@ -874,7 +874,7 @@ Public Class Form1
                     If (Not Nullo_Vuoto(dbReader("Sottotipo_FA"))) Then
                         TipoFatt = dbReader("Sottotipo_FA")
                     Else
-                        TipoFatt = ""
+                        TipoFatt = 0
                     End If
                     If (Not Nullo_Vuoto(dbReader("Note_Fattura"))) Then
                         Note_Fattura = dbReader("Note_Fattura")
@@ -1080,6 +1080,8 @@ Public Class Form1
                     Errore_IO = True
                     Errore_FE = Nothing
                     DataAgg = Nothing
+                    ID_FE = 0
+                    StatoCodeFE = 0
                     MsgDati = ""
 
                     ' The issuer (cedente) from Anagrafica_Intestazioni_FA needs a VAT number, a
@@ -1806,6 +1808,7 @@ Public Class Form1
                             Errore_FE = WebTec.Error
                             strMess = "Si è verificato un errore durante la richiesta dello stato fattura a PA Digitale: " & CodContatore & " " & CodFissi & " - Errore: " & Errore_FE
                             WriteToFile(Now.ToString & " - " & strMess & vbCrLf, LogFile)
+                            StatoCodeFE = dbReader("Stato")
                         End If
                     Else
                         StatoCodeFE = stato_fe_pn.Code
