@@ -146,6 +146,8 @@ Public Class BWMonitorTests
             Insert(db, "Dettaglio_Terminali_Uscita", "ID_Terminale, ID_Terminale_Entrata", {10 + n, n})
             Insert(db, "Dettaglio_Terminali", "ID, Indirizzo", {n, 100 + n})
         Next
+        ' Sala Pesi has a second exit terminal, and shows once
+        Insert(db, "Gestione_Zone_Terminali", "ID_Zona, ID_Terminale", {2, 16})
         ' Sala Pesi: 3 in, one more gone out, one in since yesterday; Cardio: 3 in; Spinning: 4 in
         Dim addresses = {101, 101, 101, 101, 101, 102, 102, 102, 104, 104, 104, 104}
         For id = 1 To 12

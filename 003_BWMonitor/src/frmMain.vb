@@ -208,7 +208,7 @@ Public Class frmMain
             ' returns.
             Do Until finito = True
 
-                strSql = "SELECT TOP 3 Gestione_Zone_Terminali.ID_Zona, Tabella_Zone_Terminali.Descrizi_Zona, Tabella_Zone_Terminali.MaxPresenze " & _
+                strSql = "SELECT DISTINCT TOP 3 Tabella_Zone_Terminali.ID_Zona, Tabella_Zone_Terminali.Descrizi_Zona, Tabella_Zone_Terminali.MaxPresenze " & _
                                 " FROM Tabella_Zone_Terminali INNER JOIN Gestione_Zone_Terminali ON Tabella_Zone_Terminali.ID_Zona=Gestione_Zone_Terminali.ID_Zona " & _
                                 " WHERE (Tabella_Zone_Terminali.MaxPresenze>0) "
 
