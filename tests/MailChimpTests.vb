@@ -205,13 +205,15 @@ Public Class MailChimpTests
                        "txtCampaignFromEmail|[Da:(Email)] Nessun valore specificato.", "txtCampaignSubject|Nessun Oggetto specificato per la Campagna."}
             Dim old = w.Text(Edit, Split(f, "|")(0))
             w.SetValue(Edit, Split(f, "|")(0), "")
-            w.Press(Edit, "btnApplica")
+            w.Press(Edit, "OK_Button")
             Assert.Equal(Split(f, "|")(1) & " Impossibile procedere.", w.Answer("OK"))
             w.SetValue(Edit, Split(f, "|")(0), old)
         Next
+        ' OK leaves the dialog open while nothing is saved
         w.SetValue(Edit, "txtCampaignName", "Altro titolo")
-        w.Press(Edit, "btnApplica")
+        w.Press(Edit, "OK_Button")
         w.Answer("No")
+        Assert.Equal("Altro titolo", w.Text(Edit, "txtCampaignName"))
         w.Press(Edit, "Cancel_Button")
         Assert.True(w.Closes(Edit))
 

@@ -1,6 +1,7 @@
 Public Class frmCreateCampaign
     Dim mblHasSetZoom As Boolean = False
     Dim aListEmail As New List(Of String)
+    Dim mblCancelled As Boolean = False
     Private Sub btnCrea_Click(sender As Object, e As EventArgs) Handles btnCrea.Click
         CreaClonaCampagna(pCampaignID:=Nothing)
     End Sub
@@ -258,13 +259,14 @@ Public Class frmCreateCampaign
     End Sub
     ''' <summary>
     ''' Returns True when the campaign was created, and also when only the scheduling step failed
-    ''' (blnForceSuccess). pCampaignID gets the new ID only on full success; every exception path
-    ''' sets it to Nothing.
+    ''' (blnForceSuccess), and pCampaignID then gets the new ID; every other exception path sets it
+    ''' to Nothing.
     ''' </summary>
     Private Function CreaClonaCampagna(ByRef pCampaignID As String, Optional ShowSuccessMsg As Boolean = True) As Boolean
         Dim ReturnValue As Boolean = True
         Dim blnMsgSuccessfullyDone As Boolean = False
         Dim blnForceSuccess As Boolean = False
+        mblCancelled = False
         Try
             Dim FrmTitle As String = My.Application.Info.Title.ToString
             ' An audience must be selected in frmMain; otherwise this line throws, and the catch
@@ -313,6 +315,7 @@ Public Class frmCreateCampaign
                     End If
 
                     If MsgBox("Creare la campagna <" & txtCampaignName.Text & ">?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, FrmTitle) = MsgBoxResult.No Then
+                        mblCancelled = True
                         Exit Function
                     Else
                         ' The timestamped _SEGM name is used only for the segment; NewCampaign
@@ -333,6 +336,7 @@ Public Class frmCreateCampaign
                     strOriginalCampaignName = drv.Item("Title")
 
                     If MsgBox("Clonare la Campagna <" & strOriginalCampaignName & ">?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, FrmTitle) = MsgBoxResult.No Then
+                        mblCancelled = True
                         Exit Function
                     Else
                         strCampaignNameToUse = txtCampaignCloneName.Text & "_SEGM" & Format(Now(), "yyMMddhhmmss")
@@ -377,6 +381,7 @@ Public Class frmCreateCampaign
                             ' The campaign already exists at this point, so the catch block
                             ' reports success even though this exception is logged.
                             blnForceSuccess = True
+                            pCampaignID = strNewCampaignID
                             Throw New ArgumentException("Errore nella modifica della programmazione di invio della Campagna." &
                                                         vbCrLf & "La Campagna <" & txtCampaignName.Text & "> è stata comunque creata.")
                         End If
@@ -401,6 +406,7 @@ Public Class frmCreateCampaign
                     If Not IsDateNothing(dNewCampaignScheduleStart) Then
                         If ScheduleCampaign(strNewCampaignID, dNewCampaignScheduleStart) = False Then
                             blnForceSuccess = True
+                            pCampaignID = strNewCampaignID
                             Throw New ArgumentException("Errore nella modifica della programmazione di invio della Campagna." &
                                                         vbCrLf & "La Campagna <" & txtCampaignCloneName.Text & "> è stata comunque creata.")
                         End If
@@ -419,14 +425,15 @@ Public Class frmCreateCampaign
 
         Catch ex As Exception
             blnMsgSuccessfullyDone = False
-            pCampaignID = Nothing
             If blnForceSuccess = True Then
                 blnMsgSuccessfullyDone = True
+            Else
+                pCampaignID = Nothing
             End If
             GenerateErrorLog(ex, ReturnValue, False)
         Finally
             ' The result is assigned in Finally, so the Exit Function paths after a "No" answer
-            ' also end up here and return False.
+            ' also end up here and return False, with mblCancelled set.
             CreaClonaCampagna = blnMsgSuccessfullyDone
             Cursor.Current = Cursors.Default
         End Try
@@ -448,7 +455,7 @@ Public Class frmCreateCampaign
                 Else
                     Throw New ArgumentException("Si sono verificati errori nell'invio della campagna. La Campagna è stata comunque creata con successo.")
                 End If
-            Else
+            ElseIf Not mblCancelled Then
                 Throw New ArgumentException("Errore nella creazione della Campagna selezionata. Consultare il file di log per maggiori informazioni.")
             End If
 

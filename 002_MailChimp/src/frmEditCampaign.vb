@@ -14,7 +14,7 @@ Public Class frmEditCampaign
     ''' </summary>
     Private Sub OK_Button_Click(sender As Object, e As EventArgs) Handles OK_Button.Click
         ' Conferma gli aggiornamenti
-        Call UpdateCurrentCampaign()
+        If Not UpdateCurrentCampaign() Then Exit Sub
 
         ' Imposta dialog result conferma
         DialogResult = DialogResult.OK
@@ -85,7 +85,7 @@ Public Class frmEditCampaign
     ''' <summary>
     ''' Applica eventuali aggiornamenti <see cref="OK_Button_Click"/><see cref="btnApplica_Click"/>
     ''' </summary>
-    Private Sub UpdateCurrentCampaign()
+    Private Function UpdateCurrentCampaign() As Boolean
         ' Every validation failure is thrown and handled by the single Catch, which logs it, so
         ' nothing is sent until the name, sender name, sender email and subject are all filled.
         ' Preview text may be empty.
@@ -115,7 +115,7 @@ Public Class frmEditCampaign
             ' Conferma Aggiornamento
             Select Case MsgBox("Aggiornare con le seguenti informazioni la Campagna <" & OriginalCampaignName & ">?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, ApplicationName)
                 ' Answering No leaves before any service call, so nothing is sent or logged.
-                Case MsgBoxResult.No : Exit Sub
+                Case MsgBoxResult.No : Exit Function
             End Select
 
             ' Data e ora di programmazione
@@ -137,8 +137,9 @@ Public Class frmEditCampaign
             MsgBox("Campagna <" & OriginalCampaignName & "> modificata con successo!", MsgBoxStyle.Information, ApplicationName)
             ' Reached only when the update and the scheduling step both succeed.
             EditCampaignWithSuccess = True
+            UpdateCurrentCampaign = True
         Catch ex As Exception : Call GenerateErrorLog(ex, True, False)
         End Try
-    End Sub
+    End Function
 
 End Class
