@@ -146,6 +146,8 @@ Public Class SoldeRelTests
     <Fact>
     Public Sub DeletesPlatformUserByPermanentToken()
         Start(User("1") & "," & User("2"))
+        ' Centres with no FacilityURL leave the run on the settings' single facility.
+        Sql(db, "INSERT INTO Tabella_Centri_MyWellness VALUES (1, NULL)")
 
         Assert.Equal(0, Run("3 PT1"))
 
@@ -208,11 +210,12 @@ Public Class SoldeRelTests
         Assert.Equal(0, Sql(db, "SELECT ID_MyWellness FROM MyWellness WHERE Eliminato=0").Rows.Count)
     End Sub
 
-    ' Chain mode: facilities gym and gym2 each hold the client, under the one permanent token stored locally.
+    ' Chain mode: facilities gym and gym2 each hold the client, under the one permanent token stored locally;
+    ' a centre with no FacilityURL, listed first, is no facility.
     <Fact>
     Public Sub ChainModeUpdatesAndSendsCheckInsInEveryFacility()
         Start()
-        Sql(db, "INSERT INTO Tabella_Centri_MyWellness VALUES (1, 'gym'), (2, 'gym2')")
+        Sql(db, "INSERT INTO Tabella_Centri_MyWellness VALUES (0, NULL), (1, 'gym'), (2, 'gym2')")
         Client("CL1")
         Assert.Equal(0, Run("1 CL1"))
         Sql(db, "UPDATE Anagrafica_Clienti SET EMail='anna@new.example.com', Data_MyWellness=@p0", Now)

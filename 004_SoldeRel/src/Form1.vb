@@ -114,21 +114,21 @@ Public Class Form1
         dataCommand.Connection = dbConnection
         dataCommand.CommandType = CommandType.Text
         I = 0
-        ' Any row in Tabella_Centri_MyWellness switches the run to chain mode. Each non-null
-        ' FacilityURL becomes one facility to process.
+        ' Any row in Tabella_Centri_MyWellness with a FacilityURL switches the run to chain mode.
+        ' Each non-null FacilityURL becomes one facility to process.
         Dim SQLQuery As String = "SELECT FacilityURL " &
                                     " FROM Tabella_Centri_MyWellness "
         dataCommand.CommandText = SQLQuery
         dataadapter.SelectCommand = dataCommand
         dataReader = dataadapter.SelectCommand.ExecuteReader()
         If dataReader.HasRows Then
-            Chain = True
             While dataReader.Read
                 If Not IsDBNull(dataReader.Item(0)) Then
+                    Chain = True
                     ReDim Preserve FacilityUrlChain(I)
                     FacilityUrlChain(I) = dataReader.Item(0)
+                    I += 1
                 End If
-                I += 1
             End While
         End If
         dataReader.Close() : dataReader = Nothing
