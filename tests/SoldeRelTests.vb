@@ -213,7 +213,7 @@ Public Class SoldeRelTests
     ' Chain mode: facilities gym and gym2 each hold the client, under the one permanent token stored locally;
     ' a centre with no FacilityURL, listed first, is no facility.
     <Fact>
-    Public Sub ChainModeUpdatesAndSendsCheckInsInEveryFacility()
+    Public Sub ChainModeUpdatesSendsCheckInsAndDeletesInEveryFacility()
         Start()
         Sql(db, "INSERT INTO Tabella_Centri_MyWellness VALUES (0, NULL), (1, 'gym'), (2, 'gym2')")
         Client("CL1")
@@ -231,6 +231,12 @@ Public Class SoldeRelTests
             Assert.Equal(u("UserId"), Facility(i)("Visits")(0)("UserId"))
         Next
         Assert.Equal(0, Sql(db, "SELECT IDK FROM wTmp_MyWellness").Rows.Count)
+
+        ' Op 7 deletes the client removed locally in every facility.
+        Sql(db, "INSERT INTO MyWellness (ID_MyWellness, Eliminato) VALUES (@p0, 0)", token)
+        Assert.Equal(0, Run("7"))
+        Assert.Equal({0, 0}, {Facility(0)("Users").Length, Facility(1)("Users").Length})
+        Assert.Equal(0, Sql(db, "SELECT ID_MyWellness FROM MyWellness WHERE Eliminato=0").Rows.Count)
     End Sub
 
     <Fact>

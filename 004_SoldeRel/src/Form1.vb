@@ -609,7 +609,32 @@ Public Class Form1
                             ' Gestione_Clienti op 3.
                             If Nullo_Vuoto(dataReader.Item("ID_MyWellness")) = False Then ID_MyWellness = dataReader.Item("ID_MyWellness")
                             If Nullo_Vuoto(ID_MyWellness) = False Then
-                                esito = Gestione_Clienti(3, ID_MyWellness)
+                                If Chain = False Then 'centro singolo
+                                    esito = Gestione_Clienti(3, ID_MyWellness)
+                                Else 'chain
+                                    ' As in op 3, the user is deleted in every facility, each after
+                                    ' its own login; esito is the last facility's.
+                                    For X = 0 To UBound(FacilityUrlChain)
+                                        FacilityUrl = FacilityUrlChain(X)
+                                        BaseUrlApplication = BaseUrl & "/" & FacilityUrl & "/application/" & sProfessionalAppID & "/"
+                                        BaseUrlCoreFacility = BaseUrl & "/" & FacilityUrl & "/core/facility/"
+                                        BaseUrlCoreFacilityUser = BaseUrl & "/" & FacilityUrl & "/core/facilityuser/"
+                                        BaseUrlCoreStaff = BaseUrl & "/" & FacilityUrl & "/core/staff/"
+                                        BaseUrlCoreUser = BaseUrl & "/" & FacilityUrl & "/core/user/"
+
+                                        serviceCaller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ret)
+                                        If Not Nullo_Vuoto(ret) Then
+                                            LblMessaggi.Text = "Sincronizzazione non riuscita."
+                                            Application.DoEvents()
+                                            Threading.Thread.Sleep(3000)
+                                            Me.Close()
+                                            Environment.ExitCode = -1
+                                            Exit Sub
+                                        End If
+
+                                        esito = Gestione_Clienti(3, ID_MyWellness)
+                                    Next
+                                End If
                                 If esito = 0 Then
                                     ' Eliminato is set to 1 only after a successful delete, so
                                     ' failed deletes are tried again on the next run.
