@@ -162,6 +162,7 @@ Public Class SoldeRelTests
         Client("CL1", "PT1", "IS1", changed:=True)
         Client("CL2")
         Subscription("CL2", False, New Date(2024, 1, 10), New Date(2030, 1, 9))
+        Sql(db, "UPDATE Gestione_Iscrizioni SET Data_Fine=NULL")
 
         Assert.Equal(0, Run("4"))
 
@@ -171,7 +172,8 @@ Public Class SoldeRelTests
         Assert.IsType(Of DBNull)(Scalar(db, "SELECT Data_MyWellness FROM Anagrafica_Clienti WHERE Codice_Cliente='CL1'"))
         Dim u = PlatformUser("CL2")
         Assert.Equal(u("PermanentToken"), Scalar(db, "SELECT ID_MyWellness FROM Anagrafica_Clienti WHERE Codice_Cliente='CL2'"))
-        Assert.True(u("HasMembership"))
+        ' A subscription with no end gives a membership with no expiry.
+        Assert.Equal({True, Nothing}, {u("HasMembership"), u("ExpiresOn")})
     End Sub
 
     <Fact>

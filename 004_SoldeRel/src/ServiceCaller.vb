@@ -593,9 +593,10 @@ Partial Public Class ServiceCaller
     End Function
 
     ''' <summary>
-    ''' op picks the fields sent. Subscribe and Update send the start, the expiry, memberSince and
-    ''' an optional description. Renew sends only the operation and token. UnSubscribe adds the
-    ''' expiry. Any other value is sent with just operation and token.
+    ''' op picks the fields sent. Subscribe and Update send the start, the expiry (noExpiration when
+    ''' membershipExpireOn is Nothing), memberSince and an optional description. Renew sends only
+    ''' the operation and token. UnSubscribe adds the expiry, if any. Any other value is sent with
+    ''' just operation and token.
     ''' </summary>
     Public Function SaveMembership(ByVal op As String, _
                                    ByVal serviceUrl As String, _
@@ -622,7 +623,7 @@ Partial Public Class ServiceCaller
                     ' JavaScriptSerializer writes Date values as "\/Date(milliseconds)\/" strings,
                     ' not in the yyyy-MM-dd form used for staff dates.
                     user.Add("startOn", membershipStartOn)
-                    If Not IsDBNull(membershipExpireOn) Then
+                    If membershipExpireOn <> Nothing Then
                         user.Add("expiresOn", membershipExpireOn)
                     Else
                         user.Add("noExpiration", "true")
@@ -631,7 +632,7 @@ Partial Public Class ServiceCaller
                     If Not Nullo_Vuoto(membershipDescription) Then user.Add("description", membershipDescription)
                 Case "Renew"
                 Case "UnSubscribe"
-                    If Not IsDBNull(membershipExpireOn) Then user.Add("expiresOn", membershipExpireOn)
+                    If membershipExpireOn <> Nothing Then user.Add("expiresOn", membershipExpireOn)
             End Select
             user.Add("token", token)
             users.Add(user)

@@ -196,6 +196,7 @@ Module Program
                         If u.HasMembership <> (Str(req, "operation") = "Update") Then
                             Throw New ApiError(409, If(u.HasMembership, "MembershipAlreadyActive", "NoActiveMembership"))
                         End If
+                        If Day(req, "expiresOn") Is Nothing AndAlso Not Eq(Str(req, "noExpiration"), "true") Then Throw New ApiError(400, "ExpiresOnRequired")
                         u.HasMembership = True
                         u.StartOn = Day(req, "startOn") : u.ExpiresOn = Day(req, "expiresOn") : u.MemberSince = Day(req, "memberSince")
                         u.Description = Str(req, "description")
