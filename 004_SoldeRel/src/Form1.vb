@@ -441,6 +441,15 @@ Public Class Form1
                                     BaseUrlCoreUser = BaseUrl & "/" & FacilityUrl & "/core/user/"
 
                                     serviceCaller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ret)
+                                    If Not Nullo_Vuoto(ret) Then
+                                        LblMessaggi.Text = "Sincronizzazione non riuscita."
+                                        Application.DoEvents()
+                                        Threading.Thread.Sleep(3000)
+                                        Me.Close()
+                                        Environment.ExitCode = -1
+                                        Exit Sub
+                                    End If
+
                                     If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
                                         esito = Gestione_Clienti(1, cod_Cliente)
                                     Else
