@@ -1620,7 +1620,7 @@ Public Class Form1
                     If Nullo_Vuoto(dataReader.Item("Codice_Personale")) = False Then Personale = dataReader.Item("Codice_Personale") Else Personale = ""
                     If Nullo_Vuoto(dataReader.Item("Nome")) = False Then Nome = dataReader.Item("Nome") Else Nome = ""
                     If Nullo_Vuoto(dataReader.Item("Cognome")) = False Then Cognome = dataReader.Item("Cognome") Else Cognome = ""
-                    If Nullo_Vuoto(dataReader.Item("Data_Nascita")) = False Then Data_Nascita = dataReader.Item("Data_Nascita") Else Data_Nascita = ""
+                    If Nullo_Vuoto(dataReader.Item("Data_Nascita")) = False Then Data_Nascita = dataReader.Item("Data_Nascita") Else Data_Nascita = Nothing
                     If Nullo_Vuoto(dataReader.Item("Sesso")) = False Then Sesso = dataReader.Item("Sesso") Else Sesso = 0
                     If Nullo_Vuoto(dataReader.Item("Indirizzo")) = False Then Indirizzo = dataReader.Item("Indirizzo") Else Indirizzo = ""
                     If Nullo_Vuoto(dataReader.Item("Citta")) = False Then Citta = dataReader.Item("Citta") Else Citta = ""

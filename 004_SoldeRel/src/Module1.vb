@@ -44,7 +44,7 @@ Module Module1
     Public Function Nullo_Vuoto(ByVal NomeVar As Object) As Boolean
         Try
             Nullo_Vuoto = False
-            If IsDBNull(NomeVar) Then
+            If IsDBNull(NomeVar) OrElse (TypeOf NomeVar Is Date AndAlso CDate(NomeVar) = Nothing) Then
                 Nullo_Vuoto = True
             Else
                 If Trim(NomeVar) = "" Then Nullo_Vuoto = True
