@@ -1007,6 +1007,7 @@ Public Class Form1
                                     Dim immagine_new As Drawing.Image = ResizeImage(Drawing.Image.FromFile(file_foto), New Size(200, 200), True)
                                     immagine_new.Save(immagine, ImageFormat.Jpeg)
                                     facilityUserInfo.PictureContent = Convert.ToBase64String(immagine.ToArray())
+                                    immagine_new.Dispose() : immagine.Dispose()
                                 End If
                             End If
                             facilityUserInfo.AssignedStaffs = facilityStaffArray
@@ -1205,6 +1206,7 @@ Public Class Form1
                                     Dim immagine_new As Drawing.Image = ResizeImage(Drawing.Image.FromFile(file_foto), New Size(200, 200), True)
                                     immagine_new.Save(immagine, ImageFormat.Jpeg)
                                     facilityUserInfo.PictureContent = Convert.ToBase64String(immagine.ToArray())
+                                    immagine_new.Dispose() : immagine.Dispose()
                                 End If
                             End If
 
