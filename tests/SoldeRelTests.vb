@@ -146,6 +146,8 @@ Public Class SoldeRelTests
     <Fact>
     Public Sub DeletesPlatformUserByPermanentToken()
         Start(User("1") & "," & User("2"))
+        ' Centres with no FacilityURL leave the run on the settings' single facility.
+        Sql(db, "INSERT INTO Tabella_Centri_MyWellness VALUES (1, NULL)")
 
         Assert.Equal(0, Run("3 PT1"))
 
@@ -160,6 +162,7 @@ Public Class SoldeRelTests
         Client("CL1", "PT1", "IS1", changed:=True)
         Client("CL2")
         Subscription("CL2", False, New Date(2024, 1, 10), New Date(2030, 1, 9))
+        Sql(db, "UPDATE Gestione_Iscrizioni SET Data_Fine=NULL")
 
         Assert.Equal(0, Run("4"))
 
@@ -169,7 +172,8 @@ Public Class SoldeRelTests
         Assert.IsType(Of DBNull)(Scalar(db, "SELECT Data_MyWellness FROM Anagrafica_Clienti WHERE Codice_Cliente='CL1'"))
         Dim u = PlatformUser("CL2")
         Assert.Equal(u("PermanentToken"), Scalar(db, "SELECT ID_MyWellness FROM Anagrafica_Clienti WHERE Codice_Cliente='CL2'"))
-        Assert.True(u("HasMembership"))
+        ' A subscription with no end gives a membership with no expiry.
+        Assert.Equal({True, Nothing}, {u("HasMembership"), u("ExpiresOn")})
     End Sub
 
     <Fact>
@@ -208,11 +212,12 @@ Public Class SoldeRelTests
         Assert.Equal(0, Sql(db, "SELECT ID_MyWellness FROM MyWellness WHERE Eliminato=0").Rows.Count)
     End Sub
 
-    ' Chain mode: facilities gym and gym2 each hold the client, under the one permanent token stored locally.
+    ' Chain mode: facilities gym and gym2 each hold the client, under the one permanent token stored locally;
+    ' a centre with no FacilityURL, listed first, is no facility.
     <Fact>
-    Public Sub ChainModeUpdatesAndSendsCheckInsInEveryFacility()
+    Public Sub ChainModeUpdatesSendsCheckInsAndDeletesInEveryFacility()
         Start()
-        Sql(db, "INSERT INTO Tabella_Centri_MyWellness VALUES (1, 'gym'), (2, 'gym2')")
+        Sql(db, "INSERT INTO Tabella_Centri_MyWellness VALUES (0, NULL), (1, 'gym'), (2, 'gym2')")
         Client("CL1")
         Assert.Equal(0, Run("1 CL1"))
         Sql(db, "UPDATE Anagrafica_Clienti SET EMail='anna@new.example.com', Data_MyWellness=@p0", Now)
@@ -228,6 +233,12 @@ Public Class SoldeRelTests
             Assert.Equal(u("UserId"), Facility(i)("Visits")(0)("UserId"))
         Next
         Assert.Equal(0, Sql(db, "SELECT IDK FROM wTmp_MyWellness").Rows.Count)
+
+        ' Op 7 deletes the client removed locally in every facility.
+        Sql(db, "INSERT INTO MyWellness (ID_MyWellness, Eliminato) VALUES (@p0, 0)", token)
+        Assert.Equal(0, Run("7"))
+        Assert.Equal({0, 0}, {Facility(0)("Users").Length, Facility(1)("Users").Length})
+        Assert.Equal(0, Sql(db, "SELECT ID_MyWellness FROM MyWellness WHERE Eliminato=0").Rows.Count)
     End Sub
 
     <Fact>

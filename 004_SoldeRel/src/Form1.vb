@@ -114,21 +114,21 @@ Public Class Form1
         dataCommand.Connection = dbConnection
         dataCommand.CommandType = CommandType.Text
         I = 0
-        ' Any row in Tabella_Centri_MyWellness switches the run to chain mode. Each non-null
-        ' FacilityURL becomes one facility to process.
+        ' Any row in Tabella_Centri_MyWellness with a FacilityURL switches the run to chain mode.
+        ' Each non-null FacilityURL becomes one facility to process.
         Dim SQLQuery As String = "SELECT FacilityURL " &
                                     " FROM Tabella_Centri_MyWellness "
         dataCommand.CommandText = SQLQuery
         dataadapter.SelectCommand = dataCommand
         dataReader = dataadapter.SelectCommand.ExecuteReader()
         If dataReader.HasRows Then
-            Chain = True
             While dataReader.Read
                 If Not IsDBNull(dataReader.Item(0)) Then
+                    Chain = True
                     ReDim Preserve FacilityUrlChain(I)
                     FacilityUrlChain(I) = dataReader.Item(0)
+                    I += 1
                 End If
-                I += 1
             End While
         End If
         dataReader.Close() : dataReader = Nothing
@@ -441,6 +441,15 @@ Public Class Form1
                                     BaseUrlCoreUser = BaseUrl & "/" & FacilityUrl & "/core/user/"
 
                                     serviceCaller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ret)
+                                    If Not Nullo_Vuoto(ret) Then
+                                        LblMessaggi.Text = "Sincronizzazione non riuscita."
+                                        Application.DoEvents()
+                                        Threading.Thread.Sleep(3000)
+                                        Me.Close()
+                                        Environment.ExitCode = -1
+                                        Exit Sub
+                                    End If
+
                                     If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
                                         esito = Gestione_Clienti(1, cod_Cliente)
                                     Else
@@ -609,7 +618,32 @@ Public Class Form1
                             ' Gestione_Clienti op 3.
                             If Nullo_Vuoto(dataReader.Item("ID_MyWellness")) = False Then ID_MyWellness = dataReader.Item("ID_MyWellness")
                             If Nullo_Vuoto(ID_MyWellness) = False Then
-                                esito = Gestione_Clienti(3, ID_MyWellness)
+                                If Chain = False Then 'centro singolo
+                                    esito = Gestione_Clienti(3, ID_MyWellness)
+                                Else 'chain
+                                    ' As in op 3, the user is deleted in every facility, each after
+                                    ' its own login; esito is the last facility's.
+                                    For X = 0 To UBound(FacilityUrlChain)
+                                        FacilityUrl = FacilityUrlChain(X)
+                                        BaseUrlApplication = BaseUrl & "/" & FacilityUrl & "/application/" & sProfessionalAppID & "/"
+                                        BaseUrlCoreFacility = BaseUrl & "/" & FacilityUrl & "/core/facility/"
+                                        BaseUrlCoreFacilityUser = BaseUrl & "/" & FacilityUrl & "/core/facilityuser/"
+                                        BaseUrlCoreStaff = BaseUrl & "/" & FacilityUrl & "/core/staff/"
+                                        BaseUrlCoreUser = BaseUrl & "/" & FacilityUrl & "/core/user/"
+
+                                        serviceCaller.AccessIntegration(BaseUrlApplication, Username, Password, APIKey, token, facilityIdNew, ret)
+                                        If Not Nullo_Vuoto(ret) Then
+                                            LblMessaggi.Text = "Sincronizzazione non riuscita."
+                                            Application.DoEvents()
+                                            Threading.Thread.Sleep(3000)
+                                            Me.Close()
+                                            Environment.ExitCode = -1
+                                            Exit Sub
+                                        End If
+
+                                        esito = Gestione_Clienti(3, ID_MyWellness)
+                                    Next
+                                End If
                                 If esito = 0 Then
                                     ' Eliminato is set to 1 only after a successful delete, so
                                     ' failed deletes are tried again on the next run.
@@ -973,6 +1007,7 @@ Public Class Form1
                                     Dim immagine_new As Drawing.Image = ResizeImage(Drawing.Image.FromFile(file_foto), New Size(200, 200), True)
                                     immagine_new.Save(immagine, ImageFormat.Jpeg)
                                     facilityUserInfo.PictureContent = Convert.ToBase64String(immagine.ToArray())
+                                    immagine_new.Dispose() : immagine.Dispose()
                                 End If
                             End If
                             facilityUserInfo.AssignedStaffs = facilityStaffArray
@@ -1171,6 +1206,7 @@ Public Class Form1
                                     Dim immagine_new As Drawing.Image = ResizeImage(Drawing.Image.FromFile(file_foto), New Size(200, 200), True)
                                     immagine_new.Save(immagine, ImageFormat.Jpeg)
                                     facilityUserInfo.PictureContent = Convert.ToBase64String(immagine.ToArray())
+                                    immagine_new.Dispose() : immagine.Dispose()
                                 End If
                             End If
 
@@ -1586,7 +1622,7 @@ Public Class Form1
                     If Nullo_Vuoto(dataReader.Item("Codice_Personale")) = False Then Personale = dataReader.Item("Codice_Personale") Else Personale = ""
                     If Nullo_Vuoto(dataReader.Item("Nome")) = False Then Nome = dataReader.Item("Nome") Else Nome = ""
                     If Nullo_Vuoto(dataReader.Item("Cognome")) = False Then Cognome = dataReader.Item("Cognome") Else Cognome = ""
-                    If Nullo_Vuoto(dataReader.Item("Data_Nascita")) = False Then Data_Nascita = dataReader.Item("Data_Nascita") Else Data_Nascita = ""
+                    If Nullo_Vuoto(dataReader.Item("Data_Nascita")) = False Then Data_Nascita = dataReader.Item("Data_Nascita") Else Data_Nascita = Nothing
                     If Nullo_Vuoto(dataReader.Item("Sesso")) = False Then Sesso = dataReader.Item("Sesso") Else Sesso = 0
                     If Nullo_Vuoto(dataReader.Item("Indirizzo")) = False Then Indirizzo = dataReader.Item("Indirizzo") Else Indirizzo = ""
                     If Nullo_Vuoto(dataReader.Item("Citta")) = False Then Citta = dataReader.Item("Citta") Else Citta = ""
