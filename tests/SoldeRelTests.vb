@@ -123,13 +123,16 @@ Public Class SoldeRelTests
     End Sub
 
     <Fact>
-    Public Sub CreatesThenUpdatesConsultant()
-        Start()
+    Public Sub CreatesThenUpdatesConsultantAndLinksInstructorFoundOnPlatform()
+        Start(staff:=J("{'StaffId':'S9','RoleId':'" & Instr & "','FirstName':'Luca','LastName':'Bianchi','DateOfBirth':'1980-05-20','Gender':'M','Email':'luca@example.com'}"))
         Person("Anagrafica_Consulenti", "Codice_Consulente", "CO1")
+        Person("Anagrafica_Istruttori", "Codice_Istruttore", "IS1")
+        Assert.Equal(0, Run("1 IS1"))
+        Assert.Equal("S9", Scalar(db, "SELECT ID_MyWellness FROM Anagrafica_Istruttori"))
 
         Assert.Equal(0, Run("1 CO1"))
 
-        Dim m = Facility()("Staff")(0)
+        Dim m = Facility()("Staff")(1)
         Assert.Equal(m("StaffId"), Scalar(db, "SELECT ID_MyWellness FROM Anagrafica_Consulenti"))
         Assert.Equal({Cons, "Luca", "Bianchi", "M", "1980-05-20", "luca@example.com", "Via Po 2", "Milano", "10100", "TO", "011555", "347555"},
                      {m("RoleId"), m("FirstName"), m("LastName"), m("Gender"), m("DateOfBirth"), m("Email"), m("Address1"), m("City"), m("ZipCode"), m("StateProvince"), m("PhoneNumber"), m("MobilePhoneNumber")})
@@ -137,8 +140,8 @@ Public Class SoldeRelTests
         Sql(db, "UPDATE Anagrafica_Consulenti SET Cognome='Verdi', Telefono='011777', Data_MyWellness=@p0", Now)
         Assert.Equal(0, Run("2 CO1"))
 
-        Assert.Equal(1, Facility()("Staff").Length)
-        m = Facility()("Staff")(0)
+        Assert.Equal(2, Facility()("Staff").Length)
+        m = Facility()("Staff")(1)
         Assert.Equal({"Verdi", "011777"}, {m("LastName"), m("PhoneNumber")})
         Assert.IsType(Of DBNull)(Scalar(db, "SELECT Data_MyWellness FROM Anagrafica_Consulenti"))
     End Sub

@@ -1688,7 +1688,8 @@ Public Class Form1
                             staffMemeber = Nothing
                         Next
 
-                        ' A match found by personal data is updated and its change date cleared.
+                        ' A match found by personal data is updated, its ID stored and its change date
+                        ' cleared.
                         ' With no match, the person is created, updated with the address fields,
                         ' and the new ID is stored in the staff table. In chain mode the ID is
                         ' also stored per facility in Gestione_MyWellness.
@@ -1701,10 +1702,11 @@ Public Class Form1
                                     Gestione_Staff = -1
                                 Else
                                     SQLQuery = "UPDATE " & NomeTabella &
-                                              " SET Data_MyWellness=Null " &
+                                              " SET ID_MyWellness=@staffId, Data_MyWellness=Null " &
                                               " WHERE " & IDTabella & "=@Personale"
                                     dataCommand1.CommandText = SQLQuery
                                     dataCommand1.Parameters.Clear()
+                                    dataCommand1.Parameters.AddWithValue("@staffId", If(staffId, ""))
                                     dataCommand1.Parameters.AddWithValue("@Personale", If(Personale, ""))
                                     righe = dataCommand1.ExecuteNonQuery
                                     WriteToFile(Now.ToString & " - Aggiornamento id staff e dati anagrafici" & Personale & " " & Cognome & " " & Nome & vbCrLf, LogFile)
