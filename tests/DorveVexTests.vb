@@ -78,6 +78,8 @@ Public Class DorveVexTests
         Rig()
         AddSale(101, "C1", 0, 0, 0, 0)
         Sql(db, "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Tipo_Scadenza, Scadenza_Pagamento, Costo_Pagamento, Pagato) VALUES (101, 2, @p0, 30, 0)", New Date(2024, 4, 1))
+        ' a second instalment due on 7 May, and one of 7 April already paid
+        Sql(db, "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Tipo_Scadenza, Scadenza_Pagamento, Costo_Pagamento, Pagato) VALUES (101, 1, @p0, 20, 0), (101, 1, @p1, 40, 1)", New Date(2024, 5, 7), New Date(2024, 4, 7))
         AddSale(102, "C1", 0, 0, 0)
         Sql(db, "INSERT INTO wTmp_VenditeIncas (Cd_Transazione) VALUES (102)")
 
@@ -88,18 +90,18 @@ Public Class DorveVexTests
         Dim sent = Received()
         Assert.Single(sent)
         Assert.StartsWith("POST /sale {", sent(0))
-        Assert.Contains("""merchant_code"":""M1"",""customer_email"":""mario@example.it"",""service"":""Corso 101 "",""sale_date"":""2024-03-07"",""sale_amount"":100,""name"":""Mario"",""surname"":""Rossi""", sent(0))
-        Assert.Contains("""instalments"":[{""instalment_id"":"""",""amount"":50,""expiry_date"":""2024-04-07""},{""instalment_id"":"""",""amount"":50,""expiry_date"":""2024-05-07""}]", sent(0))
+        Assert.Contains("""merchant_code"":""M1"",""customer_email"":""mario@example.it"",""service"":""Corso 101 "",""sale_date"":""2024-03-07"",""sale_amount"":160,""name"":""Mario"",""surname"":""Rossi""", sent(0))
+        Assert.Contains("""instalments"":[{""instalment_id"":"""",""amount"":50,""expiry_date"":""2024-04-07""},{""instalment_id"":"""",""amount"":50,""expiry_date"":""2024-05-07""},{""instalment_id"":"""",""amount"":20,""expiry_date"":""2024-05-07""}]", sent(0))
         Dim id = CLng(Scalar(db, "SELECT ID_ServicePay FROM Gestione_Vendite WHERE Cd_Transazione=101"))
         Dim sale = ServiceSale(id)
         Assert.Equal(1, CInt(Scalar(db, "SELECT Stato_ServicePay FROM Gestione_Vendite WHERE Cd_Transazione=101")))
         For Each inst In sale("instalments")
-            Dim r = Row("Cd_Transazione=101 AND Scadenza_Pagamento=@p0", CDate(inst("expiry_date")))
+            Dim r = Row("Cd_Transazione=101 AND Scadenza_Pagamento=@p0 AND Costo_Pagamento=@p1", CDate(inst("expiry_date")), CDec(inst("amount")))
             Assert.Equal(CLng(inst("instalment_id")), CLng(r("ID_ServicePay")))
             Assert.Equal(1, CInt(r("Stato_ServicePay")))
         Next
         Assert.Equal(0, CInt(Scalar(db, "SELECT Count(*) FROM wTmp_VenditeIncas")))
-        Assert.True(IsDBNull(Scalar(db, "SELECT ID_ServicePay FROM Gestione_Pagamenti WHERE Tipo_Scadenza=2")))
+        Assert.Equal(0, CInt(Scalar(db, "SELECT Count(ID_ServicePay) FROM Gestione_Pagamenti WHERE Tipo_Scadenza=2 OR Pagato=1")))
     End Sub
 
     <Fact>

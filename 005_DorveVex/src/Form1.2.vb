@@ -261,6 +261,7 @@ Partial Public Class Form1
 
                             Dim subjsonList = New List(Of Dictionary(Of String, Object))
                             Dim subjsonDict As Dictionary(Of String, Object) = Nothing
+                            Dim rateInviate As New Dictionary(Of Long, Date)
 
                             '*** Riepilogo Pagamenti ***
                             strSQL = " SELECT ID, Scadenza_Pagamento, Costo_Pagamento, ID_ServicePay, Stato_ServicePay " &
@@ -301,6 +302,7 @@ Partial Public Class Form1
                                 subjsonDict.Add("amount", Conversione_Euro_Dett(ImportoRata, 0))   ' importo della rata rappresentato in centesimi di Euro
                                 subjsonDict.Add("expiry_date", Format(Data_Scadenza, "yyyy-MM-dd"))  ' data scadenza della rata nel formato AAAA-MM-GG
                                 subjsonList.Add(subjsonDict)
+                                rateInviate.Add(IDRif, Data_Scadenza)
 
                             Loop
                             drT.Close()
@@ -367,18 +369,18 @@ Partial Public Class Form1
 
                                         stato_rata = Get_Stato_ServicePay(2, instalment_stato)
 
-                                        ' Returned instalments are matched to local rows by sale
-                                        ' and expiry date only. Rows sharing an expiry date all
-                                        ' end with the ID and state of the last instalment
-                                        ' returned for that date, and paid rows with that date are
-                                        ' updated too.
+                                        ' Each returned instalment goes to the first row sent with
+                                        ' its expiry date that has none yet, so rows sharing a date
+                                        ' get their own IDs and rows not sent keep theirs.
+                                        IDRif = rateInviate.FirstOrDefault(Function(r) r.Value = instalmentdate_stato).Key
+                                        rateInviate.Remove(IDRif)
                                         strSQL = "UPDATE Gestione_Pagamenti " &
                                                 " SET ID_ServicePay=" & Num_SqlQ(instalmentId) &
                                                 ", Stato_ServicePay=" & Num_SqlQ(stato_rata) &
                                                 " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
                                                 " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) &
                                                 " AND Scadenza_Pagamento=" & Data_SqlQ(instalmentdate_stato) &
-                                                " AND Tipo_Integrazione=2"
+                                                " AND Tipo_Integrazione=2 AND ID=" & Num_SqlQ(IDRif)
                                         cmd2.CommandText = strSQL
                                         NumRec = cmd2.ExecuteNonQuery()
 
@@ -840,6 +842,7 @@ Partial Public Class Form1
 
                             Dim subjsonList = New List(Of Dictionary(Of String, Object))
                             Dim subjsonDict As Dictionary(Of String, Object) = Nothing
+                            Dim rateInviate As New Dictionary(Of Long, Date)
 
                             '*** Riepilogo Pagamenti ***
                             strSQL = " SELECT ID, Scadenza_Pagamento, Costo_Pagamento, ID_ServicePay, Stato_ServicePay " &
@@ -876,6 +879,7 @@ Partial Public Class Form1
                                 subjsonDict.Add("amount", Conversione_Euro_Dett(ImportoRata, 0))   ' importo della rata rappresentato in centesimi di Euro
                                 subjsonDict.Add("expiry_date", Format(Data_Scadenza, "yyyy-MM-dd"))  ' data scadenza della rata nel formato AAAA-MM-GG
                                 subjsonList.Add(subjsonDict)
+                                rateInviate.Add(IDRif, Data_Scadenza)
 
                             Loop
                             drT.Close()
@@ -938,16 +942,17 @@ Partial Public Class Form1
 
                                         stato_rata = Get_Stato_ServicePay(2, instalment_stato)
 
-                                        ' Instalments are matched by sale and expiry date only, as
-                                        ' in the first send, so rows with the same date end with
-                                        ' the last returned ID.
+                                        ' Each returned instalment goes to a row sent with its
+                                        ' expiry date, as in the first send.
+                                        IDRif = rateInviate.FirstOrDefault(Function(r) r.Value = instalmentdate_stato).Key
+                                        rateInviate.Remove(IDRif)
                                         strSQL = "UPDATE Gestione_Pagamenti " &
                                                 " SET ID_ServicePay=" & Num_SqlQ(instalmentId) &
                                                 ", Stato_ServicePay=" & Num_SqlQ(stato_rata) &
                                                 " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
                                                 " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) &
                                                 " AND Scadenza_Pagamento=" & Data_SqlQ(instalmentdate_stato) &
-                                                " AND Tipo_Integrazione=2"
+                                                " AND Tipo_Integrazione=2 AND ID=" & Num_SqlQ(IDRif)
                                         cmd2.CommandText = strSQL
                                         NumRec = cmd2.ExecuteNonQuery()
 

@@ -177,6 +177,7 @@ Partial Public Class Form1
                             'Create an array object 
                             Dim jsonArraySA As New List(Of Dictionary(Of String, Object))()
                             Dim objRecordSA As Dictionary(Of String, Object) = Nothing
+                            Dim rateInviate As New Dictionary(Of Long, Date)
                             'lista delle scadenze non ancora pagate di questa vendita
                             strSQL = " SELECT ID, Scadenza_Pagamento, Costo_Pagamento, ID_ServicePay, Stato_ServicePay " &
                                      " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
@@ -208,6 +209,7 @@ Partial Public Class Form1
                                 objRecordSA.Add("instalment_status", "PLANNED")
                                 'Save the JSON array  
                                 jsonArraySA.Add(objRecordSA)
+                                rateInviate.Add(IDRata, DataScad)
                             Loop
                             rec1.Close()
                             rec1 = Nothing
@@ -253,22 +255,23 @@ Partial Public Class Form1
                                              " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans)
                                     cmd2.CommandText = strSQL
                                     IDx = cmd2.ExecuteNonQuery()
-                                    ' Returned instalments are matched to local rows by sale and
-                                    ' expiry date, not by id. If two local instalments share a
-                                    ' date, both get the id and state of the last matching
-                                    ' response entry.
+                                    ' Each returned instalment goes to the first row sent with its
+                                    ' expiry date that has none yet, so rows sharing a date get
+                                    ' their own ids and rows not sent keep theirs.
                                     For IDx_trans = 0 To dynObj("data")("instalments").count - 1
                                         response_instalment_id = CLng(dynObj("data")("instalments")(IDx_trans)("instalment_id"))
                                         DataScad_SP = CDate(dynObj("data")("instalments")(IDx_trans)("expiry_date"))
                                         Stato_Pagamento = dynObj("data")("instalments")(IDx_trans)("instalment_status")
                                         stt_tras = Get_Stato_ServicePay(2, Stato_Pagamento)
+                                        IDRata = rateInviate.FirstOrDefault(Function(r) r.Value = DataScad_SP).Key
+                                        rateInviate.Remove(IDRata)
                                         strSQL = "UPDATE Gestione_Pagamenti " & _
                                                  " SET ID_ServicePay=" & Num_SqlQ(response_instalment_id) & _
                                                  ", Stato_ServicePay=" & Num_SqlQ(stt_tras) & _
                                                  " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
                                                  " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) &
                                                  " AND Scadenza_Pagamento=" & Data_SqlQ(DataScad_SP) &
-                                                 " AND Tipo_Integrazione=2"
+                                                 " AND Tipo_Integrazione=2 AND ID=" & Num_SqlQ(IDRata)
                                         cmd2.CommandText = strSQL
                                         IDx = cmd2.ExecuteNonQuery()
                                     Next
