@@ -252,19 +252,22 @@ Public Class DorveVexTests
         Assert.Equal(101, CInt(Scalar(db, "SELECT Cd_Transazione FROM wTmp_VenditeIncas")))
     End Sub
 
-    ' Sale 602's customer has no first name and the sale no integrated instalment: nothing of sale 601 goes with it.
+    ' Sale 602's customer has no first name, the sale no integrated instalment, and the sale it follows (600) no service
+    ' ID: nothing of sale 601 goes with it, nor its own service ID as the previous sale's.
     <Fact>
     Public Sub EachStagedSaleIsSentWithItsOwnValues()
         Rig()
         Sql(db, "INSERT INTO Anagrafica_Clienti (Codice_Cliente, Cognome, EMail) VALUES ('C3', 'Verdi', 'verdi@example.it')")
         AddSale(601, "C1", 0, 0, 0)
-        AddSale(602, "C3", 0, 0)
-        Sql(db, "INSERT INTO wTmp_VenditeIncas (Cd_Transazione) VALUES (601), (602)")
+        AddSale(600, "C1", 0, 0)
+        AddSale(602, "C3", 1, 650)
+        Sql(db, "INSERT INTO wTmp_VenditeIncas (Cd_Transazione, Cd_Intestazione) VALUES (601, 0), (602, 600)")
 
         Assert.Equal(0, Run("1 0"))
 
         Dim sent = Received()
         Assert.Equal(2, sent.Length)
+        Assert.StartsWith("POST /sale {""merchant_code"":", sent(1))
         Assert.Contains("""sale_amount"":0,""name"":"""",""surname"":""Verdi"",""instalments"":[]", sent(1))
     End Sub
 

@@ -223,6 +223,7 @@ Partial Public Class Form1
                             ' Sale IDRifIntr is linked as the previous sale with replace_sale "N",
                             ' while the refresh pass below sends "Y" to replace a sale.
                             If IDRifIntr > 0 Then
+                                ID_ServicePay = 0
                                 strSQL = "SELECT ID_ServicePay, Anagrafica_Intestazioni_FA.Merchant_ServicePay " &
                                         " FROM Gestione_Vendite INNER JOIN Anagrafica_Intestazioni_FA ON Gestione_Vendite.Cd_Intestazione=Anagrafica_Intestazioni_FA.Cd_Intestazione " &
                                         " WHERE Cd_Transazione=" & Num_SqlQ(IDRifIntr)
@@ -240,10 +241,9 @@ Partial Public Class Form1
                                 drT.Close()
                                 drT = Nothing
 
-                                ' If the lookup above returns no row, ID_ServicePay still holds
-                                ' the value read for the current sale, and that value is sent as
-                                ' previous_sale_id. Merchant_ServicePay is likewise replaced by
-                                ' the merchant of sale IDRifIntr when one is found.
+                                ' previous_sale_id is sent only when sale IDRifIntr has a service
+                                ' ID. Merchant_ServicePay is replaced by the merchant of sale
+                                ' IDRifIntr when one is found.
                                 If Not Nullo_Vuoto(ID_ServicePay) And ID_ServicePay <> 0 Then
                                     jsonDict.Add("previous_sale_id", CLng(ID_ServicePay))
                                     jsonDict.Add("replace_sale", "N")
