@@ -213,7 +213,8 @@ Public Class DorveVexTests
         Assert.Empty(Received())
     End Sub
 
-    ' Answers with success false: a token made with another secret (op 1), an unknown sale (op 2).
+    ' Answers with success false: a token made with another secret (op 1), an unknown sale (ops 2 and 6); and no answer
+    ' at all (op 6, the service stopped).
     <Fact>
     Public Sub ServiceErrorsAreLoggedAndLeaveTheRowsUnchanged()
         Rig()
@@ -232,6 +233,13 @@ Public Class DorveVexTests
         Assert.Contains("Errore: SALE04 Sale not found sale 777 is unknown", Log())
         Assert.Equal(1, CInt(Scalar(db, "SELECT Stato_ServicePay FROM Gestione_Vendite WHERE Cd_Transazione=102")))
         Assert.Equal(2, Received().Length)
+
+        Assert.Equal(255, Run("6 102"))
+        Assert.Contains("Errore: SALE04 Sale not found sale 777 is unknown - Transazione: 102", Log())
+        service.Kill()
+        service.WaitForExit()
+        Assert.Equal(255, Run("6 102"))
+        Assert.Equal(3, Received().Length)
     End Sub
 
     <Fact>

@@ -610,10 +610,10 @@ Partial Public Class Form1
                                 errMsg = jsonDecodeList("outcome")("message")
                                 descrizione_errore = jsonDecodeList("outcome")("description")
 
-                                ' A failed status read is only logged. Unlike the other paths it
-                                ' leaves the return value unchanged, and the loop moves on to the
-                                ' next sale.
+                                ' A failed status read is logged and sets -1, and the loop moves
+                                ' on to the next sale.
                                 WriteToFile(ToDate.ToString & " - Errore: " & codice_errore & " " & errMsg & " " & descrizione_errore & " - Transazione: " & IDRifR & vbCrLf, LogFile)
+                                Gestione_ServicePay = -1
                             Else
                                 salestatus = jsonDecodeList("data")("sale_status").ToString
                                 ' Stato_ServiceP holds the state staged for this row, so the sale
@@ -683,6 +683,8 @@ Partial Public Class Form1
                                 Next
                             End If
 
+                        Else
+                            Gestione_ServicePay = -1
                         End If
                         count += 1
 

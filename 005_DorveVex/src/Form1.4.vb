@@ -309,6 +309,7 @@ Partial Public Class Form1
                             Dim response_message As String = CStr(dynObj("outcome")("message"))
                             Dim response_description As String = CStr(dynObj("outcome")("description"))
                             WriteToFile(d2.ToString & " - Errore: " & response_code & " " & response_message & " " & response_description & " - Transazione: " & IDRifTrans & ControlChars.NewLine, LogFile)
+                            Gestione_ServicePay_old1 = -1
                         Else
                             'cambio stato
                             Dim jsonSerialiser As New JavaScriptSerializer()
@@ -465,6 +466,8 @@ Partial Public Class Form1
 
                                     End If
                                 End If
+                            Else
+                                Gestione_ServicePay_old1 = -1
                             End If
                         End If
                     Else
@@ -557,6 +560,7 @@ Partial Public Class Form1
                                 Dim response_message As String = CStr(dynObj("outcome")("message"))
                                 Dim response_description As String = CStr(dynObj("outcome")("description"))
                                 WriteToFile(d2.ToString & " - Errore: " & response_code & " " & response_message & " " & response_description & " - Transazione: " & IDTrans & ControlChars.NewLine, LogFile)
+                                Gestione_ServicePay_old1 = -1
                             Else
                                 Dim jsonSerialiser As New JavaScriptSerializer()
                                 Dim jsonArray As New List(Of Dictionary(Of String, Object))()
@@ -683,9 +687,13 @@ Partial Public Class Form1
                                             WriteToFile(d2.ToString & " - Errore: " & response_code & " " & response_message & " " & response_description & ControlChars.NewLine, LogFile)
                                             Gestione_ServicePay_old1 = -1
                                         End If
+                                    Else
+                                        Gestione_ServicePay_old1 = -1
                                     End If
                                 End If
                             End If 'ok lista della transazione
+                        Else
+                            Gestione_ServicePay_old1 = -1
                         End If
                         ' riga advances for every staged sale, including those whose request
                         ' failed.
