@@ -260,8 +260,8 @@ Public Class DorveVexTests
         Assert.Equal(101, CInt(Scalar(db, "SELECT Cd_Transazione FROM wTmp_VenditeIncas")))
     End Sub
 
-    ' Sale 602's customer has no first name, the sale no integrated instalment, and the sale it follows (600) no service
-    ' ID: nothing of sale 601 goes with it, nor its own service ID as the previous sale's.
+    ' Sale 602's customer has no first name, its company no merchant, the sale no integrated instalment, and the sale it
+    ' follows (600) no service ID: nothing of sale 601 goes with it, nor its own service ID as the previous sale's.
     <Fact>
     Public Sub EachStagedSaleIsSentWithItsOwnValues()
         Rig()
@@ -270,12 +270,14 @@ Public Class DorveVexTests
         AddSale(600, "C1", 0, 0)
         AddSale(602, "C3", 1, 650)
         Sql(db, "INSERT INTO wTmp_VenditeIncas (Cd_Transazione, Cd_Intestazione) VALUES (601, 0), (602, 600)")
+        Sql(db, "INSERT INTO Anagrafica_Intestazioni_FA (Cd_Intestazione) VALUES (2)")
+        Sql(db, "UPDATE Gestione_Vendite SET Cd_Intestazione=2 WHERE Cd_Transazione<>601")
 
         Assert.Equal(0, Run("1 0"))
 
         Dim sent = Received()
         Assert.Equal(2, sent.Length)
-        Assert.StartsWith("POST /sale {""merchant_code"":", sent(1))
+        Assert.StartsWith("POST /sale {""merchant_code"":""M0"",", sent(1))
         Assert.Contains("""sale_amount"":0,""name"":"""",""surname"":""Verdi"",""instalments"":[]", sent(1))
     End Sub
 

@@ -24,6 +24,7 @@ Partial Public Class Form1
         Dim saleid As Long, salestatus As String, risultato_stato As Integer
         Dim instalmentId As Long, instalmentdate_stato As Date, instalment_stato As String
         Dim stato_rata As Integer
+        Dim Merchant_Impostazioni As String = Merchant_ServicePay
 
         ' The function returns 0 when every step succeeds and -1 once any sale fails. A later
         ' success does not reset it, so -1 means at least one failure, not that nothing was done.
@@ -101,8 +102,7 @@ Partial Public Class Form1
                     ' dbConnection, which SqlClient allows only when the connection has
                     ' MultipleActiveResultSets enabled.
                     drR = adp.SelectCommand.ExecuteReader
-                    ' Only Merchant_ServicePay is not reset per sale: a NULL column or a missing
-                    ' row leaves the merchant of the previous sale, or the settings' merchant.
+                    ' Each sale starts from the settings' merchant, which a NULL column leaves.
                     Do While drR.Read
                         IDRifTrans = drR("Cd_Transazione")
                         IDRifIntr = drR("Cd_Intestazione")
@@ -117,6 +117,7 @@ Partial Public Class Form1
                         ImportoSaldo = 0
                         Cognome = ""
                         Nome = ""
+                        Merchant_ServicePay = Merchant_Impostazioni
 
                         '*** Lettura Dati della Vendita da Gestione_Vendite ***
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_ServicePay, Stato_ServicePay, Anagrafica_Intestazioni_FA.Merchant_ServicePay " &
@@ -733,6 +734,7 @@ Partial Public Class Form1
                         ImportoSaldo = 0
                         Cognome = ""
                         Nome = ""
+                        Merchant_ServicePay = Merchant_Impostazioni
 
                         '*** Lettura Dati della Vendita da Gestione_Vendite ***
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_ServicePay, Stato_ServicePay, Anagrafica_Intestazioni_FA.Merchant_ServicePay " &
