@@ -78,6 +78,13 @@ Partial Public Class Form1
                     Do While rec0.Read
                         IDRifTrans = rec0("Cd_Transazione")
                         flag_OK = True
+                        Codice_Cliente = ""
+                        Data_Transazione = Nothing
+                        DesVendita = ""
+                        ImportoVendita = 0
+                        Cognome_Cliente = ""
+                        Nome_Cliente = ""
+                        EMail_Cliente = ""
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_ServicePay, Stato_ServicePay " &
                                  " FROM Gestione_Vendite " &
                                  " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans)
@@ -109,8 +116,7 @@ Partial Public Class Form1
                         ' The sale amount is the sum of all integrated instalments, paid or not,
                         ' while only unpaid ones with a positive cost are sent below. For example,
                         ' 100 paid plus 50 and 50 open gives sale_amount 200 and two instalments
-                        ' of 50. If nothing matches, SUM is NULL and ImportoVendita keeps its
-                        ' value.
+                        ' of 50. If nothing matches, SUM is NULL and ImportoVendita stays 0.
                         strSQL = " SELECT SUM(Costo_Pagamento) AS Importo" &
                                  " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
                                  " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) &
