@@ -281,6 +281,22 @@ Public Class DorveVexTests
         Assert.Contains("""sale_amount"":0,""name"":"""",""surname"":""Verdi"",""instalments"":[]", sent(1))
     End Sub
 
+    ' In the program's own culture (it-IT, where amounts are rounded to the cent) a refund of -16.6667 goes out as -16.67.
+    <Fact>
+    Public Sub NegativeAmountsRoundAwayFromZero()
+        Rig()
+        AddSale(601, "C1", 0, 0)
+        Sql(db, "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Tipo_Scadenza, Scadenza_Pagamento, Costo_Pagamento, Pagato) VALUES (601, 1, @p0, -16.6667, 1)", New Date(2024, 4, 7))
+        Dim locale = Environment.GetEnvironmentVariable("LC_ALL")
+        Environment.SetEnvironmentVariable("LC_ALL", "it_IT.UTF-8")
+        Try
+            Assert.Equal(0, Run("1 601"))
+        Finally
+            Environment.SetEnvironmentVariable("LC_ALL", locale)
+        End Try
+        Assert.Contains("""sale_amount"":-16.67,", Received()(0))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If service IsNot Nothing AndAlso Not service.HasExited Then service.Kill()
     End Sub

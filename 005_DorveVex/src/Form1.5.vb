@@ -230,16 +230,16 @@ Partial Public Class Form1
                     If c3 < 5 Then
                         Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir + 2))
                     Else
-                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir + 2)) + 0.01
+                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir + 2)) + 0.01 * Math.Sign(Valore)
                     End If
                 Else
                     Dex = CInt(Mid(dopoVirgola, Posvir + 1, 2))
                     If Dex < 10 Then
                         Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1))
                     ElseIf Dex >= 10 And Dex < 60 Then
-                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1)) + 0.5
+                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1)) + 0.5 * Math.Sign(Valore)
                     Else
-                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1)) + 1
+                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1)) + Math.Sign(Valore)
                     End If
                 End If
             End If
