@@ -51,11 +51,11 @@ Partial Public Class Form1
             '*** Inizializzazione Data Epoch ***
             ToUnixEpochDate = New Date(1970, 1, 1)
             ToDate = Date.Now
-            Dim ts As TimeSpan = ToDate - ToUnixEpochDate
-            ' This is the number of milliseconds since 1970-01-01, measured from Date.Now, which
-            ' is local time rather than UTC; a span of 90 seconds gives 90000. The token built
-            ' from it is computed once and reused for every request of this call, so a long batch
-            ' sends all its requests with the same timestamp.
+            Dim ts As TimeSpan = ToDate.ToUniversalTime - ToUnixEpochDate
+            ' This is the number of milliseconds since 1970-01-01 UTC, measured from Date.Now in
+            ' UTC; a span of 90 seconds gives 90000. The token built from it is computed once and
+            ' reused for every request of this call, so a long batch sends all its requests with
+            ' the same timestamp.
             Timestamp = CULng(Math.Round(ts.TotalMilliseconds))
 
             '*** Calcolo Token di Sicurezza ***

@@ -20,7 +20,7 @@ Partial Public Class Form1
 
             Dim DateTimeNow As New DateTime(1970, 1, 1)
             Dim DateTimeNow2 As DateTime = DateTime.Now
-            Dim UNIXTime As TimeSpan = DateTimeNow2 - DateTimeNow
+            Dim UNIXTime As TimeSpan = DateTimeNow2.ToUniversalTime - DateTimeNow
             TimeUnixMs = CULng(Math.Round(UNIXTime.TotalMilliseconds))
 
             ' The token is the API key, "?" and the millisecond timestamp, encrypted with the

@@ -40,11 +40,10 @@ Partial Public Class Form1
             d2 = Date.Now
             Dim intervallo As TimeSpan
             Dim url As String
-            intervallo = d2 - d1
+            intervallo = d2.ToUniversalTime - d1
             Dim SafeaPayToken As Long
-            ' Whole milliseconds since 1970-01-01 counted from local time, because Date.Now is
-            ' local. For example, 2.5 s after that instant gives 2500, so the token is built from
-            ' "key?2500".
+            ' Whole milliseconds since 1970-01-01 UTC, counted from Date.Now in UTC. For example,
+            ' 2.5 s after that instant gives 2500, so the token is built from "key?2500".
             SafeaPayToken = CULng(Math.Round(intervallo.TotalMilliseconds))
             ' The token is rebuilt on every call and used for all requests made in it. d2 also
             ' stamps every log line written by this call, so all lines of one batch share one
