@@ -24,7 +24,7 @@ Partial Public Class Form1
             If (ex.InnerException IsNot Nothing) Then
                 Console.WriteLine()
                 Console.WriteLine(ex.InnerException.Message)
-                Console.Write(ex.StackTrace)
+                Console.Write(ex.InnerException.StackTrace)
             End If
         Catch ex As Exception         'Unknown Exception
             Console.WriteLine(ex.Message)
@@ -32,7 +32,7 @@ Partial Public Class Form1
             If (ex.InnerException IsNot Nothing) Then
                 Console.WriteLine()
                 Console.WriteLine(ex.InnerException.Message)
-                Console.Write(ex.StackTrace)
+                Console.Write(ex.InnerException.StackTrace)
             End If
         Finally
             If sw IsNot Nothing Then
@@ -246,6 +246,7 @@ Partial Public Class Form1
 
         Catch ex As System.Exception
             WriteToFile(Date.Now.ToString + " - Errore funzione " + System.Reflection.MethodBase.GetCurrentMethod().ToString() + ": " + ex.Message + vbNewLine, LogFile)
+            Throw
         End Try
     End Function
     Private Function Get_Stato_ServicePay(op As Integer, DesStato As String) As Integer
@@ -355,6 +356,7 @@ Partial Public Class Form1
 
             Catch ex As System.Exception
                 WriteToFile(Date.Now.ToString + " - Errore funzione " + System.Reflection.MethodBase.GetCurrentMethod().ToString() + ": " + ex.Message + vbNewLine, LogFile)
+                Throw
             End Try
         End Using
 
@@ -440,7 +442,7 @@ Partial Public Class Form1
 
             Catch ex As System.Exception
                 WriteToFile(Date.Now.ToString + " - Errore funzione " + System.Reflection.MethodBase.GetCurrentMethod().ToString() + ": " + ex.Message + vbNewLine, LogFile)
-
+                Throw
             End Try
         End Using
     End Function
