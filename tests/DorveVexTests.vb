@@ -78,6 +78,8 @@ Public Class DorveVexTests
         Rig()
         AddSale(101, "C1", 0, 0, 0, 0)
         Sql(db, "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Tipo_Scadenza, Scadenza_Pagamento, Costo_Pagamento, Pagato) VALUES (101, 2, @p0, 30, 0)", New Date(2024, 4, 1))
+        ' a second instalment due on 7 May, and one of 7 April already paid
+        Sql(db, "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Tipo_Scadenza, Scadenza_Pagamento, Costo_Pagamento, Pagato) VALUES (101, 1, @p0, 20, 0), (101, 1, @p1, 40, 1)", New Date(2024, 5, 7), New Date(2024, 4, 7))
         AddSale(102, "C1", 0, 0, 0)
         Sql(db, "INSERT INTO wTmp_VenditeIncas (Cd_Transazione) VALUES (102)")
 
@@ -88,18 +90,18 @@ Public Class DorveVexTests
         Dim sent = Received()
         Assert.Single(sent)
         Assert.StartsWith("POST /sale {", sent(0))
-        Assert.Contains("""merchant_code"":""M1"",""customer_email"":""mario@example.it"",""service"":""Corso 101 "",""sale_date"":""2024-03-07"",""sale_amount"":100,""name"":""Mario"",""surname"":""Rossi""", sent(0))
-        Assert.Contains("""instalments"":[{""instalment_id"":"""",""amount"":50,""expiry_date"":""2024-04-07""},{""instalment_id"":"""",""amount"":50,""expiry_date"":""2024-05-07""}]", sent(0))
+        Assert.Contains("""merchant_code"":""M1"",""customer_email"":""mario@example.it"",""service"":""Corso 101 "",""sale_date"":""2024-03-07"",""sale_amount"":160,""name"":""Mario"",""surname"":""Rossi""", sent(0))
+        Assert.Contains("""instalments"":[{""instalment_id"":"""",""amount"":50,""expiry_date"":""2024-04-07""},{""instalment_id"":"""",""amount"":50,""expiry_date"":""2024-05-07""},{""instalment_id"":"""",""amount"":20,""expiry_date"":""2024-05-07""}]", sent(0))
         Dim id = CLng(Scalar(db, "SELECT ID_ServicePay FROM Gestione_Vendite WHERE Cd_Transazione=101"))
         Dim sale = ServiceSale(id)
         Assert.Equal(1, CInt(Scalar(db, "SELECT Stato_ServicePay FROM Gestione_Vendite WHERE Cd_Transazione=101")))
         For Each inst In sale("instalments")
-            Dim r = Row("Cd_Transazione=101 AND Scadenza_Pagamento=@p0", CDate(inst("expiry_date")))
+            Dim r = Row("Cd_Transazione=101 AND Scadenza_Pagamento=@p0 AND Costo_Pagamento=@p1", CDate(inst("expiry_date")), CDec(inst("amount")))
             Assert.Equal(CLng(inst("instalment_id")), CLng(r("ID_ServicePay")))
             Assert.Equal(1, CInt(r("Stato_ServicePay")))
         Next
         Assert.Equal(0, CInt(Scalar(db, "SELECT Count(*) FROM wTmp_VenditeIncas")))
-        Assert.True(IsDBNull(Scalar(db, "SELECT ID_ServicePay FROM Gestione_Pagamenti WHERE Tipo_Scadenza=2")))
+        Assert.Equal(0, CInt(Scalar(db, "SELECT Count(ID_ServicePay) FROM Gestione_Pagamenti WHERE Tipo_Scadenza=2 OR Pagato=1")))
     End Sub
 
     <Fact>
@@ -211,7 +213,8 @@ Public Class DorveVexTests
         Assert.Empty(Received())
     End Sub
 
-    ' Answers with success false: a token made with another secret (op 1), an unknown sale (op 2).
+    ' Answers with success false: a token made with another secret (op 1), an unknown sale (ops 2 and 6); and no answer
+    ' at all (op 6, the service stopped).
     <Fact>
     Public Sub ServiceErrorsAreLoggedAndLeaveTheRowsUnchanged()
         Rig()
@@ -230,6 +233,13 @@ Public Class DorveVexTests
         Assert.Contains("Errore: SALE04 Sale not found sale 777 is unknown", Log())
         Assert.Equal(1, CInt(Scalar(db, "SELECT Stato_ServicePay FROM Gestione_Vendite WHERE Cd_Transazione=102")))
         Assert.Equal(2, Received().Length)
+
+        Assert.Equal(255, Run("6 102"))
+        Assert.Contains("Errore: SALE04 Sale not found sale 777 is unknown - Transazione: 102", Log())
+        service.Kill()
+        service.WaitForExit()
+        Assert.Equal(255, Run("6 102"))
+        Assert.Equal(3, Received().Length)
     End Sub
 
     <Fact>
@@ -250,20 +260,41 @@ Public Class DorveVexTests
         Assert.Equal(101, CInt(Scalar(db, "SELECT Cd_Transazione FROM wTmp_VenditeIncas")))
     End Sub
 
-    ' Sale 602's customer has no first name and the sale no integrated instalment: nothing of sale 601 goes with it.
+    ' Sale 602's customer has no first name, its company no merchant, the sale no integrated instalment, and the sale it
+    ' follows (600) no service ID: nothing of sale 601 goes with it, nor its own service ID as the previous sale's.
     <Fact>
     Public Sub EachStagedSaleIsSentWithItsOwnValues()
         Rig()
         Sql(db, "INSERT INTO Anagrafica_Clienti (Codice_Cliente, Cognome, EMail) VALUES ('C3', 'Verdi', 'verdi@example.it')")
         AddSale(601, "C1", 0, 0, 0)
-        AddSale(602, "C3", 0, 0)
-        Sql(db, "INSERT INTO wTmp_VenditeIncas (Cd_Transazione) VALUES (601), (602)")
+        AddSale(600, "C1", 0, 0)
+        AddSale(602, "C3", 1, 650)
+        Sql(db, "INSERT INTO wTmp_VenditeIncas (Cd_Transazione, Cd_Intestazione) VALUES (601, 0), (602, 600)")
+        Sql(db, "INSERT INTO Anagrafica_Intestazioni_FA (Cd_Intestazione) VALUES (2)")
+        Sql(db, "UPDATE Gestione_Vendite SET Cd_Intestazione=2 WHERE Cd_Transazione<>601")
 
         Assert.Equal(0, Run("1 0"))
 
         Dim sent = Received()
         Assert.Equal(2, sent.Length)
+        Assert.StartsWith("POST /sale {""merchant_code"":""M0"",", sent(1))
         Assert.Contains("""sale_amount"":0,""name"":"""",""surname"":""Verdi"",""instalments"":[]", sent(1))
+    End Sub
+
+    ' In the program's own culture (it-IT, where amounts are rounded to the cent) a refund of -16.6667 goes out as -16.67.
+    <Fact>
+    Public Sub NegativeAmountsRoundAwayFromZero()
+        Rig()
+        AddSale(601, "C1", 0, 0)
+        Sql(db, "INSERT INTO Gestione_Pagamenti (Cd_Transazione, Tipo_Scadenza, Scadenza_Pagamento, Costo_Pagamento, Pagato) VALUES (601, 1, @p0, -16.6667, 1)", New Date(2024, 4, 7))
+        Dim locale = Environment.GetEnvironmentVariable("LC_ALL")
+        Environment.SetEnvironmentVariable("LC_ALL", "it_IT.UTF-8")
+        Try
+            Assert.Equal(0, Run("1 601"))
+        Finally
+            Environment.SetEnvironmentVariable("LC_ALL", locale)
+        End Try
+        Assert.Contains("""sale_amount"":-16.67,", Received()(0))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -24,6 +24,7 @@ Partial Public Class Form1
         Dim saleid As Long, salestatus As String, risultato_stato As Integer
         Dim instalmentId As Long, instalmentdate_stato As Date, instalment_stato As String
         Dim stato_rata As Integer
+        Dim Merchant_Impostazioni As String = Merchant_ServicePay
 
         ' The function returns 0 when every step succeeds and -1 once any sale fails. A later
         ' success does not reset it, so -1 means at least one failure, not that nothing was done.
@@ -50,11 +51,11 @@ Partial Public Class Form1
             '*** Inizializzazione Data Epoch ***
             ToUnixEpochDate = New Date(1970, 1, 1)
             ToDate = Date.Now
-            Dim ts As TimeSpan = ToDate - ToUnixEpochDate
-            ' This is the number of milliseconds since 1970-01-01, measured from Date.Now, which
-            ' is local time rather than UTC; a span of 90 seconds gives 90000. The token built
-            ' from it is computed once and reused for every request of this call, so a long batch
-            ' sends all its requests with the same timestamp.
+            Dim ts As TimeSpan = ToDate.ToUniversalTime - ToUnixEpochDate
+            ' This is the number of milliseconds since 1970-01-01 UTC, measured from Date.Now in
+            ' UTC; a span of 90 seconds gives 90000. The token built from it is computed once and
+            ' reused for every request of this call, so a long batch sends all its requests with
+            ' the same timestamp.
             Timestamp = CULng(Math.Round(ts.TotalMilliseconds))
 
             '*** Calcolo Token di Sicurezza ***
@@ -101,8 +102,7 @@ Partial Public Class Form1
                     ' dbConnection, which SqlClient allows only when the connection has
                     ' MultipleActiveResultSets enabled.
                     drR = adp.SelectCommand.ExecuteReader
-                    ' Only Merchant_ServicePay is not reset per sale: a NULL column or a missing
-                    ' row leaves the merchant of the previous sale, or the settings' merchant.
+                    ' Each sale starts from the settings' merchant, which a NULL column leaves.
                     Do While drR.Read
                         IDRifTrans = drR("Cd_Transazione")
                         IDRifIntr = drR("Cd_Intestazione")
@@ -117,6 +117,7 @@ Partial Public Class Form1
                         ImportoSaldo = 0
                         Cognome = ""
                         Nome = ""
+                        Merchant_ServicePay = Merchant_Impostazioni
 
                         '*** Lettura Dati della Vendita da Gestione_Vendite ***
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_ServicePay, Stato_ServicePay, Anagrafica_Intestazioni_FA.Merchant_ServicePay " &
@@ -223,6 +224,7 @@ Partial Public Class Form1
                             ' Sale IDRifIntr is linked as the previous sale with replace_sale "N",
                             ' while the refresh pass below sends "Y" to replace a sale.
                             If IDRifIntr > 0 Then
+                                ID_ServicePay = 0
                                 strSQL = "SELECT ID_ServicePay, Anagrafica_Intestazioni_FA.Merchant_ServicePay " &
                                         " FROM Gestione_Vendite INNER JOIN Anagrafica_Intestazioni_FA ON Gestione_Vendite.Cd_Intestazione=Anagrafica_Intestazioni_FA.Cd_Intestazione " &
                                         " WHERE Cd_Transazione=" & Num_SqlQ(IDRifIntr)
@@ -240,10 +242,9 @@ Partial Public Class Form1
                                 drT.Close()
                                 drT = Nothing
 
-                                ' If the lookup above returns no row, ID_ServicePay still holds
-                                ' the value read for the current sale, and that value is sent as
-                                ' previous_sale_id. Merchant_ServicePay is likewise replaced by
-                                ' the merchant of sale IDRifIntr when one is found.
+                                ' previous_sale_id is sent only when sale IDRifIntr has a service
+                                ' ID. Merchant_ServicePay is replaced by the merchant of sale
+                                ' IDRifIntr when one is found.
                                 If Not Nullo_Vuoto(ID_ServicePay) And ID_ServicePay <> 0 Then
                                     jsonDict.Add("previous_sale_id", CLng(ID_ServicePay))
                                     jsonDict.Add("replace_sale", "N")
@@ -261,6 +262,7 @@ Partial Public Class Form1
 
                             Dim subjsonList = New List(Of Dictionary(Of String, Object))
                             Dim subjsonDict As Dictionary(Of String, Object) = Nothing
+                            Dim rateInviate As New Dictionary(Of Long, Date)
 
                             '*** Riepilogo Pagamenti ***
                             strSQL = " SELECT ID, Scadenza_Pagamento, Costo_Pagamento, ID_ServicePay, Stato_ServicePay " &
@@ -301,6 +303,7 @@ Partial Public Class Form1
                                 subjsonDict.Add("amount", Conversione_Euro_Dett(ImportoRata, 0))   ' importo della rata rappresentato in centesimi di Euro
                                 subjsonDict.Add("expiry_date", Format(Data_Scadenza, "yyyy-MM-dd"))  ' data scadenza della rata nel formato AAAA-MM-GG
                                 subjsonList.Add(subjsonDict)
+                                rateInviate.Add(IDRif, Data_Scadenza)
 
                             Loop
                             drT.Close()
@@ -367,18 +370,18 @@ Partial Public Class Form1
 
                                         stato_rata = Get_Stato_ServicePay(2, instalment_stato)
 
-                                        ' Returned instalments are matched to local rows by sale
-                                        ' and expiry date only. Rows sharing an expiry date all
-                                        ' end with the ID and state of the last instalment
-                                        ' returned for that date, and paid rows with that date are
-                                        ' updated too.
+                                        ' Each returned instalment goes to the first row sent with
+                                        ' its expiry date that has none yet, so rows sharing a date
+                                        ' get their own IDs and rows not sent keep theirs.
+                                        IDRif = rateInviate.FirstOrDefault(Function(r) r.Value = instalmentdate_stato).Key
+                                        rateInviate.Remove(IDRif)
                                         strSQL = "UPDATE Gestione_Pagamenti " &
                                                 " SET ID_ServicePay=" & Num_SqlQ(instalmentId) &
                                                 ", Stato_ServicePay=" & Num_SqlQ(stato_rata) &
                                                 " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
                                                 " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) &
                                                 " AND Scadenza_Pagamento=" & Data_SqlQ(instalmentdate_stato) &
-                                                " AND Tipo_Integrazione=2"
+                                                " AND Tipo_Integrazione=2 AND ID=" & Num_SqlQ(IDRif)
                                         cmd2.CommandText = strSQL
                                         NumRec = cmd2.ExecuteNonQuery()
 
@@ -608,10 +611,10 @@ Partial Public Class Form1
                                 errMsg = jsonDecodeList("outcome")("message")
                                 descrizione_errore = jsonDecodeList("outcome")("description")
 
-                                ' A failed status read is only logged. Unlike the other paths it
-                                ' leaves the return value unchanged, and the loop moves on to the
-                                ' next sale.
+                                ' A failed status read is logged and sets -1, and the loop moves
+                                ' on to the next sale.
                                 WriteToFile(ToDate.ToString & " - Errore: " & codice_errore & " " & errMsg & " " & descrizione_errore & " - Transazione: " & IDRifR & vbCrLf, LogFile)
+                                Gestione_ServicePay = -1
                             Else
                                 salestatus = jsonDecodeList("data")("sale_status").ToString
                                 ' Stato_ServiceP holds the state staged for this row, so the sale
@@ -681,6 +684,8 @@ Partial Public Class Form1
                                 Next
                             End If
 
+                        Else
+                            Gestione_ServicePay = -1
                         End If
                         count += 1
 
@@ -729,6 +734,7 @@ Partial Public Class Form1
                         ImportoSaldo = 0
                         Cognome = ""
                         Nome = ""
+                        Merchant_ServicePay = Merchant_Impostazioni
 
                         '*** Lettura Dati della Vendita da Gestione_Vendite ***
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_ServicePay, Stato_ServicePay, Anagrafica_Intestazioni_FA.Merchant_ServicePay " &
@@ -840,6 +846,7 @@ Partial Public Class Form1
 
                             Dim subjsonList = New List(Of Dictionary(Of String, Object))
                             Dim subjsonDict As Dictionary(Of String, Object) = Nothing
+                            Dim rateInviate As New Dictionary(Of Long, Date)
 
                             '*** Riepilogo Pagamenti ***
                             strSQL = " SELECT ID, Scadenza_Pagamento, Costo_Pagamento, ID_ServicePay, Stato_ServicePay " &
@@ -876,6 +883,7 @@ Partial Public Class Form1
                                 subjsonDict.Add("amount", Conversione_Euro_Dett(ImportoRata, 0))   ' importo della rata rappresentato in centesimi di Euro
                                 subjsonDict.Add("expiry_date", Format(Data_Scadenza, "yyyy-MM-dd"))  ' data scadenza della rata nel formato AAAA-MM-GG
                                 subjsonList.Add(subjsonDict)
+                                rateInviate.Add(IDRif, Data_Scadenza)
 
                             Loop
                             drT.Close()
@@ -938,16 +946,17 @@ Partial Public Class Form1
 
                                         stato_rata = Get_Stato_ServicePay(2, instalment_stato)
 
-                                        ' Instalments are matched by sale and expiry date only, as
-                                        ' in the first send, so rows with the same date end with
-                                        ' the last returned ID.
+                                        ' Each returned instalment goes to a row sent with its
+                                        ' expiry date, as in the first send.
+                                        IDRif = rateInviate.FirstOrDefault(Function(r) r.Value = instalmentdate_stato).Key
+                                        rateInviate.Remove(IDRif)
                                         strSQL = "UPDATE Gestione_Pagamenti " &
                                                 " SET ID_ServicePay=" & Num_SqlQ(instalmentId) &
                                                 ", Stato_ServicePay=" & Num_SqlQ(stato_rata) &
                                                 " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
                                                 " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) &
                                                 " AND Scadenza_Pagamento=" & Data_SqlQ(instalmentdate_stato) &
-                                                " AND Tipo_Integrazione=2"
+                                                " AND Tipo_Integrazione=2 AND ID=" & Num_SqlQ(IDRif)
                                         cmd2.CommandText = strSQL
                                         NumRec = cmd2.ExecuteNonQuery()
 

@@ -40,11 +40,10 @@ Partial Public Class Form1
             d2 = Date.Now
             Dim intervallo As TimeSpan
             Dim url As String
-            intervallo = d2 - d1
+            intervallo = d2.ToUniversalTime - d1
             Dim SafeaPayToken As Long
-            ' Whole milliseconds since 1970-01-01 counted from local time, because Date.Now is
-            ' local. For example, 2.5 s after that instant gives 2500, so the token is built from
-            ' "key?2500".
+            ' Whole milliseconds since 1970-01-01 UTC, counted from Date.Now in UTC. For example,
+            ' 2.5 s after that instant gives 2500, so the token is built from "key?2500".
             SafeaPayToken = CULng(Math.Round(intervallo.TotalMilliseconds))
             ' The token is rebuilt on every call and used for all requests made in it. d2 also
             ' stamps every log line written by this call, so all lines of one batch share one
@@ -78,6 +77,13 @@ Partial Public Class Form1
                     Do While rec0.Read
                         IDRifTrans = rec0("Cd_Transazione")
                         flag_OK = True
+                        Codice_Cliente = ""
+                        Data_Transazione = Nothing
+                        DesVendita = ""
+                        ImportoVendita = 0
+                        Cognome_Cliente = ""
+                        Nome_Cliente = ""
+                        EMail_Cliente = ""
                         strSQL = "SELECT Codice_Cliente, Data_Transazione, DesVendita, ID_ServicePay, Stato_ServicePay " &
                                  " FROM Gestione_Vendite " &
                                  " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans)
@@ -109,8 +115,7 @@ Partial Public Class Form1
                         ' The sale amount is the sum of all integrated instalments, paid or not,
                         ' while only unpaid ones with a positive cost are sent below. For example,
                         ' 100 paid plus 50 and 50 open gives sale_amount 200 and two instalments
-                        ' of 50. If nothing matches, SUM is NULL and ImportoVendita keeps its
-                        ' value.
+                        ' of 50. If nothing matches, SUM is NULL and ImportoVendita stays 0.
                         strSQL = " SELECT SUM(Costo_Pagamento) AS Importo" &
                                  " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
                                  " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) &
@@ -177,6 +182,7 @@ Partial Public Class Form1
                             'Create an array object 
                             Dim jsonArraySA As New List(Of Dictionary(Of String, Object))()
                             Dim objRecordSA As Dictionary(Of String, Object) = Nothing
+                            Dim rateInviate As New Dictionary(Of Long, Date)
                             'lista delle scadenze non ancora pagate di questa vendita
                             strSQL = " SELECT ID, Scadenza_Pagamento, Costo_Pagamento, ID_ServicePay, Stato_ServicePay " &
                                      " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
@@ -208,6 +214,7 @@ Partial Public Class Form1
                                 objRecordSA.Add("instalment_status", "PLANNED")
                                 'Save the JSON array  
                                 jsonArraySA.Add(objRecordSA)
+                                rateInviate.Add(IDRata, DataScad)
                             Loop
                             rec1.Close()
                             rec1 = Nothing
@@ -253,22 +260,23 @@ Partial Public Class Form1
                                              " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans)
                                     cmd2.CommandText = strSQL
                                     IDx = cmd2.ExecuteNonQuery()
-                                    ' Returned instalments are matched to local rows by sale and
-                                    ' expiry date, not by id. If two local instalments share a
-                                    ' date, both get the id and state of the last matching
-                                    ' response entry.
+                                    ' Each returned instalment goes to the first row sent with its
+                                    ' expiry date that has none yet, so rows sharing a date get
+                                    ' their own ids and rows not sent keep theirs.
                                     For IDx_trans = 0 To dynObj("data")("instalments").count - 1
                                         response_instalment_id = CLng(dynObj("data")("instalments")(IDx_trans)("instalment_id"))
                                         DataScad_SP = CDate(dynObj("data")("instalments")(IDx_trans)("expiry_date"))
                                         Stato_Pagamento = dynObj("data")("instalments")(IDx_trans)("instalment_status")
                                         stt_tras = Get_Stato_ServicePay(2, Stato_Pagamento)
+                                        IDRata = rateInviate.FirstOrDefault(Function(r) r.Value = DataScad_SP).Key
+                                        rateInviate.Remove(IDRata)
                                         strSQL = "UPDATE Gestione_Pagamenti " & _
                                                  " SET ID_ServicePay=" & Num_SqlQ(response_instalment_id) & _
                                                  ", Stato_ServicePay=" & Num_SqlQ(stt_tras) & _
                                                  " FROM Gestione_Pagamenti INNER JOIN Tabella_Pagamento ON Gestione_Pagamenti.Tipo_Scadenza = Tabella_Pagamento.Cd_Pagamento " &
                                                  " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) &
                                                  " AND Scadenza_Pagamento=" & Data_SqlQ(DataScad_SP) &
-                                                 " AND Tipo_Integrazione=2"
+                                                 " AND Tipo_Integrazione=2 AND ID=" & Num_SqlQ(IDRata)
                                         cmd2.CommandText = strSQL
                                         IDx = cmd2.ExecuteNonQuery()
                                     Next
@@ -306,6 +314,7 @@ Partial Public Class Form1
                             Dim response_message As String = CStr(dynObj("outcome")("message"))
                             Dim response_description As String = CStr(dynObj("outcome")("description"))
                             WriteToFile(d2.ToString & " - Errore: " & response_code & " " & response_message & " " & response_description & " - Transazione: " & IDRifTrans & ControlChars.NewLine, LogFile)
+                            Gestione_ServicePay_old1 = -1
                         Else
                             'cambio stato
                             Dim jsonSerialiser As New JavaScriptSerializer()
@@ -462,6 +471,8 @@ Partial Public Class Form1
 
                                     End If
                                 End If
+                            Else
+                                Gestione_ServicePay_old1 = -1
                             End If
                         End If
                     Else
@@ -554,6 +565,7 @@ Partial Public Class Form1
                                 Dim response_message As String = CStr(dynObj("outcome")("message"))
                                 Dim response_description As String = CStr(dynObj("outcome")("description"))
                                 WriteToFile(d2.ToString & " - Errore: " & response_code & " " & response_message & " " & response_description & " - Transazione: " & IDTrans & ControlChars.NewLine, LogFile)
+                                Gestione_ServicePay_old1 = -1
                             Else
                                 Dim jsonSerialiser As New JavaScriptSerializer()
                                 Dim jsonArray As New List(Of Dictionary(Of String, Object))()
@@ -680,9 +692,13 @@ Partial Public Class Form1
                                             WriteToFile(d2.ToString & " - Errore: " & response_code & " " & response_message & " " & response_description & ControlChars.NewLine, LogFile)
                                             Gestione_ServicePay_old1 = -1
                                         End If
+                                    Else
+                                        Gestione_ServicePay_old1 = -1
                                     End If
                                 End If
                             End If 'ok lista della transazione
+                        Else
+                            Gestione_ServicePay_old1 = -1
                         End If
                         ' riga advances for every staged sale, including those whose request
                         ' failed.

@@ -24,7 +24,7 @@ Partial Public Class Form1
             If (ex.InnerException IsNot Nothing) Then
                 Console.WriteLine()
                 Console.WriteLine(ex.InnerException.Message)
-                Console.Write(ex.StackTrace)
+                Console.Write(ex.InnerException.StackTrace)
             End If
         Catch ex As Exception         'Unknown Exception
             Console.WriteLine(ex.Message)
@@ -32,7 +32,7 @@ Partial Public Class Form1
             If (ex.InnerException IsNot Nothing) Then
                 Console.WriteLine()
                 Console.WriteLine(ex.InnerException.Message)
-                Console.Write(ex.StackTrace)
+                Console.Write(ex.InnerException.StackTrace)
             End If
         Finally
             If sw IsNot Nothing Then
@@ -230,22 +230,23 @@ Partial Public Class Form1
                     If c3 < 5 Then
                         Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir + 2))
                     Else
-                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir + 2)) + 0.01
+                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir + 2)) + 0.01 * Math.Sign(Valore)
                     End If
                 Else
                     Dex = CInt(Mid(dopoVirgola, Posvir + 1, 2))
                     If Dex < 10 Then
                         Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1))
                     ElseIf Dex >= 10 And Dex < 60 Then
-                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1)) + 0.5
+                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1)) + 0.5 * Math.Sign(Valore)
                     Else
-                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1)) + 1
+                        Conversione_Euro_Dett = CDbl(Microsoft.VisualBasic.Left(dopoVirgola, Posvir - 1)) + Math.Sign(Valore)
                     End If
                 End If
             End If
 
         Catch ex As System.Exception
             WriteToFile(Date.Now.ToString + " - Errore funzione " + System.Reflection.MethodBase.GetCurrentMethod().ToString() + ": " + ex.Message + vbNewLine, LogFile)
+            Throw
         End Try
     End Function
     Private Function Get_Stato_ServicePay(op As Integer, DesStato As String) As Integer
@@ -355,6 +356,7 @@ Partial Public Class Form1
 
             Catch ex As System.Exception
                 WriteToFile(Date.Now.ToString + " - Errore funzione " + System.Reflection.MethodBase.GetCurrentMethod().ToString() + ": " + ex.Message + vbNewLine, LogFile)
+                Throw
             End Try
         End Using
 
@@ -440,7 +442,7 @@ Partial Public Class Form1
 
             Catch ex As System.Exception
                 WriteToFile(Date.Now.ToString + " - Errore funzione " + System.Reflection.MethodBase.GetCurrentMethod().ToString() + ": " + ex.Message + vbNewLine, LogFile)
-
+                Throw
             End Try
         End Using
     End Function
