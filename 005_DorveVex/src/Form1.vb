@@ -100,34 +100,30 @@ Partial Public Class Form1
 
         ' Arguments are positional and index 0 is the executable path. Missing trailing
         ' arguments keep their defaults, Nothing or 0.
-        Try
-            For i As Integer = 1 To UBound(ArgV)
-                Select Case i
-                    Case 1
-                        db_server = ArgV(i)
-                    Case 2
-                        db_name = ArgV(i)
-                    Case 3
-                        ' The number arguments are converted to Long here; one that is not a number
-                        ' is refused below, as a missing server is.
-                        azione = ArgV(i)
-                    Case 4
-                        IDNegozio = ArgV(i)
-                    Case 5
-                        IDListino = ArgV(i)
-                    Case 6
-                        IDFornitore = ArgV(i)
-                    Case 7
-                        db_User = ArgV(i)
-                    Case 8
-                        db_Password = ArgV(i)
-                    Case 9
-                        ID_Sessione = ArgV(i)
-                End Select
-            Next
-        Catch exA As InvalidCastException
-            db_server = Nothing
-        End Try
+        For i As Integer = 1 To UBound(ArgV)
+            Select Case i
+                Case 1
+                    db_server = ArgV(i)
+                Case 2
+                    db_name = ArgV(i)
+                Case 3
+                    ' The action number is converted to Long here, before the Try block below
+                    ' begins.
+                    azione = ArgV(i)
+                Case 4
+                    IDNegozio = ArgV(i)
+                Case 5
+                    IDListino = ArgV(i)
+                Case 6
+                    IDFornitore = ArgV(i)
+                Case 7
+                    db_User = ArgV(i)
+                Case 8
+                    db_Password = ArgV(i)
+                Case 9
+                    ID_Sessione = ArgV(i)
+            End Select
+        Next
 
         If Nullo_Vuoto(db_server) = True Or Nullo_Vuoto(db_name) = True Or Nullo_Vuoto(azione) = True Or Nullo_Vuoto((IDNegozio)) = True Then
             WriteToFile(Now.ToString & " - " & "Impossibile avviare TO.M.M.YS. Pay." & vbCrLf, Application.StartupPath + "\" + LogFile)
