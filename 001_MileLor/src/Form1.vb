@@ -39,8 +39,6 @@ Public Class Form1
 
         args = Environment.GetCommandLineArgs()
 
-        args = Environment.GetCommandLineArgs
-
         ' The arguments are server, database and mode (1 builds XML; 2 builds, validates and
         ' sends; 3 refreshes status). Index 0 is the executable path, and extra arguments are
         ' ignored.
