@@ -239,8 +239,8 @@ Public Class Form1
         Dim FileOutput As String
         Dim Invoiced As Boolean
         Dim Resp_FE As Boolean
-        Dim Errore_Validate As Boolean
-        Dim Errore_IO As Boolean
+        Dim Validazione_OK As Boolean
+        Dim Invio_OK As Boolean
         Dim MsgDati As String
         Dim strMess As String
         Dim StrSql As String
@@ -1069,13 +1069,11 @@ Public Class Form1
                         dbReaderAux = Nothing
                     End If
 
-                    ' The per-invoice flags start True and turn False on failure. Errore_Validate
-                    ' and Errore_IO therefore mean "no validation error" and "no send error" while
-                    ' they are True.
+                    ' The per-invoice flags start True and turn False on failure.
                     Invoiced = True
                     Resp_FE = True
-                    Errore_Validate = True
-                    Errore_IO = True
+                    Validazione_OK = True
+                    Invio_OK = True
                     Errore_FE = Nothing
                     DataAgg = Nothing
                     ID_FE = 0
@@ -1667,13 +1665,13 @@ Public Class Form1
                                 ' call.
                                 WebTec.FAE_Verify(FileOutput, "")
                                 If Not Nullo_Vuoto(WebTec.Error) Then
-                                    Errore_Validate = False
+                                    Validazione_OK = False
                                     Errore_FE = WebTec.Error
                                     strMess = "Errore durante la validazione del file XML per la fattura: " & CodContatore & " " & CodFissi & " - " & Errore_FE
                                     WriteToFile(Now.ToString & " - " & strMess & vbCrLf, LogFile)
                                 End If
 
-                                If Errore_Validate Then
+                                If Validazione_OK Then
                                     'Se è andato a buon fine invio della fattura al sistema di sdi
                                     ID_FE = WebTec.FAE_Send(FileOutput, False, "EC01")
                                     If ID_FE > 0 Then
@@ -1691,7 +1689,7 @@ Public Class Form1
                                             StatoCodeFE = stato_fe.Code
                                         End If
                                     Else
-                                        Errore_IO = False
+                                        Invio_OK = False
                                         If Not String.IsNullOrEmpty(WebTec.Error) Then
                                             Errore_FE = WebTec.Error
                                             strMess = "Si è verificato un errore durante l’invio della fattura a PA Digitale: " & CodContatore & " " & CodFissi & " - Errore: " & Errore_FE
@@ -1736,7 +1734,7 @@ Public Class Form1
                         End If
                     End If
 
-                    If Not (Invoiced) Or Not (Resp_FE) Or Not (Errore_Validate) Or Not (Errore_IO) Then
+                    If Not (Invoiced) Or Not (Resp_FE) Or Not (Validazione_OK) Or Not (Invio_OK) Then
                         Gestione_Fatture = 1
                     End If
                     ProgSql = ProgSql + 1
