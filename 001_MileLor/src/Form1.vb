@@ -1940,13 +1940,13 @@ Public Class Form1
         Dim StrSql As String
         Dim StrOrder As String
 
-        Dim myConnectionString As New SqlClient.SqlConnection(ConnString)
+        Dim dbConnectionQ As New SqlClient.SqlConnection(ConnString)
 
         Try
-            myConnectionString.Open()
+            dbConnectionQ.Open()
 
             'Dati Connessione a SQL
-            dbCommandQ.Connection = myConnectionString
+            dbCommandQ.Connection = dbConnectionQ
             dbCommandQ.CommandType = CommandType.Text
 
             ' When given a full SELECT, its column list and ORDER BY are replaced; only the text
@@ -1988,7 +1988,7 @@ Public Class Form1
         Catch ex As Exception
             WriteToFile(Now.ToString & " - Errore funzione " & System.Reflection.MethodBase.GetCurrentMethod().ToString & ": " & ex.Message & vbCrLf, LogFile)
         Finally
-            If Not myConnectionString Is Nothing Then myConnectionString.Dispose()
+            If Not dbConnectionQ Is Nothing Then dbConnectionQ.Dispose()
         End Try
     End Function
 
@@ -2007,13 +2007,13 @@ Public Class Form1
         Dim StrSql As String
         Dim StrOrder As String
 
-        Dim myConnectionString As New SqlClient.SqlConnection(ConnString)
+        Dim dbConnectionQ As New SqlClient.SqlConnection(ConnString)
 
         Try
-            myConnectionString.Open()
+            dbConnectionQ.Open()
 
             'Dati Connessione a SQL
-            dbCommandQ.Connection = myConnectionString
+            dbCommandQ.Connection = dbConnectionQ
             dbCommandQ.CommandType = CommandType.Text
 
             ' An ORDER BY inside a subquery aliased "AS Vista" is cut off, and the subquery is
@@ -2082,7 +2082,7 @@ Public Class Form1
         Catch ex As Exception
             WriteToFile(Now.ToString & " - Errore funzione " & System.Reflection.MethodBase.GetCurrentMethod().ToString & ": " & ex.Message & vbCrLf, LogFile)
         Finally
-            If Not myConnectionString Is Nothing Then myConnectionString.Dispose()
+            If Not dbConnectionQ Is Nothing Then dbConnectionQ.Dispose()
         End Try
     End Function
 
