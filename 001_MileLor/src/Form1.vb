@@ -246,7 +246,7 @@ Public Class Form1
         Dim StrSql As String
         Dim righe_Inser As Integer
         Dim ProgSql As Integer
-        Dim Status As Integer
+        Dim IndiceFissi As Integer
         Dim row As Integer
         Dim ImponibileUnit As Decimal
         Dim CodiceProv As String
@@ -353,7 +353,7 @@ Public Class Form1
             End If
 
             If op = 1 Or op = 2 Then
-                Status = 1
+                IndiceFissi = 1
                 StrSql = "SELECT Scadenza " & _
                          " FROM Tabella_ScadenzeFisse " & _
                          " ORDER BY Tipo_Scadenza"
@@ -366,8 +366,8 @@ Public Class Form1
                 ' seventh row would overflow the array, and the run would return -1 through the
                 ' Catch.
                 While dbReader.Read()
-                    DatiFissi(Status) = dbReader("Scadenza")
-                    Status = Status + 1
+                    DatiFissi(IndiceFissi) = dbReader("Scadenza")
+                    IndiceFissi = IndiceFissi + 1
                 End While
                 dbReader.Close()
 
