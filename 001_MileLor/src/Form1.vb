@@ -39,8 +39,6 @@ Public Class Form1
 
         args = Environment.GetCommandLineArgs()
 
-        args = Environment.GetCommandLineArgs
-
         ' The arguments are server, database and mode (1 builds XML; 2 builds, validates and
         ' sends; 3 refreshes status). Index 0 is the executable path, and extra arguments are
         ' ignored.
@@ -241,14 +239,14 @@ Public Class Form1
         Dim FileOutput As String
         Dim Invoiced As Boolean
         Dim Resp_FE As Boolean
-        Dim Errore_Validate As Boolean
-        Dim Errore_IO As Boolean
+        Dim Validazione_OK As Boolean
+        Dim Invio_OK As Boolean
         Dim MsgDati As String
         Dim strMess As String
         Dim StrSql As String
         Dim righe_Inser As Integer
         Dim ProgSql As Integer
-        Dim Status As Integer
+        Dim IndiceFissi As Integer
         Dim row As Integer
         Dim ImponibileUnit As Decimal
         Dim CodiceProv As String
@@ -355,7 +353,7 @@ Public Class Form1
             End If
 
             If op = 1 Or op = 2 Then
-                Status = 1
+                IndiceFissi = 1
                 StrSql = "SELECT Scadenza " & _
                          " FROM Tabella_ScadenzeFisse " & _
                          " ORDER BY Tipo_Scadenza"
@@ -368,8 +366,8 @@ Public Class Form1
                 ' seventh row would overflow the array, and the run would return -1 through the
                 ' Catch.
                 While dbReader.Read()
-                    DatiFissi(Status) = dbReader("Scadenza")
-                    Status = Status + 1
+                    DatiFissi(IndiceFissi) = dbReader("Scadenza")
+                    IndiceFissi = IndiceFissi + 1
                 End While
                 dbReader.Close()
 
@@ -1071,13 +1069,11 @@ Public Class Form1
                         dbReaderAux = Nothing
                     End If
 
-                    ' The per-invoice flags start True and turn False on failure. Errore_Validate
-                    ' and Errore_IO therefore mean "no validation error" and "no send error" while
-                    ' they are True.
+                    ' The per-invoice flags start True and turn False on failure.
                     Invoiced = True
                     Resp_FE = True
-                    Errore_Validate = True
-                    Errore_IO = True
+                    Validazione_OK = True
+                    Invio_OK = True
                     Errore_FE = Nothing
                     DataAgg = Nothing
                     ID_FE = 0
@@ -1669,13 +1665,13 @@ Public Class Form1
                                 ' call.
                                 WebTec.FAE_Verify(FileOutput, "")
                                 If Not Nullo_Vuoto(WebTec.Error) Then
-                                    Errore_Validate = False
+                                    Validazione_OK = False
                                     Errore_FE = WebTec.Error
                                     strMess = "Errore durante la validazione del file XML per la fattura: " & CodContatore & " " & CodFissi & " - " & Errore_FE
                                     WriteToFile(Now.ToString & " - " & strMess & vbCrLf, LogFile)
                                 End If
 
-                                If Errore_Validate Then
+                                If Validazione_OK Then
                                     'Se è andato a buon fine invio della fattura al sistema di sdi
                                     ID_FE = WebTec.FAE_Send(FileOutput, False, "EC01")
                                     If ID_FE > 0 Then
@@ -1693,7 +1689,7 @@ Public Class Form1
                                             StatoCodeFE = stato_fe.Code
                                         End If
                                     Else
-                                        Errore_IO = False
+                                        Invio_OK = False
                                         If Not String.IsNullOrEmpty(WebTec.Error) Then
                                             Errore_FE = WebTec.Error
                                             strMess = "Si è verificato un errore durante l’invio della fattura a PA Digitale: " & CodContatore & " " & CodFissi & " - Errore: " & Errore_FE
@@ -1738,7 +1734,7 @@ Public Class Form1
                         End If
                     End If
 
-                    If Not (Invoiced) Or Not (Resp_FE) Or Not (Errore_Validate) Or Not (Errore_IO) Then
+                    If Not (Invoiced) Or Not (Resp_FE) Or Not (Validazione_OK) Or Not (Invio_OK) Then
                         Gestione_Fatture = 1
                     End If
                     ProgSql = ProgSql + 1
@@ -1944,13 +1940,13 @@ Public Class Form1
         Dim StrSql As String
         Dim StrOrder As String
 
-        Dim myConnectionString As New SqlClient.SqlConnection(ConnString)
+        Dim dbConnectionQ As New SqlClient.SqlConnection(ConnString)
 
         Try
-            myConnectionString.Open()
+            dbConnectionQ.Open()
 
             'Dati Connessione a SQL
-            dbCommandQ.Connection = myConnectionString
+            dbCommandQ.Connection = dbConnectionQ
             dbCommandQ.CommandType = CommandType.Text
 
             ' When given a full SELECT, its column list and ORDER BY are replaced; only the text
@@ -1992,7 +1988,7 @@ Public Class Form1
         Catch ex As Exception
             WriteToFile(Now.ToString & " - Errore funzione " & System.Reflection.MethodBase.GetCurrentMethod().ToString & ": " & ex.Message & vbCrLf, LogFile)
         Finally
-            If Not myConnectionString Is Nothing Then myConnectionString.Dispose()
+            If Not dbConnectionQ Is Nothing Then dbConnectionQ.Dispose()
         End Try
     End Function
 
@@ -2011,13 +2007,13 @@ Public Class Form1
         Dim StrSql As String
         Dim StrOrder As String
 
-        Dim myConnectionString As New SqlClient.SqlConnection(ConnString)
+        Dim dbConnectionQ As New SqlClient.SqlConnection(ConnString)
 
         Try
-            myConnectionString.Open()
+            dbConnectionQ.Open()
 
             'Dati Connessione a SQL
-            dbCommandQ.Connection = myConnectionString
+            dbCommandQ.Connection = dbConnectionQ
             dbCommandQ.CommandType = CommandType.Text
 
             ' An ORDER BY inside a subquery aliased "AS Vista" is cut off, and the subquery is
@@ -2086,7 +2082,7 @@ Public Class Form1
         Catch ex As Exception
             WriteToFile(Now.ToString & " - Errore funzione " & System.Reflection.MethodBase.GetCurrentMethod().ToString & ": " & ex.Message & vbCrLf, LogFile)
         Finally
-            If Not myConnectionString Is Nothing Then myConnectionString.Dispose()
+            If Not dbConnectionQ Is Nothing Then dbConnectionQ.Dispose()
         End Try
     End Function
 
