@@ -263,7 +263,7 @@ Public Class frmCreateCampaign
     ''' to Nothing.
     ''' </summary>
     Private Function CreaClonaCampagna(ByRef pCampaignID As String, Optional ShowSuccessMsg As Boolean = True) As Boolean
-        Dim ReturnValue As Boolean = True
+        Dim ShowErrorMessage As Boolean = True
         Dim blnMsgSuccessfullyDone As Boolean = False
         Dim blnForceSuccess As Boolean = False
         mblCancelled = False
@@ -430,7 +430,7 @@ Public Class frmCreateCampaign
             Else
                 pCampaignID = Nothing
             End If
-            GenerateErrorLog(ex, ReturnValue, False)
+            GenerateErrorLog(ex, ShowErrorMessage, False)
         Finally
             ' The result is assigned in Finally, so the Exit Function paths after a "No" answer
             ' also end up here and return False, with mblCancelled set.
