@@ -103,9 +103,7 @@ Public Module modMain
   End Function
 
   Public Function Data_SqlQ(ByVal Dat As Date)
-    Dim gmh As Object
-    gmh = "{d '" & Format(Dat, "yyyy") & "-" & Format(Dat, "MM") & "-" & Format(Dat, "dd") & "'}"
-    Return (gmh)
+    Return ("{d '" & Format(Dat, "yyyy") & "-" & Format(Dat, "MM") & "-" & Format(Dat, "dd") & "'}")
   End Function
 
   ''' <summary>
@@ -113,9 +111,7 @@ Public Module modMain
   ''' 17:45:30 and an AOre of 18:00, the difference is 15 minutes.
   ''' </summary>
   Public Function Ora_SqlG(ByVal Orario As DateTime)
-    Dim gmh As Object
-    gmh = "'1900-1-1 " & Format(Orario, "HH") & ":" & Format(Orario, "mm") & ":" & Format(Orario, "ss") & "'"
-    Return (gmh)
+    Return ("'1900-1-1 " & Format(Orario, "HH") & ":" & Format(Orario, "mm") & ":" & Format(Orario, "ss") & "'")
   End Function
 
   Public Function InviaPush() As Boolean
