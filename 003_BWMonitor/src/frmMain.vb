@@ -25,13 +25,11 @@ Public Class frmMain
         Dim myarr() As String = Nothing
         Dim i As Integer = 0
 
-        Dim MsgBoxTitle As String = My.Application.Info.Title.ToString
-
 
         Dim leggiIni As Boolean = True
 
         Try
-            Me.Text = MsgBoxTitle
+            Me.Text = TitleApp
             ' This runs before the window state changes below, because that change raises Resize.
             rs.FindAllControls(Me)
 
