@@ -300,21 +300,21 @@ Public Class Form1
                         dataadapter.SelectCommand = dataCommand
                         dataReader = dataadapter.SelectCommand.ExecuteReader()
                         While dataReader.Read
-                            Dim ID_MyWellness_Istruttore As String = ""
-                            Dim ID_MyWellness_Consulente As String = ""
-                            ' ID_MyWellness_Istruttore receives the stored platform ID and
-                            ' ID_MyWellness_Consulente receives the change date. No ID means
+                            Dim ID_MyWellness As String = ""
+                            Dim Data_MyWellness As String = ""
+                            ' ID_MyWellness receives the stored platform ID and
+                            ' Data_MyWellness receives the change date. No ID means
                             ' create (op 1), an ID with a change date means update (op 2), and any
                             ' other row is skipped.
                             If Not IsDBNull(dataReader.Item(0)) Then cod_Cliente = dataReader.Item(0)
-                            If Not IsDBNull(dataReader.Item(1)) Then ID_MyWellness_Istruttore = dataReader.Item(1)
-                            If Not IsDBNull(dataReader.Item(2)) Then ID_MyWellness_Consulente = dataReader.Item(2)
+                            If Not IsDBNull(dataReader.Item(1)) Then ID_MyWellness = dataReader.Item(1)
+                            If Not IsDBNull(dataReader.Item(2)) Then Data_MyWellness = dataReader.Item(2)
 
                             If Chain = False Then 'centro singolo
-                                If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
+                                If Nullo_Vuoto(ID_MyWellness) Then
                                     esito = Gestione_Staff(1, cod_Cliente)
                                 Else
-                                    If Nullo_Vuoto(ID_MyWellness_Consulente) = False Then
+                                    If Nullo_Vuoto(Data_MyWellness) = False Then
                                         esito = Gestione_Staff(2, cod_Cliente)
                                     End If
                                 End If
@@ -337,10 +337,10 @@ Public Class Form1
                                         Exit Sub
                                     End If
 
-                                    If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
+                                    If Nullo_Vuoto(ID_MyWellness) Then
                                         esito = Gestione_Staff(1, cod_Cliente)
                                     Else
-                                        If Nullo_Vuoto(ID_MyWellness_Consulente) = False Then
+                                        If Nullo_Vuoto(Data_MyWellness) = False Then
                                             esito = Gestione_Staff(2, cod_Cliente)
                                         End If
                                     End If
@@ -415,19 +415,19 @@ Public Class Form1
                         I = 1
                         dataReader = dataadapter.SelectCommand.ExecuteReader()
                         While dataReader.Read
-                            Dim ID_MyWellness_Istruttore As String = ""
-                            Dim ID_MyWellness_Consulente As String = ""
+                            Dim ID_MyWellness As String = ""
+                            Dim Data_MyWellness As String = ""
                             If Not IsDBNull(dataReader.Item(0)) Then cod_Cliente = dataReader.Item(0)
-                            If Not IsDBNull(dataReader.Item(1)) Then ID_MyWellness_Istruttore = dataReader.Item(1)
-                            If Not IsDBNull(dataReader.Item(2)) Then ID_MyWellness_Consulente = dataReader.Item(2)
+                            If Not IsDBNull(dataReader.Item(1)) Then ID_MyWellness = dataReader.Item(1)
+                            If Not IsDBNull(dataReader.Item(2)) Then Data_MyWellness = dataReader.Item(2)
 
                             ' Same rule as for staff: no ID inserts, and an ID with a change date
                             ' updates.
                             If Chain = False Then 'centro singolo
-                                If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
+                                If Nullo_Vuoto(ID_MyWellness) Then
                                     esito = Gestione_Clienti(1, cod_Cliente)
                                 Else
-                                    If Nullo_Vuoto(ID_MyWellness_Consulente) = False Then
+                                    If Nullo_Vuoto(Data_MyWellness) = False Then
                                         esito = Gestione_Clienti(2, cod_Cliente)
                                     End If
                                 End If
@@ -450,10 +450,10 @@ Public Class Form1
                                         Exit Sub
                                     End If
 
-                                    If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
+                                    If Nullo_Vuoto(ID_MyWellness) Then
                                         esito = Gestione_Clienti(1, cod_Cliente)
                                     Else
-                                        If Nullo_Vuoto(ID_MyWellness_Consulente) = False Then
+                                        If Nullo_Vuoto(Data_MyWellness) = False Then
                                             esito = Gestione_Clienti(2, cod_Cliente)
                                         End If
                                     End If
