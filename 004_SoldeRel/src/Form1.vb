@@ -1586,7 +1586,7 @@ Public Class Form1
             Dim data_MyWellness_Staff As String
             Dim res As Integer
             Dim staffList As List(Of TypeStaffList)
-            Dim mute, trovato As Boolean
+            Dim trovato As Boolean
 
             Dim BaseUrl As String
             Dim facilityStaffRole As Integer
@@ -1660,7 +1660,7 @@ Public Class Form1
                             TipoIdMyWellness = 2
                     End Select
 
-                    mute = False
+                    trovato = False
                     ' All five fields are required here. They are also the fields used to match an
                     ' existing staff member below, so a person missing any of them is neither
                     ' created nor updated.
@@ -1675,13 +1675,13 @@ Public Class Form1
                             If Nullo_Vuoto(ID_MyWellness_Staff) Or Chain Then
                                 If roleIdStaff = staffMemeber.roleId And Nome = staffMemeber.firstName And Cognome = staffMemeber.lastName And Format(dataReader.Item("Data_Nascita"), "yyyy-MM-dd") = staffMemeber.dateOfBirth And Sesso = staffMemeber.Gender And email = staffMemeber.email Then
                                     staffId = staffMemeber.staffId
-                                    mute = True
+                                    trovato = True
                                     Exit For
                                 End If
                             Else
                                 If staffMemeber.staffId.ToString = ID_MyWellness_Staff Then
                                     staffId = staffMemeber.staffId
-                                    mute = True
+                                    trovato = True
                                     Exit For
                                 End If
                             End If
@@ -1694,7 +1694,7 @@ Public Class Form1
                         ' and the new ID is stored in the staff table. In chain mode the ID is
                         ' also stored per facility in Gestione_MyWellness.
                         If Nullo_Vuoto(ID_MyWellness_Staff) Or Chain Then
-                            If mute = True Then
+                            If trovato = True Then
                                 BaseUrl = BaseUrlCoreStaff & staffId
                                 Dim ris As TypeStaffList = serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
                                 If Not Nullo_Vuoto(ret) Then
