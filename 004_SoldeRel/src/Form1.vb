@@ -1432,36 +1432,36 @@ Public Class Form1
                 dataReader.Close() : dataReader = Nothing
             End If
 
-            Dim mapped_Regiment As String = ""
+            Dim hashtag_Gruppi As String = ""
             SQLQuery = "SELECT Tabella_Gruppi_MyWellness.DesGruppo " &
                                 " FROM Gestione_Gruppi_MyWellness INNER JOIN Tabella_Gruppi_MyWellness ON Gestione_Gruppi_MyWellness.Cd_Gruppo=Tabella_Gruppi_MyWellness.Cd_Gruppo " &
                                 " WHERE Gestione_Gruppi_MyWellness.Tipologia = 4 And Gestione_Gruppi_MyWellness.Codice In (Select Codice_Abbonamento FROM Gestione_Iscrizioni WHERE Codice_Cliente=@Codice_Cliente AND Scaduta=0 AND Data_Inizio<=Getdate())"
             dataCommand.CommandText = SQLQuery
             dataadapter.SelectCommand = dataCommand
             dataReader = dataadapter.SelectCommand.ExecuteReader()
-            Dim temp_regiment As String
+            Dim temp_gruppo As String
             ' Each group name of the active subscriptions becomes a lower-case hashtag with spaces
             ' turned into underscores, each followed by a space. For example, "Corso Base" and
             ' "Yoga" give "#corso_base #yoga ".
             While dataReader.Read
                 If Nullo_Vuoto(dataReader.Item(0)) = False Then
-                    temp_regiment = dataReader.Item(0)
-                    temp_regiment = LCase(temp_regiment)
-                    temp_regiment = Replace(temp_regiment, " ", "_")
-                    temp_regiment = "#" & temp_regiment
-                    mapped_Regiment = mapped_Regiment & temp_regiment & " "
+                    temp_gruppo = dataReader.Item(0)
+                    temp_gruppo = LCase(temp_gruppo)
+                    temp_gruppo = Replace(temp_gruppo, " ", "_")
+                    temp_gruppo = "#" & temp_gruppo
+                    hashtag_Gruppi = hashtag_Gruppi & temp_gruppo & " "
                 End If
             End While
             dataReader.Close() : dataReader = Nothing
             If Iscrizioni_Attive Then
                 'creazione o aggiornamento membership
                 If Membership Then
-                    If serviceCaller.SaveMembership("Update", BaseUrl, APIKey, token, facilityUserID, Data_Scadenza, Data_Inizio, Data_Fine, mapped_Regiment, ret) Then
+                    If serviceCaller.SaveMembership("Update", BaseUrl, APIKey, token, facilityUserID, Data_Scadenza, Data_Inizio, Data_Fine, hashtag_Gruppi, ret) Then
                     Else
                         WriteToFile(Now.ToString & " - Aggiornamento stato membership del cliente " & Codice_Cliente & " non riuscito. - " & ret & vbCrLf, LogFile)
                     End If
                 Else
-                    If serviceCaller.SaveMembership("Subscribe", BaseUrl, APIKey, token, facilityUserID, Data_Scadenza, Data_Inizio, Data_Fine, mapped_Regiment, ret) Then
+                    If serviceCaller.SaveMembership("Subscribe", BaseUrl, APIKey, token, facilityUserID, Data_Scadenza, Data_Inizio, Data_Fine, hashtag_Gruppi, ret) Then
 
                     Else
                         WriteToFile(Now.ToString & " - Aggiornamento stato membership del cliente " & Codice_Cliente & " non riuscito. - " & ret & vbCrLf, LogFile)
