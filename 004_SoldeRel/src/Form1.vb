@@ -752,8 +752,8 @@ Public Class Form1
 
             ' These two role IDs are the same values Gestione_Staff assigns to IS and CO codes.
             ' Existing assignments are matched against them, so both places must change together.
-            Dim roleIdClient = "a4e71fa1-dbd3-415e-a95d-368b52750f49"
-            Dim roleIdStaff = "af2cbea8-388e-4eac-a12a-1ae6fd43f8c0"
+            Dim roleIdIstruttore = "a4e71fa1-dbd3-415e-a95d-368b52750f49"
+            Dim roleIdConsulente = "af2cbea8-388e-4eac-a12a-1ae6fd43f8c0"
 
             ' Facility-scoped root for the create and lookup calls. The facility ID comes from the
             ' last login.
@@ -922,7 +922,7 @@ Public Class Form1
                                 For j = 0 To facilityStaffArray.Count - 1
                                     Dim facilityStaff As TypeStaffList = facilityStaffArray.Item(j)
                                     If updStaff Then
-                                        If facilityStaffArray.Item(j).roleId = roleIdClient Then
+                                        If facilityStaffArray.Item(j).roleId = roleIdIstruttore Then
                                             If ID_MyWellness_Istruttore = facilityStaff.staffId.ToString Then
                                                 staff = True
                                             Else
@@ -933,7 +933,7 @@ Public Class Form1
                                     End If
 
                                     If updSeller Then
-                                        If facilityStaff.roleId = roleIdStaff Then
+                                        If facilityStaff.roleId = roleIdConsulente Then
                                             If ID_MyWellness_Consulente = facilityStaff.staffId.ToString Then
                                                 seller = True
                                             Else
@@ -954,13 +954,13 @@ Public Class Form1
 
                             If updStaff And Not staff Then
                                 Dim staffId As String = ID_MyWellness_Istruttore
-                                temp_facilityStaff_istruttore.roleId = roleIdClient
+                                temp_facilityStaff_istruttore.roleId = roleIdIstruttore
                                 temp_facilityStaff_istruttore.staffId = staffId
                                 facilityStaffArray.Add(temp_facilityStaff_istruttore)
                             End If
                             If updSeller And Not seller Then
                                 Dim staffId As String = ID_MyWellness_Consulente
-                                temp_facilityStaff_consulente.roleId = roleIdStaff
+                                temp_facilityStaff_consulente.roleId = roleIdConsulente
                                 temp_facilityStaff_consulente.staffId = staffId
                                 facilityStaffArray.Add(temp_facilityStaff_consulente)
                             End If
@@ -1128,7 +1128,7 @@ Public Class Form1
                                     For j = 0 To facilityStaffArray.Count - 1
                                         Dim facilityStaff As TypeStaffList = facilityStaffArray.Item(j)
                                         If updStaff Then
-                                            If facilityStaffArray.Item(j).roleId = roleIdClient Then
+                                            If facilityStaffArray.Item(j).roleId = roleIdIstruttore Then
                                                 If ID_MyWellness_Istruttore = facilityStaff.staffId.ToString Then
                                                     staff = True
                                                 Else
@@ -1139,7 +1139,7 @@ Public Class Form1
                                         End If
 
                                         If updSeller Then
-                                            If facilityStaff.roleId = roleIdStaff Then
+                                            If facilityStaff.roleId = roleIdConsulente Then
                                                 If ID_MyWellness_Consulente = facilityStaff.staffId.ToString Then
                                                     seller = True
                                                 Else
@@ -1160,13 +1160,13 @@ Public Class Form1
 
                                 If updStaff And Not staff Then
                                     Dim staffId As String = ID_MyWellness_Istruttore
-                                    temp_facilityStaff_istruttore.roleId = roleIdClient
+                                    temp_facilityStaff_istruttore.roleId = roleIdIstruttore
                                     temp_facilityStaff_istruttore.staffId = staffId
                                     facilityStaffArray.Add(temp_facilityStaff_istruttore)
                                 End If
                                 If updSeller And Not seller Then
                                     Dim staffId As String = ID_MyWellness_Consulente
-                                    temp_facilityStaff_consulente.roleId = roleIdStaff
+                                    temp_facilityStaff_consulente.roleId = roleIdConsulente
                                     temp_facilityStaff_consulente.staffId = staffId
                                     facilityStaffArray.Add(temp_facilityStaff_consulente)
                                 End If
@@ -1643,7 +1643,7 @@ Public Class Form1
                     End Select
 
                     ' IS gets facilityStaffRole 2 and CO gets 0 when a staff member is created.
-                    ' The roleIdStaff values here must equal roleIdClient and roleIdStaff in
+                    ' The roleIdStaff values here must equal roleIdIstruttore and roleIdConsulente in
                     ' Gestione_Clienti, or client assignments will not match staff roles.
                     Select Case Strings.Left(Personale, 2)
                         Case "IS"
