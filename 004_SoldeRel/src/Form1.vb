@@ -87,11 +87,11 @@ Public Class Form1
             ' Writing an empty string checks early that the log file can be written. If it cannot,
             ' the run stops with exit code -2 and the message goes to the console.
             WriteToFile("", LogFile)
-        Catch Generatexception As IOException
+        Catch ex As IOException
             Console.WriteLine("Errore durante l'inizializzazione del file di log")
-            Console.WriteLine(Generatexception.Message)
-            If Generatexception.InnerException IsNot Nothing Then
-                Console.WriteLine(Generatexception.InnerException.Message)
+            Console.WriteLine(ex.Message)
+            If ex.InnerException IsNot Nothing Then
+                Console.WriteLine(ex.InnerException.Message)
             End If
             Environment.ExitCode = -2
             Exit Sub
