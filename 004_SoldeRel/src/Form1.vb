@@ -554,9 +554,9 @@ Public Class Form1
                                 ' whose UserID forms the visit URL.
                                 Dim facilityUser As TypeFacilityUser = serviceCaller.GetFacilityUserFromPermanentToken(BaseUrl1, APIKey, token, ID_MyWellness, ret)
                                 If Not IsNothing(facilityUser) Then
-                                    Dim facilityUserID As String = facilityUser.UserID
-                                    If Not Nullo_Vuoto(facilityUserID) Then
-                                        Dim url As String = BaseUrlCoreUser & facilityUserID & "/visit"
+                                    Dim userID As String = facilityUser.UserID
+                                    If Not Nullo_Vuoto(userID) Then
+                                        Dim url As String = BaseUrlCoreUser & userID & "/visit"
                                         Dim Risultato As Boolean = serviceCaller.Visit(url, FacilityUrl, APIKey, token, VisitTimestamp, ret)
                                         If Risultato Then
                                             ' A check-in is deleted only after the platform
