@@ -1016,7 +1016,7 @@ Public Class Form1
                         BaseUrl1 = BaseUrlCoreFacilityUser & facilityUserID & "/update"
                         ' A failed update sets the result to -1, but the membership is still sent
                         ' below.
-                        Dim facilityUser_1 As TypeFacilityUser = serviceCaller.FacilityUserUpdate(BaseUrl1, APIKey, token, facilityUserInfo, ret)
+                        serviceCaller.FacilityUserUpdate(BaseUrl1, APIKey, token, facilityUserInfo, ret)
                         If Not Nullo_Vuoto(ret) Then
                             WriteToFile(Now.ToString & " - Modifica cliente " & Codice_Cliente & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                             Gestione_Clienti = -1
@@ -1025,7 +1025,7 @@ Public Class Form1
 
                         ' The membership result is not checked. Gestione_Membership never assigns
                         ' its result, so it returns 0 and only logs its failures.
-                        Dim a As Integer = Gestione_Membership(Codice_Cliente, facilityUserID, facilityUserFromEmail.Membership)
+                        Gestione_Membership(Codice_Cliente, facilityUserID, facilityUserFromEmail.Membership)
                     Else
                         WriteToFile(Now.ToString & " - Modifica cliente " & Codice_Cliente & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                         Return -1
@@ -1213,7 +1213,7 @@ Public Class Form1
                             'modifica lo staff e lt permanentToken
                             facilityUserInfo.AssignedStaffs = facilityStaffArray
                             BaseUrl1 = BaseUrlCoreFacilityUser & facilityUserID & "/update"
-                            Dim facilityUser_1 As TypeFacilityUser = serviceCaller.FacilityUserUpdate(BaseUrl1, APIKey, token, facilityUserInfo, ret)
+                            serviceCaller.FacilityUserUpdate(BaseUrl1, APIKey, token, facilityUserInfo, ret)
                             ' Data_MyWellness is cleared only after a successful update. A failed
                             ' update keeps the change date, so op 4 tries again.
                             If Nullo_Vuoto(ret) Then
@@ -1227,7 +1227,7 @@ Public Class Form1
                                 Gestione_Clienti = -1
                             End If
 
-                            Dim a As Integer = Gestione_Membership(Codice_Cliente, facilityUserID, facilityUserFromEmail.Membership)
+                            Gestione_Membership(Codice_Cliente, facilityUserID, facilityUserFromEmail.Membership)
                         Else
                             WriteToFile(Now.ToString & " - Modifica cliente " & Codice_Cliente & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                             Gestione_Clienti = -1
@@ -1696,7 +1696,7 @@ Public Class Form1
                         If Nullo_Vuoto(ID_MyWellness_Staff) Or Chain Then
                             If trovato = True Then
                                 BaseUrl = BaseUrlCoreStaff & staffId
-                                Dim ris As TypeStaffList = serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
+                                serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
                                 If Not Nullo_Vuoto(ret) Then
                                     WriteToFile(Now.ToString & " - Modifica staff " & Personale & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                                     Gestione_Staff = -1
@@ -1718,7 +1718,7 @@ Public Class Form1
                                     Gestione_Staff = -1
                                 Else
                                     BaseUrl = BaseUrlCoreStaff & staffId
-                                    Dim ris As TypeStaffList = serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
+                                    serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
                                     If Not Nullo_Vuoto(ret) Then
                                         WriteToFile(Now.ToString & " - Modifica staff " & Personale & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                                     Else
@@ -1759,7 +1759,7 @@ Public Class Form1
                             ' marks a pending change. Otherwise the row is left alone.
                             If Nullo_Vuoto(data_MyWellness_Staff) = False Then
                                 BaseUrl = BaseUrlCoreStaff & staffId
-                                Dim ris As TypeStaffList = serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
+                                serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
                                 If Not Nullo_Vuoto(ret) Then
                                     WriteToFile(Now.ToString & " - Modifica staff " & Personale & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                                     Gestione_Staff = -1
