@@ -87,11 +87,11 @@ Public Class Form1
             ' Writing an empty string checks early that the log file can be written. If it cannot,
             ' the run stops with exit code -2 and the message goes to the console.
             WriteToFile("", LogFile)
-        Catch Generatexception As IOException
+        Catch ex As IOException
             Console.WriteLine("Errore durante l'inizializzazione del file di log")
-            Console.WriteLine(Generatexception.Message)
-            If Generatexception.InnerException IsNot Nothing Then
-                Console.WriteLine(Generatexception.InnerException.Message)
+            Console.WriteLine(ex.Message)
+            If ex.InnerException IsNot Nothing Then
+                Console.WriteLine(ex.InnerException.Message)
             End If
             Environment.ExitCode = -2
             Exit Sub
@@ -300,21 +300,21 @@ Public Class Form1
                         dataadapter.SelectCommand = dataCommand
                         dataReader = dataadapter.SelectCommand.ExecuteReader()
                         While dataReader.Read
-                            Dim ID_MyWellness_Istruttore As String = ""
-                            Dim ID_MyWellness_Consulente As String = ""
-                            ' ID_MyWellness_Istruttore receives the stored platform ID and
-                            ' ID_MyWellness_Consulente receives the change date. No ID means
+                            Dim ID_MyWellness As String = ""
+                            Dim Data_MyWellness As String = ""
+                            ' ID_MyWellness receives the stored platform ID and
+                            ' Data_MyWellness receives the change date. No ID means
                             ' create (op 1), an ID with a change date means update (op 2), and any
                             ' other row is skipped.
                             If Not IsDBNull(dataReader.Item(0)) Then cod_Cliente = dataReader.Item(0)
-                            If Not IsDBNull(dataReader.Item(1)) Then ID_MyWellness_Istruttore = dataReader.Item(1)
-                            If Not IsDBNull(dataReader.Item(2)) Then ID_MyWellness_Consulente = dataReader.Item(2)
+                            If Not IsDBNull(dataReader.Item(1)) Then ID_MyWellness = dataReader.Item(1)
+                            If Not IsDBNull(dataReader.Item(2)) Then Data_MyWellness = dataReader.Item(2)
 
                             If Chain = False Then 'centro singolo
-                                If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
+                                If Nullo_Vuoto(ID_MyWellness) Then
                                     esito = Gestione_Staff(1, cod_Cliente)
                                 Else
-                                    If Nullo_Vuoto(ID_MyWellness_Consulente) = False Then
+                                    If Nullo_Vuoto(Data_MyWellness) = False Then
                                         esito = Gestione_Staff(2, cod_Cliente)
                                     End If
                                 End If
@@ -337,10 +337,10 @@ Public Class Form1
                                         Exit Sub
                                     End If
 
-                                    If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
+                                    If Nullo_Vuoto(ID_MyWellness) Then
                                         esito = Gestione_Staff(1, cod_Cliente)
                                     Else
-                                        If Nullo_Vuoto(ID_MyWellness_Consulente) = False Then
+                                        If Nullo_Vuoto(Data_MyWellness) = False Then
                                             esito = Gestione_Staff(2, cod_Cliente)
                                         End If
                                     End If
@@ -415,19 +415,19 @@ Public Class Form1
                         I = 1
                         dataReader = dataadapter.SelectCommand.ExecuteReader()
                         While dataReader.Read
-                            Dim ID_MyWellness_Istruttore As String = ""
-                            Dim ID_MyWellness_Consulente As String = ""
+                            Dim ID_MyWellness As String = ""
+                            Dim Data_MyWellness As String = ""
                             If Not IsDBNull(dataReader.Item(0)) Then cod_Cliente = dataReader.Item(0)
-                            If Not IsDBNull(dataReader.Item(1)) Then ID_MyWellness_Istruttore = dataReader.Item(1)
-                            If Not IsDBNull(dataReader.Item(2)) Then ID_MyWellness_Consulente = dataReader.Item(2)
+                            If Not IsDBNull(dataReader.Item(1)) Then ID_MyWellness = dataReader.Item(1)
+                            If Not IsDBNull(dataReader.Item(2)) Then Data_MyWellness = dataReader.Item(2)
 
                             ' Same rule as for staff: no ID inserts, and an ID with a change date
                             ' updates.
                             If Chain = False Then 'centro singolo
-                                If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
+                                If Nullo_Vuoto(ID_MyWellness) Then
                                     esito = Gestione_Clienti(1, cod_Cliente)
                                 Else
-                                    If Nullo_Vuoto(ID_MyWellness_Consulente) = False Then
+                                    If Nullo_Vuoto(Data_MyWellness) = False Then
                                         esito = Gestione_Clienti(2, cod_Cliente)
                                     End If
                                 End If
@@ -450,10 +450,10 @@ Public Class Form1
                                         Exit Sub
                                     End If
 
-                                    If Nullo_Vuoto(ID_MyWellness_Istruttore) Then
+                                    If Nullo_Vuoto(ID_MyWellness) Then
                                         esito = Gestione_Clienti(1, cod_Cliente)
                                     Else
-                                        If Nullo_Vuoto(ID_MyWellness_Consulente) = False Then
+                                        If Nullo_Vuoto(Data_MyWellness) = False Then
                                             esito = Gestione_Clienti(2, cod_Cliente)
                                         End If
                                     End If
@@ -554,9 +554,9 @@ Public Class Form1
                                 ' whose UserID forms the visit URL.
                                 Dim facilityUser As TypeFacilityUser = serviceCaller.GetFacilityUserFromPermanentToken(BaseUrl1, APIKey, token, ID_MyWellness, ret)
                                 If Not IsNothing(facilityUser) Then
-                                    Dim facilityUserID As String = facilityUser.UserID
-                                    If Not Nullo_Vuoto(facilityUserID) Then
-                                        Dim url As String = BaseUrlCoreUser & facilityUserID & "/visit"
+                                    Dim userID As String = facilityUser.UserID
+                                    If Not Nullo_Vuoto(userID) Then
+                                        Dim url As String = BaseUrlCoreUser & userID & "/visit"
                                         Dim Risultato As Boolean = serviceCaller.Visit(url, FacilityUrl, APIKey, token, VisitTimestamp, ret)
                                         If Risultato Then
                                             ' A check-in is deleted only after the platform
@@ -752,8 +752,8 @@ Public Class Form1
 
             ' These two role IDs are the same values Gestione_Staff assigns to IS and CO codes.
             ' Existing assignments are matched against them, so both places must change together.
-            Dim roleIdClient = "a4e71fa1-dbd3-415e-a95d-368b52750f49"
-            Dim roleIdStaff = "af2cbea8-388e-4eac-a12a-1ae6fd43f8c0"
+            Dim roleIdIstruttore = "a4e71fa1-dbd3-415e-a95d-368b52750f49"
+            Dim roleIdConsulente = "af2cbea8-388e-4eac-a12a-1ae6fd43f8c0"
 
             ' Facility-scoped root for the create and lookup calls. The facility ID comes from the
             ' last login.
@@ -922,7 +922,7 @@ Public Class Form1
                                 For j = 0 To facilityStaffArray.Count - 1
                                     Dim facilityStaff As TypeStaffList = facilityStaffArray.Item(j)
                                     If updStaff Then
-                                        If facilityStaffArray.Item(j).roleId = roleIdClient Then
+                                        If facilityStaffArray.Item(j).roleId = roleIdIstruttore Then
                                             If ID_MyWellness_Istruttore = facilityStaff.staffId.ToString Then
                                                 staff = True
                                             Else
@@ -933,7 +933,7 @@ Public Class Form1
                                     End If
 
                                     If updSeller Then
-                                        If facilityStaff.roleId = roleIdStaff Then
+                                        If facilityStaff.roleId = roleIdConsulente Then
                                             If ID_MyWellness_Consulente = facilityStaff.staffId.ToString Then
                                                 seller = True
                                             Else
@@ -954,13 +954,13 @@ Public Class Form1
 
                             If updStaff And Not staff Then
                                 Dim staffId As String = ID_MyWellness_Istruttore
-                                temp_facilityStaff_istruttore.roleId = roleIdClient
+                                temp_facilityStaff_istruttore.roleId = roleIdIstruttore
                                 temp_facilityStaff_istruttore.staffId = staffId
                                 facilityStaffArray.Add(temp_facilityStaff_istruttore)
                             End If
                             If updSeller And Not seller Then
                                 Dim staffId As String = ID_MyWellness_Consulente
-                                temp_facilityStaff_consulente.roleId = roleIdStaff
+                                temp_facilityStaff_consulente.roleId = roleIdConsulente
                                 temp_facilityStaff_consulente.staffId = staffId
                                 facilityStaffArray.Add(temp_facilityStaff_consulente)
                             End If
@@ -1016,7 +1016,7 @@ Public Class Form1
                         BaseUrl1 = BaseUrlCoreFacilityUser & facilityUserID & "/update"
                         ' A failed update sets the result to -1, but the membership is still sent
                         ' below.
-                        Dim facilityUser_1 As TypeFacilityUser = serviceCaller.FacilityUserUpdate(BaseUrl1, APIKey, token, facilityUserInfo, ret)
+                        serviceCaller.FacilityUserUpdate(BaseUrl1, APIKey, token, facilityUserInfo, ret)
                         If Not Nullo_Vuoto(ret) Then
                             WriteToFile(Now.ToString & " - Modifica cliente " & Codice_Cliente & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                             Gestione_Clienti = -1
@@ -1025,7 +1025,7 @@ Public Class Form1
 
                         ' The membership result is not checked. Gestione_Membership never assigns
                         ' its result, so it returns 0 and only logs its failures.
-                        Dim a As Integer = Gestione_Membership(Codice_Cliente, facilityUserID, facilityUserFromEmail.Membership)
+                        Gestione_Membership(Codice_Cliente, facilityUserID, facilityUserFromEmail.Membership)
                     Else
                         WriteToFile(Now.ToString & " - Modifica cliente " & Codice_Cliente & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                         Return -1
@@ -1128,7 +1128,7 @@ Public Class Form1
                                     For j = 0 To facilityStaffArray.Count - 1
                                         Dim facilityStaff As TypeStaffList = facilityStaffArray.Item(j)
                                         If updStaff Then
-                                            If facilityStaffArray.Item(j).roleId = roleIdClient Then
+                                            If facilityStaffArray.Item(j).roleId = roleIdIstruttore Then
                                                 If ID_MyWellness_Istruttore = facilityStaff.staffId.ToString Then
                                                     staff = True
                                                 Else
@@ -1139,7 +1139,7 @@ Public Class Form1
                                         End If
 
                                         If updSeller Then
-                                            If facilityStaff.roleId = roleIdStaff Then
+                                            If facilityStaff.roleId = roleIdConsulente Then
                                                 If ID_MyWellness_Consulente = facilityStaff.staffId.ToString Then
                                                     seller = True
                                                 Else
@@ -1160,13 +1160,13 @@ Public Class Form1
 
                                 If updStaff And Not staff Then
                                     Dim staffId As String = ID_MyWellness_Istruttore
-                                    temp_facilityStaff_istruttore.roleId = roleIdClient
+                                    temp_facilityStaff_istruttore.roleId = roleIdIstruttore
                                     temp_facilityStaff_istruttore.staffId = staffId
                                     facilityStaffArray.Add(temp_facilityStaff_istruttore)
                                 End If
                                 If updSeller And Not seller Then
                                     Dim staffId As String = ID_MyWellness_Consulente
-                                    temp_facilityStaff_consulente.roleId = roleIdStaff
+                                    temp_facilityStaff_consulente.roleId = roleIdConsulente
                                     temp_facilityStaff_consulente.staffId = staffId
                                     facilityStaffArray.Add(temp_facilityStaff_consulente)
                                 End If
@@ -1213,7 +1213,7 @@ Public Class Form1
                             'modifica lo staff e lt permanentToken
                             facilityUserInfo.AssignedStaffs = facilityStaffArray
                             BaseUrl1 = BaseUrlCoreFacilityUser & facilityUserID & "/update"
-                            Dim facilityUser_1 As TypeFacilityUser = serviceCaller.FacilityUserUpdate(BaseUrl1, APIKey, token, facilityUserInfo, ret)
+                            serviceCaller.FacilityUserUpdate(BaseUrl1, APIKey, token, facilityUserInfo, ret)
                             ' Data_MyWellness is cleared only after a successful update. A failed
                             ' update keeps the change date, so op 4 tries again.
                             If Nullo_Vuoto(ret) Then
@@ -1227,7 +1227,7 @@ Public Class Form1
                                 Gestione_Clienti = -1
                             End If
 
-                            Dim a As Integer = Gestione_Membership(Codice_Cliente, facilityUserID, facilityUserFromEmail.Membership)
+                            Gestione_Membership(Codice_Cliente, facilityUserID, facilityUserFromEmail.Membership)
                         Else
                             WriteToFile(Now.ToString & " - Modifica cliente " & Codice_Cliente & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                             Gestione_Clienti = -1
@@ -1432,36 +1432,36 @@ Public Class Form1
                 dataReader.Close() : dataReader = Nothing
             End If
 
-            Dim mapped_Regiment As String = ""
+            Dim hashtag_Gruppi As String = ""
             SQLQuery = "SELECT Tabella_Gruppi_MyWellness.DesGruppo " &
                                 " FROM Gestione_Gruppi_MyWellness INNER JOIN Tabella_Gruppi_MyWellness ON Gestione_Gruppi_MyWellness.Cd_Gruppo=Tabella_Gruppi_MyWellness.Cd_Gruppo " &
                                 " WHERE Gestione_Gruppi_MyWellness.Tipologia = 4 And Gestione_Gruppi_MyWellness.Codice In (Select Codice_Abbonamento FROM Gestione_Iscrizioni WHERE Codice_Cliente=@Codice_Cliente AND Scaduta=0 AND Data_Inizio<=Getdate())"
             dataCommand.CommandText = SQLQuery
             dataadapter.SelectCommand = dataCommand
             dataReader = dataadapter.SelectCommand.ExecuteReader()
-            Dim temp_regiment As String
+            Dim temp_gruppo As String
             ' Each group name of the active subscriptions becomes a lower-case hashtag with spaces
             ' turned into underscores, each followed by a space. For example, "Corso Base" and
             ' "Yoga" give "#corso_base #yoga ".
             While dataReader.Read
                 If Nullo_Vuoto(dataReader.Item(0)) = False Then
-                    temp_regiment = dataReader.Item(0)
-                    temp_regiment = LCase(temp_regiment)
-                    temp_regiment = Replace(temp_regiment, " ", "_")
-                    temp_regiment = "#" & temp_regiment
-                    mapped_Regiment = mapped_Regiment & temp_regiment & " "
+                    temp_gruppo = dataReader.Item(0)
+                    temp_gruppo = LCase(temp_gruppo)
+                    temp_gruppo = Replace(temp_gruppo, " ", "_")
+                    temp_gruppo = "#" & temp_gruppo
+                    hashtag_Gruppi = hashtag_Gruppi & temp_gruppo & " "
                 End If
             End While
             dataReader.Close() : dataReader = Nothing
             If Iscrizioni_Attive Then
                 'creazione o aggiornamento membership
                 If Membership Then
-                    If serviceCaller.SaveMembership("Update", BaseUrl, APIKey, token, facilityUserID, Data_Scadenza, Data_Inizio, Data_Fine, mapped_Regiment, ret) Then
+                    If serviceCaller.SaveMembership("Update", BaseUrl, APIKey, token, facilityUserID, Data_Scadenza, Data_Inizio, Data_Fine, hashtag_Gruppi, ret) Then
                     Else
                         WriteToFile(Now.ToString & " - Aggiornamento stato membership del cliente " & Codice_Cliente & " non riuscito. - " & ret & vbCrLf, LogFile)
                     End If
                 Else
-                    If serviceCaller.SaveMembership("Subscribe", BaseUrl, APIKey, token, facilityUserID, Data_Scadenza, Data_Inizio, Data_Fine, mapped_Regiment, ret) Then
+                    If serviceCaller.SaveMembership("Subscribe", BaseUrl, APIKey, token, facilityUserID, Data_Scadenza, Data_Inizio, Data_Fine, hashtag_Gruppi, ret) Then
 
                     Else
                         WriteToFile(Now.ToString & " - Aggiornamento stato membership del cliente " & Codice_Cliente & " non riuscito. - " & ret & vbCrLf, LogFile)
@@ -1586,7 +1586,7 @@ Public Class Form1
             Dim data_MyWellness_Staff As String
             Dim res As Integer
             Dim staffList As List(Of TypeStaffList)
-            Dim mute, trovato As Boolean
+            Dim trovato As Boolean
 
             Dim BaseUrl As String
             Dim facilityStaffRole As Integer
@@ -1643,7 +1643,7 @@ Public Class Form1
                     End Select
 
                     ' IS gets facilityStaffRole 2 and CO gets 0 when a staff member is created.
-                    ' The roleIdStaff values here must equal roleIdClient and roleIdStaff in
+                    ' The roleIdStaff values here must equal roleIdIstruttore and roleIdConsulente in
                     ' Gestione_Clienti, or client assignments will not match staff roles.
                     Select Case Strings.Left(Personale, 2)
                         Case "IS"
@@ -1660,7 +1660,7 @@ Public Class Form1
                             TipoIdMyWellness = 2
                     End Select
 
-                    mute = False
+                    trovato = False
                     ' All five fields are required here. They are also the fields used to match an
                     ' existing staff member below, so a person missing any of them is neither
                     ' created nor updated.
@@ -1675,13 +1675,13 @@ Public Class Form1
                             If Nullo_Vuoto(ID_MyWellness_Staff) Or Chain Then
                                 If roleIdStaff = staffMemeber.roleId And Nome = staffMemeber.firstName And Cognome = staffMemeber.lastName And Format(dataReader.Item("Data_Nascita"), "yyyy-MM-dd") = staffMemeber.dateOfBirth And Sesso = staffMemeber.Gender And email = staffMemeber.email Then
                                     staffId = staffMemeber.staffId
-                                    mute = True
+                                    trovato = True
                                     Exit For
                                 End If
                             Else
                                 If staffMemeber.staffId.ToString = ID_MyWellness_Staff Then
                                     staffId = staffMemeber.staffId
-                                    mute = True
+                                    trovato = True
                                     Exit For
                                 End If
                             End If
@@ -1694,9 +1694,9 @@ Public Class Form1
                         ' and the new ID is stored in the staff table. In chain mode the ID is
                         ' also stored per facility in Gestione_MyWellness.
                         If Nullo_Vuoto(ID_MyWellness_Staff) Or Chain Then
-                            If mute = True Then
+                            If trovato = True Then
                                 BaseUrl = BaseUrlCoreStaff & staffId
-                                Dim ris As TypeStaffList = serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
+                                serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
                                 If Not Nullo_Vuoto(ret) Then
                                     WriteToFile(Now.ToString & " - Modifica staff " & Personale & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                                     Gestione_Staff = -1
@@ -1718,7 +1718,7 @@ Public Class Form1
                                     Gestione_Staff = -1
                                 Else
                                     BaseUrl = BaseUrlCoreStaff & staffId
-                                    Dim ris As TypeStaffList = serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
+                                    serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
                                     If Not Nullo_Vuoto(ret) Then
                                         WriteToFile(Now.ToString & " - Modifica staff " & Personale & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                                     Else
@@ -1759,7 +1759,7 @@ Public Class Form1
                             ' marks a pending change. Otherwise the row is left alone.
                             If Nullo_Vuoto(data_MyWellness_Staff) = False Then
                                 BaseUrl = BaseUrlCoreStaff & staffId
-                                Dim ris As TypeStaffList = serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
+                                serviceCaller.UpdateStaffMember(BaseUrl, FacilityUrl, APIKey, token, Nome, Cognome, Data_Nascita, Sesso, Indirizzo, Citta, CAP, Provincia, Telefono, Cellulare, email, ret)
                                 If Not Nullo_Vuoto(ret) Then
                                     WriteToFile(Now.ToString & " - Modifica staff " & Personale & " " & Cognome & " " & Nome & " non riuscita. - " & ret & vbCrLf, LogFile)
                                     Gestione_Staff = -1
