@@ -91,11 +91,10 @@ Partial Public Class Form1
 
         Dim ArgV() As String = System.Environment.GetCommandLineArgs()
 
-        ArgV = System.Environment.GetCommandLineArgs()
         Dim db_server, db_name, db_User, db_Password As String
         Dim azione As Long
-        Dim IDNegozio, IDListino As Long
-        Dim IDFornitore As String
+        Dim IDRifTrans, IDRifRata As Long
+        Dim Codice_Operatore As String
 
 
         ' Arguments are positional and index 0 is the executable path. Missing trailing
@@ -111,11 +110,11 @@ Partial Public Class Form1
                     ' begins.
                     azione = ArgV(i)
                 Case 4
-                    IDNegozio = ArgV(i)
+                    IDRifTrans = ArgV(i)
                 Case 5
-                    IDListino = ArgV(i)
+                    IDRifRata = ArgV(i)
                 Case 6
-                    IDFornitore = ArgV(i)
+                    Codice_Operatore = ArgV(i)
                 Case 7
                     db_User = ArgV(i)
                 Case 8
@@ -125,7 +124,7 @@ Partial Public Class Form1
             End Select
         Next
 
-        If Nullo_Vuoto(db_server) = True Or Nullo_Vuoto(db_name) = True Or Nullo_Vuoto(azione) = True Or Nullo_Vuoto((IDNegozio)) = True Then
+        If Nullo_Vuoto(db_server) = True Or Nullo_Vuoto(db_name) = True Or Nullo_Vuoto(azione) = True Or Nullo_Vuoto(IDRifTrans) = True Then
             WriteToFile(Now.ToString & " - " & "Impossibile avviare TO.M.M.YS. Pay." & vbCrLf, Application.StartupPath + "\" + LogFile)
             Environment.ExitCode = -1
             Me.Close()
@@ -197,7 +196,7 @@ Partial Public Class Form1
 
             ' The merchant value is not required here. Only the key, the secret and the URL
             ' are checked.
-            If Nullo_Vuoto((APIKey_ServicePay)) = True Or Nullo_Vuoto((SecretKey_ServicePay)) = True Or Nullo_Vuoto(BaseUrl) = True Then
+            If Nullo_Vuoto(APIKey_ServicePay) = True Or Nullo_Vuoto(SecretKey_ServicePay) = True Or Nullo_Vuoto(BaseUrl) = True Then
                 WriteToFile(Now.ToString & " - " & "Impossibile avviare TO.M.M.YS. Pay" & vbCrLf & "Verificare le impostazioni.", LogFile)
                 Environment.ExitCode = -1
                 Me.Close()
@@ -211,7 +210,7 @@ Partial Public Class Form1
             ' completed.
             Select Case azione
                 Case 1 To 3, 5 To 7, 10
-                    retCode = Gestione_ServicePay(azione, IDNegozio, IDListino, IDFornitore)
+                    retCode = Gestione_ServicePay(azione, IDRifTrans, IDRifRata, Codice_Operatore)
             End Select
 
             ' A positive retCode logs neither message but is still returned as the exit code.
