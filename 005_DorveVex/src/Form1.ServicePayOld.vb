@@ -18,9 +18,9 @@ Partial Public Class Form1
 
             PercorsoServizio = "https://servicepaytest.soluzione1.it/servicepay-rest/rest/external/sale"
 
-            Dim DateTimeNow As New DateTime(1970, 1, 1)
-            Dim DateTimeNow2 As DateTime = DateTime.Now
-            Dim UNIXTime As TimeSpan = DateTimeNow2.ToUniversalTime - DateTimeNow
+            Dim UnixEpoch As New DateTime(1970, 1, 1)
+            Dim DateTimeNow As DateTime = DateTime.Now
+            Dim UNIXTime As TimeSpan = DateTimeNow.ToUniversalTime - UnixEpoch
             TimeUnixMs = CULng(Math.Round(UNIXTime.TotalMilliseconds))
 
             ' The token is the API key, "?" and the millisecond timestamp, encrypted with the
@@ -28,46 +28,46 @@ Partial Public Class Form1
             Token = AES_Encrypt(APIKey_ServicePay & "?" & TimeUnixMs, SecretKey_ServicePay)
 
             Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer
-            Dim sevObjects As New List(Of Dictionary(Of String, Object))()
+            Dim sales As New List(Of Dictionary(Of String, Object))()
 
-            Dim Obj = New Dictionary(Of String, Object)
-            Obj.Add("sale_id", "")
-            Obj.Add("merchant_code", "MC_4567")
-            Obj.Add("customer_email", "cliente.prova@example.com")
-            Obj.Add("service", "Nome servizio")
-            Obj.Add("sale_date", "2019-04-12")
-            Obj.Add("sale_amount", "100")
-            Obj.Add("currency", "EUR")
-            Obj.Add("name", "Mario")
-            Obj.Add("surname", "Rossi")
-            Obj.Add("phone_number", "3400000000")
-            Obj.Add("sale_status", "NEW")
-            Obj.Add("payment_type", "RATEIZZATO")
+            Dim sale = New Dictionary(Of String, Object)
+            sale.Add("sale_id", "")
+            sale.Add("merchant_code", "MC_4567")
+            sale.Add("customer_email", "cliente.prova@example.com")
+            sale.Add("service", "Nome servizio")
+            sale.Add("sale_date", "2019-04-12")
+            sale.Add("sale_amount", "100")
+            sale.Add("currency", "EUR")
+            sale.Add("name", "Mario")
+            sale.Add("surname", "Rossi")
+            sale.Add("phone_number", "3400000000")
+            sale.Add("sale_status", "NEW")
+            sale.Add("payment_type", "RATEIZZATO")
 
-            Dim sevObjects2 As New List(Of Dictionary(Of String, Object))()
+            Dim instalments As New List(Of Dictionary(Of String, Object))()
 
-            Dim Obj2 = New Dictionary(Of String, Object)
-            Obj2.Add("instalment_id", "")
-            Obj2.Add("amount", "50")
-            Obj2.Add("expiry_date", "2019-04-13")
-            Obj2.Add("instalment_status", "PLANNED")
+            Dim instalment = New Dictionary(Of String, Object)
+            instalment.Add("instalment_id", "")
+            instalment.Add("amount", "50")
+            instalment.Add("expiry_date", "2019-04-13")
+            instalment.Add("instalment_status", "PLANNED")
 
-            sevObjects2.Add(Obj2)
+            instalments.Add(instalment)
 
-            Obj2 = New Dictionary(Of String, Object)
-            Obj2.Add("instalment_id", "")
-            Obj2.Add("amount", "50")
-            Obj2.Add("expiry_date", "2019-05-13")
-            Obj2.Add("instalment_status", "PLANNED")
+            instalment = New Dictionary(Of String, Object)
+            instalment.Add("instalment_id", "")
+            instalment.Add("amount", "50")
+            instalment.Add("expiry_date", "2019-05-13")
+            instalment.Add("instalment_status", "PLANNED")
 
-            sevObjects2.Add(Obj2)
+            instalments.Add(instalment)
 
-            Obj.Add("instalments", sevObjects2)
+            sale.Add("instalments", instalments)
 
-            sevObjects.Add(Obj)
+            sales.Add(sale)
 
             Dim jsonString As String
-            jsonString = serializer.Serialize(sevObjects)
+            jsonString = serializer.Serialize(sales)
 
 
             ' The serializer wraps the list in [ ]; stripping the outer brackets sends a single
@@ -88,17 +88,17 @@ Partial Public Class Form1
             Dim serializer2 As New System.Web.Script.Serialization.JavaScriptSerializer
             ' A missing "outcome" key or a response that is not JSON throws and is logged in the
             ' Catch block.
-            Dim obj3 As Object = serializer2.Deserialize(Of Dictionary(Of String, Object))(Result)
+            Dim response As Object = serializer2.Deserialize(Of Dictionary(Of String, Object))(Result)
             ' JavaScriptSerializer reads the JSON boolean as Boolean, so assigning it to a String
             ' gives "True" or "False", which the test below relies on.
-            Dim StatoRelazione As String = obj3("outcome")("success")
-            Cod_Errore = obj3("outcome")("code")
-            Des_Errore = obj3("outcome")("message")
+            Dim StatoRelazione As String = response("outcome")("success")
+            Cod_Errore = response("outcome")("code")
+            Des_Errore = response("outcome")("message")
             ' Result now holds the outcome description.
-            Result = obj3("outcome")("description")
+            Result = response("outcome")("description")
 
             If StatoRelazione = "False" Then
-                WriteToFile(DateTimeNow2.ToString & " - Errore: " & Cod_Errore & " " & Des_Errore & " " & Result & vbCrLf, LogFile)
+                WriteToFile(DateTimeNow.ToString & " - Errore: " & Cod_Errore & " " & Des_Errore & " " & Result & vbCrLf, LogFile)
                 Gestione_ServicePay_old = -1
                 Exit Function
             End If
