@@ -19,8 +19,8 @@ Partial Public Class Form1
         Dim Cognome_Cliente, Nome_Cliente, EMail_Cliente, DesVendita As String
         Dim Importo, ImportoVendita As Decimal
         Dim DataScad, DataScad_SP, Data_Transazione As Date
-        Dim CdTrans, IDRata, IDTrans, response_instalment_id As Long
-        Dim IDx, stt_sp, stt_tras, IDx_trans As Integer
+        Dim ID_ServicePay, IDRata, IDTrans, response_instalment_id As Long
+        Dim NumRec, stt_sp, stt_tras, IDx_trans As Integer
         Dim tot_righe, riga As Integer
 
         Try
@@ -41,14 +41,14 @@ Partial Public Class Form1
             Dim intervallo As TimeSpan
             Dim url As String
             intervallo = d2.ToUniversalTime - d1
-            Dim SafeaPayToken As Long
+            Dim Timestamp As Long
             ' Whole milliseconds since 1970-01-01 UTC, counted from Date.Now in UTC. For example,
             ' 2.5 s after that instant gives 2500, so the token is built from "key?2500".
-            SafeaPayToken = CULng(Math.Round(intervallo.TotalMilliseconds))
+            Timestamp = CULng(Math.Round(intervallo.TotalMilliseconds))
             ' The token is rebuilt on every call and used for all requests made in it. d2 also
             ' stamps every log line written by this call, so all lines of one batch share one
             ' time.
-            Token = AES_Encrypt(APIKey_ServicePay & "?" & SafeaPayToken, SecretKey_ServicePay)
+            Token = AES_Encrypt(APIKey_ServicePay & "?" & Timestamp, SecretKey_ServicePay)
 
             Select Case op
                 Case 1 'incasso
@@ -60,11 +60,11 @@ Partial Public Class Form1
                         'svuotamento tabella di appoggio
                         strSQL = "DELETE FROM wTmp_VenditeIncas "
                         cmd1.CommandText = strSQL
-                        IDx = cmd1.ExecuteNonQuery()
+                        NumRec = cmd1.ExecuteNonQuery()
                         strSQL = "INSERT INTO wTmp_VenditeIncas_SQL (Cd_Transazione) " & _
                                  " SELECT " & Num_SqlQ(IDRifTrans)
                         cmd2.CommandText = strSQL
-                        IDx = cmd2.ExecuteNonQuery
+                        NumRec = cmd2.ExecuteNonQuery
                     End If
                     strSQL = "SELECT Cd_Transazione " & _
                             " FROM wTmp_VenditeIncas "
@@ -104,7 +104,7 @@ Partial Public Class Form1
                                 DesVendita &= rec1("DesVendita") & " "
                             End If
                             If Not IsDBNull(rec1("ID_ServicePay")) Then
-                                CdTrans = rec1("ID_ServicePay")
+                                ID_ServicePay = rec1("ID_ServicePay")
                             End If
                             If Not IsDBNull(rec1("Stato_ServicePay")) Then
                                 stt_sp = rec1("Stato_ServicePay")
@@ -163,7 +163,6 @@ Partial Public Class Form1
                             Dim jsonSerialiser As New JavaScriptSerializer()
                             Dim jsonArray As New List(Of Dictionary(Of String, Object))()
                             Dim objRecord As Dictionary(Of String, Object)
-                            objRecord = Nothing
                             objRecord = New Dictionary(Of String, Object)()
                             ' The empty sale_id and instalment_id with NEW and PLANNED describe a
                             ' sale the service does not know yet. The ids it assigns come back in
@@ -202,7 +201,7 @@ Partial Public Class Form1
                                     Importo = rec1("Costo_Pagamento")
                                 End If
                                 If Not IsDBNull(rec1("ID_ServicePay")) Then
-                                    CdTrans = rec1("ID_ServicePay")
+                                    ID_ServicePay = rec1("ID_ServicePay")
                                 End If
                                 If Not IsDBNull(rec1("Stato_ServicePay")) Then
                                     stt_sp = rec1("Stato_ServicePay")
@@ -252,14 +251,14 @@ Partial Public Class Form1
                                 End If
                                 If risultato <> "False" Then
                                     Dim response_sale_id As Long = CLng(dynObj("data")("sale_id"))
-                                    Dim response_sale_status As String = CType(dynObj("data")("sale_status"), Object).ToString()
+                                    Dim response_sale_status As String = dynObj("data")("sale_status").ToString()
                                     stt_tras = Get_Stato_ServicePay(1, response_sale_status)
                                     strSQL = "UPDATE Gestione_Vendite " & _
                                              " SET ID_ServicePay=" & Num_SqlQ(response_sale_id) & _
                                              ", Stato_ServicePay=" & Num_SqlQ(stt_tras) & _
                                              " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans)
                                     cmd2.CommandText = strSQL
-                                    IDx = cmd2.ExecuteNonQuery()
+                                    NumRec = cmd2.ExecuteNonQuery()
                                     ' Each returned instalment goes to the first row sent with its
                                     ' expiry date that has none yet, so rows sharing a date get
                                     ' their own ids and rows not sent keep theirs.
@@ -278,7 +277,7 @@ Partial Public Class Form1
                                                  " AND Scadenza_Pagamento=" & Data_SqlQ(DataScad_SP) &
                                                  " AND Tipo_Integrazione=2 AND ID=" & Num_SqlQ(IDRata)
                                         cmd2.CommandText = strSQL
-                                        IDx = cmd2.ExecuteNonQuery()
+                                        NumRec = cmd2.ExecuteNonQuery()
                                     Next
                                     ' The staging row is removed only after a successful response.
                                     ' A sale skipped for a missing email or a failed call stays
@@ -286,7 +285,7 @@ Partial Public Class Form1
                                     strSQL = "DELETE FROM wTmp_VenditeIncas " & _
                                              " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans)
                                     cmd1.CommandText = strSQL
-                                    IDx = cmd1.ExecuteNonQuery()
+                                    NumRec = cmd1.ExecuteNonQuery()
                                 End If
                             Else
                                 Gestione_ServicePay_old1 = -1
@@ -301,8 +300,8 @@ Partial Public Class Form1
                 ' fields not rebuilt locally are preserved.
                 Case 2, 3, 5 'cancellazione vendita, nuova scadenza, cancellazione scadenza
                     'recupero id vendita su Servicepay
-                    CdTrans = DLookupQ("ID_ServicePay", "Gestione_Vendite", "Cd_Transazione=" & Num_SqlQ(IDRifTrans), Nothing)
-                    url = BaseUrl & "sale/" & CdTrans
+                    ID_ServicePay = DLookupQ("ID_ServicePay", "Gestione_Vendite", "Cd_Transazione=" & Num_SqlQ(IDRifTrans), Nothing)
+                    url = BaseUrl & "sale/" & ID_ServicePay
                     Dim _body As Byte() = System.Text.Encoding.UTF8.GetBytes("")
                     Dim _resp As String = SendRequest(url, _body, "application/json", "GET", Token)
                     If Not Nullo_Vuoto(_resp) Then
@@ -320,7 +319,6 @@ Partial Public Class Form1
                             Dim jsonSerialiser As New JavaScriptSerializer()
                             Dim jsonArray As New List(Of Dictionary(Of String, Object))()
                             Dim objRecord As Dictionary(Of String, Object)
-                            objRecord = Nothing
                             objRecord = New Dictionary(Of String, Object)()
                             objRecord.Add("sale_id", dynObj("data")("sale_id"))
                             objRecord.Add("merchant_code", Merchant_ServicePay)
@@ -357,8 +355,8 @@ Partial Public Class Form1
                                     'a quello memorizzato sul DB
                                     If IDRifRata Then
                                         'id servicepay scadenza su DB
-                                        CdTrans = DLookupQ("ID_ServicePay", "Gestione_Pagamenti", "ID=" & Num_SqlQ(IDRifRata), Nothing)
-                                        If CdTrans = CLng(dynObj("data")("instalments")(IDx_trans)("instalment_id")) Then
+                                        ID_ServicePay = DLookupQ("ID_ServicePay", "Gestione_Pagamenti", "ID=" & Num_SqlQ(IDRifRata), Nothing)
+                                        If ID_ServicePay = CLng(dynObj("data")("instalments")(IDx_trans)("instalment_id")) Then
                                             objRecordSA.Add("instalment_status", "CANCELED")
                                         Else
                                             objRecordSA.Add("instalment_status", dynObj("data")("instalments")(IDx_trans)("instalment_status"))
@@ -434,7 +432,7 @@ Partial Public Class Form1
                                     Gestione_ServicePay_old1 = -1
                                 Else
                                     Dim response_sale_id As Long = CLng(dynObj("data")("sale_id"))
-                                    Dim response_sale_status As String = CType(dynObj("data")("sale_status"), Object).ToString()
+                                    Dim response_sale_status As String = dynObj("data")("sale_status").ToString()
                                     stt_tras = Get_Stato_ServicePay(1, response_sale_status)
                                     ' Writing only when the state differs leaves rows already in
                                     ' that state untouched.
@@ -443,7 +441,7 @@ Partial Public Class Form1
                                              " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) & _
                                              " AND Stato_ServicePay<>" & Num_SqlQ(stt_tras)
                                     cmd2.CommandText = strSQL
-                                    IDx = cmd2.ExecuteNonQuery()
+                                    NumRec = cmd2.ExecuteNonQuery()
                                     If op = 3 Then
                                         'ricerco la data della scadenza
                                         DataScad = DLookupQ("Scadenza_Pagamento", "Gestione_Pagamenti", "ID=" & Num_SqlQ(IDRifRata), Nothing)
@@ -464,7 +462,7 @@ Partial Public Class Form1
                                                              " WHERE Cd_Transazione=" & Num_SqlQ(IDRifTrans) & _
                                                              " AND ID=" & Num_SqlQ(IDRifRata)
                                                     cmd2.CommandText = strSQL
-                                                    IDx = cmd2.ExecuteNonQuery()
+                                                    NumRec = cmd2.ExecuteNonQuery()
                                                 End If
                                             End If
                                         Next
@@ -487,7 +485,7 @@ Partial Public Class Form1
                     'svuotamento tabella di appoggio
                     strSQL = "DELETE FROM wTmp_VenditeIncas "
                     cmd1.CommandText = strSQL
-                    IDx = cmd1.ExecuteNonQuery
+                    NumRec = cmd1.ExecuteNonQuery
                     'in tabella di appoggio metto tutte le vendite 
                     'che possono cambiare stato con stato invariato
                     strSQL = "INSERT INTO wTmp_VenditeIncas_SQL (Cd_Transazione, IDRif, Tipologia) " & _
@@ -500,7 +498,7 @@ Partial Public Class Form1
                         strSQL &= " WHERE ID_ServicePay<>0 AND Stato_ServicePay IN (1,2,3)"
                     End If
                     cmd1.CommandText = strSQL
-                    IDx = cmd1.ExecuteNonQuery
+                    NumRec = cmd1.ExecuteNonQuery
                     'estrazione dei record elaborabili
                     strSQL = "SELECT Count(*) " & _
                              " FROM wTmp_VenditeIncas "
@@ -545,7 +543,7 @@ Partial Public Class Form1
                             IDTrans = rec1("Cd_Transazione")
                         End If
                         If Not IsDBNull(rec1("ID_ServicePay")) Then
-                            CdTrans = rec1("ID_ServicePay")
+                            ID_ServicePay = rec1("ID_ServicePay")
                         End If
                         If Not IsDBNull(rec1("Stato_ServicePay")) Then
                             stt_sp = rec1("Stato_ServicePay")
@@ -553,7 +551,7 @@ Partial Public Class Form1
                         ' flag_new is reset for each sale, so one sale's unknown instalment does
                         ' not trigger a PUT for the next.
                         flag_new = False
-                        url = BaseUrl & "sale/" & CdTrans
+                        url = BaseUrl & "sale/" & ID_ServicePay
                         Dim _body As Byte() = System.Text.Encoding.UTF8.GetBytes("")
                         Dim _resp As String = SendRequest(url, _body, "application/json", "GET", Token)
                         If Not Nullo_Vuoto(_resp) Then
@@ -570,7 +568,6 @@ Partial Public Class Form1
                                 Dim jsonSerialiser As New JavaScriptSerializer()
                                 Dim jsonArray As New List(Of Dictionary(Of String, Object))()
                                 Dim objRecord As Dictionary(Of String, Object)
-                                objRecord = Nothing
                                 objRecord = New Dictionary(Of String, Object)()
                                 objRecord.Add("sale_id", dynObj("data")("sale_id"))
                                 objRecord.Add("merchant_code", Merchant_ServicePay)
@@ -591,7 +588,7 @@ Partial Public Class Form1
                                              " SET Stato_ServicePay=" & Num_SqlQ(stt_tras) & _
                                              " WHERE Cd_Transazione=" & Num_SqlQ(IDTrans)
                                     cmd2.CommandText = strSQL
-                                    IDx = cmd2.ExecuteNonQuery()
+                                    NumRec = cmd2.ExecuteNonQuery()
                                 End If
                                 'Create an array object 
                                 Dim jsonArraySA As New List(Of Dictionary(Of String, Object))()
@@ -641,7 +638,7 @@ Partial Public Class Form1
                                                  " AND ID_ServicePay=" & Num_SqlQ(response_instalment_id) & _
                                                  " AND Stato_ServicePay<>3 AND Pagato=0"
                                         cmd2.CommandText = strSQL
-                                        IDx = cmd2.ExecuteNonQuery
+                                        NumRec = cmd2.ExecuteNonQuery
                                     End If
                                     strSQL = "UPDATE Gestione_Pagamenti " & _
                                              " SET Stato_ServicePay=" & Num_SqlQ(stt_tras) & _
@@ -649,7 +646,7 @@ Partial Public Class Form1
                                              " AND ID_ServicePay=" & Num_SqlQ(response_instalment_id) & _
                                              " AND Stato_ServicePay<>" & Num_SqlQ(stt_tras)
                                     cmd2.CommandText = strSQL
-                                    IDx = cmd2.ExecuteNonQuery()
+                                    NumRec = cmd2.ExecuteNonQuery()
                                     'in alcuni casi vengono pagati offline degli incassi anticipati
                                     'inserisco la data di pagamento se questo e' il caso
                                     strSQL = "UPDATE Gestione_Pagamenti " &
@@ -665,7 +662,7 @@ Partial Public Class Form1
                                               " AND ID_ServicePay=" & Num_SqlQ(response_instalment_id) &
                                               " AND Stato_ServicePay=3 AND Pagato=0"
                                     cmd2.CommandText = strSQL
-                                    IDx = cmd2.ExecuteNonQuery()
+                                    NumRec = cmd2.ExecuteNonQuery()
                                 Next
                                 If flag_new Then
                                     'rateizzazione
