@@ -313,7 +313,7 @@ Partial Public Class Form1
 
                 comando.Connection = conn
 
-                comando.CommandType = 1
+                comando.CommandType = CommandType.Text
 
                 If Microsoft.VisualBasic.Left(Trim(NomeTabella), 6) = "SELECT" Then
                     Pfrom = InStr(1, NomeTabella, "FROM", CompareMethod.Text)
@@ -380,7 +380,7 @@ Partial Public Class Form1
 
                 comando.Connection = conn
 
-                comando.CommandType = 1
+                comando.CommandType = CommandType.Text
 
                 Primo = InStr(1, NomeTabella, "AS Vista")
                 Pto = InStr(1, NomeTabella, "ORDER BY")

@@ -246,7 +246,7 @@ Partial Public Class Form1
                                 ' ID. Merchant_ServicePay is replaced by the merchant of sale
                                 ' IDRifIntr when one is found.
                                 If Not Nullo_Vuoto(ID_ServicePay) And ID_ServicePay <> 0 Then
-                                    jsonDict.Add("previous_sale_id", CLng(ID_ServicePay))
+                                    jsonDict.Add("previous_sale_id", ID_ServicePay)
                                     jsonDict.Add("replace_sale", "N")
                                     jsonDict.Add("replace_sale_send_doc", "false")
                                 End If
@@ -444,11 +444,11 @@ Partial Public Class Form1
 
                     jsonDict = New Dictionary(Of String, Object)
                     If op = 2 Then
-                        jsonDict.Add("sale_id", CLng(ID_ServicePay))
+                        jsonDict.Add("sale_id", ID_ServicePay)
                         jsonDict.Add("merchant_code", Merchant_ServicePay)
                     ElseIf op = 5 Then
-                        jsonDict.Add("sale_id", CLng(ID_ServicePay))
-                        jsonDict.Add("instalment_id", CLng(idrataPay))
+                        jsonDict.Add("sale_id", ID_ServicePay)
+                        jsonDict.Add("instalment_id", idrataPay)
                         jsonDict.Add("merchant_code", Merchant_ServicePay)
                     End If
                     jsonList.Add(jsonDict)
@@ -833,7 +833,7 @@ Partial Public Class Form1
 
                             ' The sale is sent with replace_sale "Y" against the ID it already
                             ' holds on the service.
-                            jsonDict.Add("previous_sale_id", CLng(ID_ServicePay))
+                            jsonDict.Add("previous_sale_id", ID_ServicePay)
                             jsonDict.Add("replace_sale", "Y")
 
                             jsonDict.Add("merchant_code", Merchant_ServicePay)   ' codice univoco di merchant che riflette la specifica posizione commerciale dell'esercente all'interno del progetto
