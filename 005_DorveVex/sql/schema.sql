@@ -1,4 +1,4 @@
--- 005_DorveVex: the tables and columns its ServicePay jobs read and write (Form1.vb, Form1.2.vb, Form1.5.vb).
+-- 005_DorveVex: the tables and columns its ServicePay jobs read and write (Form1.vb, Form1.ServicePay.vb, Form1.Helpers.vb).
 
 CREATE TABLE Impostazioni_Funzionamento (
     APIKey_ServicePay nvarchar(100) NULL,
